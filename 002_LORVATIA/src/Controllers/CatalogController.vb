@@ -1,0 +1,24 @@
+Imports System.Net
+Imports System.Web.Http
+Imports System.Web.Http.Description
+
+Namespace Controllers
+    <APIAuthorize>
+    Public Class CatalogController
+        Inherits ApiController
+        <HttpGet>
+        <Route("api/getJMarcPage/{jmarcid}")>
+        Function GetJMarcPage(jmarcid As String) As IHttpActionResult
+            Dim catalog As New Cataloging
+            Dim dt As DataTable
+            Dim pageJmarcId As String
+            pageJmarcId = jmarcid
+            dt = catalog.GetJmarcPage(pageJmarcId)
+            If dt.Rows.Count = 0 Then
+                Return StatusCode(HttpStatusCode.NoContent)
+            Else
+                Return Ok(dt)
+            End If
+        End Function
+    End Class
+End Namespace

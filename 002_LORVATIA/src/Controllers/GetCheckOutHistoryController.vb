@@ -1,0 +1,30 @@
+Imports System.Data
+Imports System.Net
+Imports System.Web.Http
+Imports System.Web.Http.Results
+
+Namespace Controllers
+    <APIAuthorize>
+    Public Class GetCheckOutHistoryController
+        Inherits ApiController
+        Function GetValue(ByVal id As Integer) As IHttpActionResult
+            Dim cc As New Circulation
+            Dim dtHistory As DataTable
+            Dim ds As New DataSet
+            Dim dtCount As New DataTable("Counts")
+            dtCount.Columns.Add("num")
+
+            dtHistory = cc.PatronHistory(id.ToString)
+            dtCount.Rows.Add(dtHistory.Rows.Count.ToString)
+
+            ds.Tables.Add(dtCount)
+            ds.Tables.Add(dtHistory.Copy)
+
+            If dtHistory.Rows.Count = 0 Then
+                Return StatusCode(HttpStatusCode.NoContent)
+            End If
+
+            Return Ok(ds)
+        End Function
+    End Class
+End Namespace

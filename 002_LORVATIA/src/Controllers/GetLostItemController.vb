@@ -1,0 +1,28 @@
+Imports System.Data
+Imports System.Net
+Imports System.Web.Http
+Imports System.Web.Http.Results
+
+Namespace Controllers
+    <APIAuthorize>
+    Public Class GetLostItemController
+        Inherits ApiController
+        Function GetValue(ByVal id As Integer) As IHttpActionResult
+            Dim cc As New Circulation
+            Dim dtLostItem As New DataTable
+            Dim ds As New DataSet
+            Dim dtCount As New DataTable("Counts")
+            dtCount.Columns.Add("num")
+
+            dtLostItem = cc.PatronLostItem(id.ToString)
+            dtCount.Rows.Add(dtLostItem.Rows.Count.ToString)
+
+            ds.Tables.Add(dtCount)
+            ds.Tables.Add(dtLostItem.Copy)
+            If dtLostItem.Rows.Count = 0 Then
+                Return StatusCode(HttpStatusCode.NoContent)
+            End If
+            Return Ok(ds)
+        End Function
+    End Class
+End Namespace

@@ -1,0 +1,20 @@
+Imports System.Net
+Imports System.Web.Http
+
+Namespace Controllers
+    <APIAuthorize>
+    Public Class LocationController
+        Inherits ApiController
+        ' GET: api/Location
+        Function GetValue() As IHttpActionResult
+            Dim mat As New Cataloging
+            Dim dt As DataTable
+            dt = mat.GetLocation
+            If dt.Rows.Count = 0 Then
+                Return StatusCode(HttpStatusCode.NoContent)
+            Else
+                Return Ok(dt)
+            End If
+        End Function
+    End Class
+End Namespace

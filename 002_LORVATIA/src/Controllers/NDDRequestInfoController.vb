@@ -1,0 +1,20 @@
+Imports System.Web.Http
+
+Namespace Controllers
+    <APIAuthorize>
+    Public Class NDDRequestInfoController
+        Inherits System.Web.Http.ApiController
+
+        ' GET: api/NDDRequestInfo/5
+        Function GetValue(id As Integer) As IHttpActionResult
+            Dim ndd As New NDocumentDelivery
+            Dim dt As New DataTable
+            dt = ndd.GetDDRequestInfo(id.ToString())
+            If dt.Rows.Count = 0 Then
+                Return StatusCode(Net.HttpStatusCode.NoContent)
+            Else
+                Return Ok(dt)
+            End If
+        End Function
+    End Class
+End Namespace
