@@ -37,9 +37,10 @@ Public Class Acquisition
             strSQL &= ",'" & SqlText(description) & "'"
             strSQL &= ",'" & SqlText(vdid) & "'"
             strSQL &= ",'" & SqlText(link) & "'"
+            strSQL &= ",'" & nowdate & "','" & nowTime & "','1'"
             strSQL &= ",'" & SqlText(userid) & "'"
             strSQL &= ",'" & SqlText(reason) & "'"
-            strSQL &= ")"
+            strSQL &= ",0,'ไม่ซ้ำ')"
 
 
             db.Execute(strSQL)

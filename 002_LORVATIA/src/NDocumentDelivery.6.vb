@@ -145,7 +145,7 @@ Partial Public Class NDocumentDelivery
                                 strSQL = "update lib_circulation set duedate =:newduedate, cirflag =5 , cirnote='RD restart due date' where cirid =:cirid"
                                 ' The yyyy in this format follows the current culture's calendar,
                                 ' so the server culture decides which era the written year uses.
-                                db.TransExecute(strSQL, {New Database.SQLParams(":newduedate", newduedate.ToString("yyyyMMdd", Globalization.CultureInfo.CurrentCulture), OracleDbType.Varchar2, 100),
+                                db.TransExecute(strSQL, {New Database.SQLParams(":newduedate", newduedate.ToString("yyyyMMdd", System.Globalization.CultureInfo.CurrentCulture), OracleDbType.Varchar2, 100),
                                                    New Database.SQLParams(":cirid", dr("cirid").ToString, OracleDbType.Varchar2, 100)
                                                   })
                             End If

@@ -120,6 +120,7 @@ Public Class Officer
             End If
 
 
+            OfficerID = datatab.Rows(0).Item("officerid").ToString
             OfficerFullname = datatab.Rows(0).Item("fnamethai").ToString & " " & datatab.Rows(0).Item("lnamethai").ToString
 
             With datatab.Rows(0)

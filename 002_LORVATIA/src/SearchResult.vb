@@ -1,5 +1,5 @@
 Imports System.ComponentModel.DataAnnotations
-Public Class BibInfo
+Public Class SearchResult
     Public Property Title As String
     Public Property Author As String
     Public Property AddedAuthor As List(Of IAuthor)

@@ -6,7 +6,7 @@ Namespace Controllers
     <APIAuthorize>
     Public Class AcqSuggestionController
         Inherits ApiController
-        Function GetValue(id As Integer) As IEnumerable(Of String)
+        Function GetValue(id As Integer) As IHttpActionResult
             Dim A As New Acquisition
             Dim dt As New DataTable
             Dim ds As New DataSet

@@ -14,7 +14,7 @@ Namespace Controllers
             Dim Prices As String = value.Get("prices")
             Dim Reason As String = value.Get("reason")
             Dim A As New Acquisition
-            result = A.InsertEDBSuggestion(id, Title, Author, vdid, id, Reason)
+            result = A.InsertEDBSuggestion(Title, Author, vdid, "", id, Reason)
             If result = "" Then
                 Return Ok()
             Else

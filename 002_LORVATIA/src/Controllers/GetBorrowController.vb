@@ -8,7 +8,7 @@ Namespace Controllers
     Public Class GetBorrowController
         Inherits ApiController
         <HttpGet>
-        <Http.Route("api/GetBorrow/{id}")>
+        <Route("api/GetBorrow/{id}")>
         Function GetValue(ByVal id As Integer) As IHttpActionResult
             Dim cc As New Circulation
             Dim dtBorrow As New DataTable
@@ -28,7 +28,7 @@ Namespace Controllers
         End Function
 
         <HttpGet>
-        <Http.Route("api/GetBorrow/{id}/{sort}")>
+        <Route("api/GetBorrow/{id}/{sort}")>
         Function GetValue(ByVal id As Integer, ByVal sort As String) As IHttpActionResult
             Dim cc As New Circulation
             Dim dtBorrow As New DataTable

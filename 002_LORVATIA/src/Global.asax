@@ -1,0 +1,1 @@
+<%@ Application Inherits="LORVATIA.WebApiApplication" Language="C#" %>

@@ -1,0 +1,138 @@
+Public Module GlobalVar
+
+    Public strSQL As String
+    Public _log As New AppLog
+
+    Public dateserver As DateTime
+    Public Todate As String
+    Public Totime As String
+    Public dayofweek As String
+
+    ''' <summary>
+    ''' Appends one line per message to LORVATIA.log in the system temp folder.
+    ''' </summary>
+    Public Class AppLog
+        Private Shared ReadOnly _lock As New Object
+
+        Public Sub Log(ByVal message As String)
+            Try
+                SyncLock _lock
+                    IO.File.AppendAllText(IO.Path.Combine(IO.Path.GetTempPath(), "LORVATIA.log"), Now.ToString("yyyy-MM-dd HH:mm:ss") & " " & message & Environment.NewLine)
+                End SyncLock
+            Catch ex As Exception
+            End Try
+        End Sub
+    End Class
+
+    Public Class sDDRequest
+        Public userid As String
+        Public itemid As String
+        Public DDLOCID As String
+    End Class
+
+    Public Class SNDDContact
+        Public Userid As String
+        Public ADDRESS As String
+        Public Provinceid As String
+        Public Districtid As String
+        Public Postcode As String
+        Public Tel As String
+        Public Email As String
+    End Class
+
+    ''' <summary>
+    ''' Server date/time from the database in an Oracle format, e.g. "yyyyMMdd hh24miss".
+    ''' christianEra False formats it in the Thai Buddhist calendar.
+    ''' </summary>
+    Public Function GetServerDateTime(ByVal format As String, Optional ByVal christianEra As Boolean = True) As String
+        Dim _db As New db
+        Dim sql As String
+        If christianEra Then
+            sql = "select to_char(sysdate, :fmt) from dual"
+        Else
+            sql = "select to_char(sysdate, :fmt, 'NLS_CALENDAR=''THAI BUDDHA''') from dual"
+        End If
+        Dim result As String = _db.GetString(sql, New SQLParam() {New SQLParam(":fmt", format, OracleDbType.Varchar2, 100)})
+        If _db.ErrorMsg <> "" Then _log.Log("GetServerDateTime: " & _db.ErrorMsg)
+        Return result
+    End Function
+
+    ''' <summary>
+    ''' Server time from the database as HHmmss.
+    ''' </summary>
+    Public Function GetServerTime() As String
+        Return GetServerDateTime("hh24miss", True)
+    End Function
+
+    Public Function getParameter(ByVal key As String) As String
+        Dim _db As New db
+        Dim result As String = _db.GetString("select value from lib_parameter where key = :key", New SQLParam() {New SQLParam(":key", key, OracleDbType.Varchar2, 100)})
+        If _db.ErrorMsg <> "" Then _log.Log("getParameter: " & _db.ErrorMsg)
+        Return If(result, "")
+    End Function
+
+    ''' <summary>
+    ''' A parameter reads True when its value is "true" or a non-zero number.
+    ''' </summary>
+    Public Function getParameterbool(ByVal key As String) As Boolean
+        Dim value As String = getParameter(key).Trim
+        Dim flag As Boolean
+        Dim num As Decimal
+        If Boolean.TryParse(value, flag) Then Return flag
+        If Decimal.TryParse(value, num) Then Return num <> 0
+        Return False
+    End Function
+
+    ''' <summary>
+    ''' URL prefix of an image server in LIB_PICPARAMETER: protocol + server/folder/, "" if none.
+    ''' </summary>
+    Public Function FindImageServer(ByVal parameterid As Integer) As String
+        Dim _db As New db
+        Dim dt As DataTable = _db.GetDatatable("select picprotocal, serveraddr, folderpath from lib_picparameter where parameterid = :parameterid",
+                                               New SQLParam() {New SQLParam(":parameterid", parameterid.ToString, OracleDbType.Varchar2, 100)})
+        If dt Is Nothing OrElse dt.Rows.Count = 0 Then
+            If _db.ErrorMsg <> "" Then _log.Log("FindImageServer: " & _db.ErrorMsg)
+            Return ""
+        End If
+        Return String.Format("{0}{1}/{2}/", dt.Rows(0)("picprotocal").ToString, dt.Rows(0)("serveraddr").ToString, dt.Rows(0)("folderpath").ToString)
+    End Function
+
+    ''' <summary>
+    ''' The applications of the officer program, as rows of LIB_OFFICERAPP.
+    ''' </summary>
+    Public Function GetOfficerApplication() As DataTable
+        Dim _db As New db
+        Dim dt As DataTable = _db.GetDatatable("select appid, appname from lib_officerapp order by appid")
+        If dt Is Nothing Then
+            _log.Log("GetOfficerApplication: " & _db.ErrorMsg)
+            dt = New DataTable
+        End If
+        dt.TableName = "application"
+        Return dt
+    End Function
+
+    Public Function GetApplication() As DataTable
+        Throw New NotImplementedException("issue 4")
+    End Function
+
+    Public Sub CheckPriv(ByVal dtApp As DataTable, ByVal pttypeid As String, ByVal validuser As Boolean)
+        Throw New NotImplementedException("issue 4")
+    End Sub
+
+    Public Function GetItemID(ByVal barcode As String) As String
+        Throw New NotImplementedException("issue 6")
+    End Function
+
+    Public Function GetNews(ByVal newsType As Integer) As DataTable
+        Throw New NotImplementedException("issue 7")
+    End Function
+
+    Public Function to_ShortDate(ByVal value As String) As String
+        Throw New NotImplementedException("issue 10")
+    End Function
+
+    Public Function TimeServer() As DateTime
+        Throw New NotImplementedException("issue 11")
+    End Function
+
+End Module

@@ -1,0 +1,4 @@
+Public Class Intransitlist
+    Public Property Intransit As String
+    Public Property DisplayDate As String
+End Class

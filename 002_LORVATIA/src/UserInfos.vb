@@ -1,0 +1,2 @@
+Public Class UserInfos
+End Class
