@@ -111,12 +111,42 @@ Public Module GlobalVar
         Return dt
     End Function
 
+    ''' <summary>
+    ''' The applications of the member (OPAC) program, as rows of LIB_OPACAPP.
+    ''' </summary>
     Public Function GetApplication() As DataTable
-        Throw New NotImplementedException("issue 4")
+        Dim _db As New db
+        Dim dt As DataTable = _db.GetDatatable("select appid, appname from lib_opacapp order by appid")
+        If dt Is Nothing Then
+            _log.Log("GetApplication: " & _db.ErrorMsg)
+            dt = New DataTable
+        End If
+        dt.TableName = "application"
+        Return dt
     End Function
 
-    Public Sub CheckPriv(ByVal dtApp As DataTable, ByVal pttypeid As String, ByVal validuser As Boolean)
-        Throw New NotImplementedException("issue 4")
+    ''' <summary>
+    ''' Adds a column privilege to dtApp: "1" where LIB_OPACAPPPRIV gives the application to the patron type,
+    ''' otherwise "0". notvalid True (a member who is not active or has expired) gives "0" to every application.
+    ''' </summary>
+    Public Sub CheckPriv(ByVal dtApp As DataTable, ByVal pttypeid As String, ByVal notvalid As Boolean)
+        Dim _db As New db
+        Dim allowed As New List(Of String)
+        If Not notvalid Then
+            Dim dt As DataTable = _db.GetDatatable("select appid from lib_opacapppriv where pttypeid = :pttypeid",
+                                                   New SQLParam() {New SQLParam(":pttypeid", pttypeid, OracleDbType.Varchar2, 100)})
+            If dt Is Nothing Then
+                _log.Log("CheckPriv: " & _db.ErrorMsg)
+            Else
+                For Each dr As DataRow In dt.Rows
+                    allowed.Add(dr("appid").ToString)
+                Next
+            End If
+        End If
+        If Not dtApp.Columns.Contains("privilege") Then dtApp.Columns.Add("privilege")
+        For Each dr As DataRow In dtApp.Rows
+            dr("privilege") = If(allowed.Contains(dr("appid").ToString), "1", "0")
+        Next
     End Sub
 
     Public Function GetItemID(ByVal barcode As String) As String

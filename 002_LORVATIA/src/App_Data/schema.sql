@@ -95,3 +95,12 @@ CREATE TABLE lib_nddpointdeliver (deliverid numeric PRIMARY KEY, officerid numer
 CREATE TABLE lib_nddlogisticcomp (logisticcompid numeric PRIMARY KEY, logisticcompname varchar(500), trackinglink varchar(1000));
 CREATE TABLE lib_nddrecord (ddrecid numeric PRIMARY KEY, userid numeric, itemid numeric, ddrecstatus numeric, requestdate varchar(8), requesttime varchar(6), deliverdate varchar(8), delivertime varchar(6), requestcode varchar(20), ddtypeid numeric, ddcost numeric, paymentstatus numeric, paymentevidentpath varchar(1000), downloadlink varchar(1000), sendfileemail varchar(200), copynumber numeric, ddpointid numeric, ddaddress varchar(1000), dddistrict numeric, ddprovince numeric, ddpostcode varchar(10), ddgeneralnote varchar(4000), ddofficernote varchar(4000), ddreqtypeid numeric, ddreceiveflag numeric, logisticcompid numeric, ddtrackingcode varchar(100), ddcurrentprocess numeric);
 CREATE TABLE lib_nddhistory (ddrecid numeric, ddhisdate varchar(8), ddhistime varchar(6), userflag numeric, actpersonid numeric, ddactid numeric, ddprocessid numeric);
+-- issue 4
+ALTER TABLE lib_ptuser ADD COLUMN IF NOT EXISTS username varchar(100), ADD COLUMN IF NOT EXISTS password varchar(100), ADD COLUMN IF NOT EXISTS userstatus numeric,
+  ADD COLUMN IF NOT EXISTS expiredate varchar(8), ADD COLUMN IF NOT EXISTS privacyflag numeric DEFAULT 0;
+ALTER TABLE lib_ptmember ADD COLUMN IF NOT EXISTS mobile varchar(50), ADD COLUMN IF NOT EXISTS email varchar(200);
+ALTER TABLE lib_pttype ADD COLUMN IF NOT EXISTS pttypename varchar(200);
+CREATE TABLE lib_opacapp (appid numeric PRIMARY KEY, appname varchar(200));
+CREATE TABLE lib_opacapppriv (appid numeric, pttypeid numeric);
+CREATE TABLE lib_mylist (mlid numeric PRIMARY KEY, userid numeric, name varchar(500));
+CREATE TABLE lib_mylistbib (mbid numeric PRIMARY KEY, mlid numeric, bibid varchar(20), addeddate varchar(8), source varchar(20));
