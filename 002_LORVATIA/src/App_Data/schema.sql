@@ -95,3 +95,13 @@ CREATE TABLE lib_nddpointdeliver (deliverid numeric PRIMARY KEY, officerid numer
 CREATE TABLE lib_nddlogisticcomp (logisticcompid numeric PRIMARY KEY, logisticcompname varchar(500), trackinglink varchar(1000));
 CREATE TABLE lib_nddrecord (ddrecid numeric PRIMARY KEY, userid numeric, itemid numeric, ddrecstatus numeric, requestdate varchar(8), requesttime varchar(6), deliverdate varchar(8), delivertime varchar(6), requestcode varchar(20), ddtypeid numeric, ddcost numeric, paymentstatus numeric, paymentevidentpath varchar(1000), downloadlink varchar(1000), sendfileemail varchar(200), copynumber numeric, ddpointid numeric, ddaddress varchar(1000), dddistrict numeric, ddprovince numeric, ddpostcode varchar(10), ddgeneralnote varchar(4000), ddofficernote varchar(4000), ddreqtypeid numeric, ddreceiveflag numeric, logisticcompid numeric, ddtrackingcode varchar(100), ddcurrentprocess numeric);
 CREATE TABLE lib_nddhistory (ddrecid numeric, ddhisdate varchar(8), ddhistime varchar(6), userflag numeric, actpersonid numeric, ddactid numeric, ddprocessid numeric);
+
+-- issue 9
+-- shelf map: bookcases (point on the floor map), their shelves (row, column), the shelf an item stands on
+CREATE TABLE lib_bookcase (bookcaseid numeric PRIMARY KEY, bookcasename varchar(200), locationid numeric, collectionid numeric, mappath varchar(1000), pointx numeric, pointy numeric);
+CREATE TABLE lib_bookshelf (bookshelfid numeric PRIMARY KEY, bookshelfname varchar(200), bookcaseid numeric, shelfrow numeric, shelfcol numeric);
+ALTER TABLE lib_item ADD COLUMN bookshelfid numeric;
+CREATE TABLE lib_pinitem (userid numeric, itemid numeric, pindate varchar(8), pintime varchar(6));
+-- stock-take: one row per item found in place; a reset closes the round (invstatus 0)
+CREATE SEQUENCE lib_inventory_seq;
+CREATE TABLE lib_inventory (invid numeric PRIMARY KEY DEFAULT nextval('lib_inventory_seq'), itemid numeric, officerid numeric, invdate varchar(8), invtime varchar(6), invstatus numeric DEFAULT 1, resetofficerid numeric);
