@@ -104,3 +104,13 @@ CREATE TABLE lib_opacapp (appid numeric PRIMARY KEY, appname varchar(200));
 CREATE TABLE lib_opacapppriv (appid numeric, pttypeid numeric);
 CREATE TABLE lib_mylist (mlid numeric PRIMARY KEY, userid numeric, name varchar(500));
 CREATE TABLE lib_mylistbib (mbid numeric PRIMARY KEY, mlid numeric, bibid varchar(20), addeddate varchar(8), source varchar(20));
+
+-- issue 9
+-- shelf map: bookcases (point on the floor map), their shelves (row, column), the shelf an item stands on
+CREATE TABLE lib_bookcase (bookcaseid numeric PRIMARY KEY, bookcasename varchar(200), locationid numeric, collectionid numeric, mappath varchar(1000), pointx numeric, pointy numeric);
+CREATE TABLE lib_bookshelf (bookshelfid numeric PRIMARY KEY, bookshelfname varchar(200), bookcaseid numeric, shelfrow numeric, shelfcol numeric);
+ALTER TABLE lib_item ADD COLUMN bookshelfid numeric;
+CREATE TABLE lib_pinitem (userid numeric, itemid numeric, pindate varchar(8), pintime varchar(6));
+-- stock-take: one row per item found in place; a reset closes the round (invstatus 0)
+CREATE SEQUENCE lib_inventory_seq;
+CREATE TABLE lib_inventory (invid numeric PRIMARY KEY DEFAULT nextval('lib_inventory_seq'), itemid numeric, officerid numeric, invdate varchar(8), invtime varchar(6), invstatus numeric DEFAULT 1, resetofficerid numeric);
