@@ -2,13 +2,30 @@ Public Class Circulation
 
     Public throwMessage As String = ""
 
+    Private patron_ As CirPatron
+    Private item_ As CirItem
+    ' Set by the checkout calls before setproperty; left "" by a renewal, which takes the
+    ' borrower from the open loan.
+    Private userid_ As String = ""
+    Private cirid_ As String = ""
+    Private cirday_ As Integer = 0
+    Private duedate_ As String = ""
+
     Public Enum Ciraction
         Hold
         CheckOut
     End Enum
 
+    ''' <summary>
+    ''' Records the patron's last circulation action and its time in lib_ptuser.
+    ''' </summary>
     Public Shared Sub Lastaction(ByVal userid As String, ByVal action As Ciraction)
-        Throw New NotImplementedException("issue 6")
+        Dim strSQL As String = "update lib_ptuser set lastaction = :lastaction, lastactiondate = to_char(sysdate, 'yyyymmdd hh24:mi:ss', 'NLS_CALENDAR=''THAI BUDDHA''') where userid = :userid"
+        Dim db As New db
+        If Not db.Execute(strSQL, New SQLParam(":lastaction", action.ToString, OracleDbType.Varchar2, 100),
+                          New SQLParam(":userid", userid, OracleDbType.Varchar2, 100)) Then
+            _log.Log("Lastaction: " & db.ErrorMsg)
+        End If
     End Sub
 
     Public Function PatronDetail(ByVal userid As String) As DataTable
@@ -95,28 +112,233 @@ Public Class Circulation
         Throw New NotImplementedException("issue 5")
     End Function
 
+    ''' <summary>
+    ''' Whether the patron may check the item out now; table "result" (barcode, flag, result, duedate).
+    ''' </summary>
     Public Function ableTocheckout(ByVal userid As String, ByVal barcode As String) As DataSet
-        Throw New NotImplementedException("issue 6")
+        Dim ds As New DataSet
+        Dim dt As DataTable = ResultTable()
+        ds.Tables.Add(dt)
+        If PrepareCheckout(userid, barcode, dt) Then
+            dt.Rows.Add(barcode, "true", "สามารถยืมทรัพยากรบาร์โค้ด " & barcode & " ได้", duedate_)
+        End If
+        Return ds
     End Function
 
+    ''' <summary>
+    ''' Checks the item out to the patron; table "result" (barcode, flag, result, duedate).
+    ''' </summary>
     Public Function MobileCheckout(ByVal userid As String, ByVal barcode As String) As DataSet
-        Throw New NotImplementedException("issue 6")
+        Dim ds As New DataSet
+        Dim dt As DataTable = ResultTable()
+        ds.Tables.Add(dt)
+        _log.Log("MobileCheckout rev userid:" + userid + ", Barcode: " + barcode)
+        If PrepareCheckout(userid, barcode, dt) Then
+            If Checkout() Then
+                Lastaction(userid, Ciraction.CheckOut)
+                dt.Rows.Add(barcode, "true", "ทำรายการยืมทรัพยากรบาร์โค้ด " & barcode & " เรียบร้อยแล้ว", duedate_)
+            Else
+                dt.Rows.Add(barcode, "false", "ยืมทรัพยากรบาร์โค้ด " & barcode & " ไม่สำเร็จ เนื่องจาก" & throwMessage, "")
+            End If
+        End If
+        Return ds
     End Function
 
+    Private Function ResultTable() As DataTable
+        Dim dt As New DataTable("result")
+        dt.Columns.Add("barcode")
+        dt.Columns.Add("flag")
+        dt.Columns.Add("result")
+        dt.Columns.Add("duedate")
+        Return dt
+    End Function
+
+    ' Adds a refusal row and returns False when the item is unknown, the patron has a hard block or
+    ' setproperty refuses; otherwise leaves duedate_ set.
+    Private Function PrepareCheckout(ByVal userid As String, ByVal barcode As String, ByVal dt As DataTable) As Boolean
+        Dim itemid As String = GetItemID(barcode)
+        If itemid = "" Then
+            dt.Rows.Add(barcode, "false", "ทรัพยากรบาร์โค้ด " & barcode & " ไม่พบข้อมูลทรัพยากร", "")
+            Return False
+        End If
+        Dim _p As New CirPatron(userid)
+        _p.CheckBlock(userid)
+        If _p.dtHardBlock.Rows.Count > 0 Then
+            dt.Rows.Add(barcode, "false", "ยืมทรัพยากรบาร์โค้ด " & barcode & " ไม่สำเร็จ เนื่องจาก" & _p.throwMessage, "")
+            Return False
+        End If
+        userid_ = userid
+        If Not setproperty(_p, New CirItem(itemid)) Then
+            dt.Rows.Add(barcode, "false", "ยืมทรัพยากรบาร์โค้ด " & barcode & " ไม่สำเร็จ เนื่องจาก" & throwMessage, "")
+            Return False
+        End If
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' Loads the loan rule of lib_ptpolicy for the patron type and the item's class and location, and
+    ''' the item's open loan. A new loan is refused when the item is on loan or the patron already has
+    ''' maxoccup loans of that class; the due date is today plus cirday, moved past holidays.
+    ''' </summary>
     Public Function setproperty(ByVal patron As CirPatron, ByVal item As CirItem) As Boolean
-        Throw New NotImplementedException("issue 6")
+        patron_ = patron
+        item_ = item
+        cirid_ = ""
+        Dim strSQL As String
+        Dim db As New db
+
+        strSQL = "select cirid, userid from lib_circulation where itemid = :itemid and returndate is null"
+        Dim dtLoan As DataTable = db.GetDatatable(strSQL, New SQLParam(":itemid", item.itemID, OracleDbType.Varchar2, 100))
+        If dtLoan Is Nothing Then
+            throwMessage = db.ErrorMsg
+            Return False
+        End If
+        If dtLoan.Rows.Count > 0 Then
+            If userid_ <> "" Then
+                throwMessage = "ทรัพยากรถูกยืมอยู่"
+                Return False
+            End If
+            cirid_ = dtLoan.Rows(0)("cirid").ToString
+            userid_ = dtLoan.Rows(0)("userid").ToString
+        End If
+
+        strSQL = "select nvl(cirday,0) as cirday, nvl(maxoccup,0) as maxoccup from lib_ptpolicy"
+        strSQL &= " where pttypeid = :pttypeid and itemclassid = :itemclassid and locationid = :locationid"
+        Dim dtPolicy As DataTable = db.GetDatatable(strSQL, New SQLParam(":pttypeid", patron.PatrontypeID, OracleDbType.Varchar2, 100),
+                                                    New SQLParam(":itemclassid", item.itemclassID, OracleDbType.Varchar2, 100),
+                                                    New SQLParam(":locationid", item.locationID, OracleDbType.Varchar2, 100))
+        If dtPolicy Is Nothing OrElse dtPolicy.Rows.Count = 0 Then
+            throwMessage = "ไม่พบข้อมูลสิทธิ์การยืมของสมาชิกและทรัพยากรประเภทนี้"
+            Return False
+        End If
+        cirday_ = CInt(dtPolicy.Rows(0)("cirday"))
+
+        If cirid_ = "" Then
+            strSQL = "select count(*) from lib_circulation c join lib_item i on c.itemid = i.itemid"
+            strSQL &= " where c.userid = :userid and c.returndate is null and i.itemclassid = :itemclassid"
+            Dim cnt As Integer = db.ExecuteScalar(strSQL, New SQLParam(":userid", userid_, OracleDbType.Varchar2, 100),
+                                                  New SQLParam(":itemclassid", item.itemclassID, OracleDbType.Varchar2, 100))
+            If cnt >= CInt(dtPolicy.Rows(0)("maxoccup")) Then
+                throwMessage = String.Format("ยืมทรัพยากรประเภทนี้ครบ {0} รายการแล้ว", dtPolicy.Rows(0)("maxoccup"))
+                Return False
+            End If
+        End If
+
+        Dim today As DateTime = DateTime.ParseExact(GetServerDateTime("yyyyMMdd", True), "yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture)
+        Dim _h As New Holiday(item.locationID)
+        Dim due As DateTime = _h.CirCheckHoliday(today.AddDays(cirday_))
+        ' Stored like the other circulation dates: yyyyMMdd in the Buddhist era.
+        duedate_ = (due.Year + 543).ToString & due.ToString("MMdd", System.Globalization.CultureInfo.InvariantCulture)
+        Return True
     End Function
 
+    ''' <summary>
+    ''' After setproperty: renews the open loan to the new due date, or stores a new loan, marks the
+    ''' item on loan (itemstatusid 2) and removes the patron's hold on it.
+    ''' </summary>
     Public Function Checkout() As Boolean
-        Throw New NotImplementedException("issue 6")
+        Dim strSQL As String
+        Dim Errtext As String = ""
+        Dim conn As New LORVATIA.Database.DbConnection()
+        conn.TransactionStart()
+        If cirid_ <> "" Then
+            strSQL = "update lib_circulation set duedate = :duedate, cirflag = 2 where cirid = :cirid"
+            conn.TransExecute(strSQL, New LORVATIA.Database.SQLParams() {
+                              New LORVATIA.Database.SQLParams(":duedate", duedate_, OracleDbType.Varchar2, 100),
+                              New LORVATIA.Database.SQLParams(":cirid", cirid_, OracleDbType.Varchar2, 100)})
+            Errtext = conn.getError
+        Else
+            strSQL = "insert into lib_circulation (cirid, itemid, userid, checkoutdate, duedate, cirflag)"
+            strSQL &= " values (lib_circulation_seq.nextval, :itemid, :userid, to_char(sysdate, 'yyyymmdd hh24:mi:ss', 'NLS_CALENDAR=''THAI BUDDHA'''), :duedate, 1)"
+            conn.TransExecute(strSQL, New LORVATIA.Database.SQLParams() {
+                              New LORVATIA.Database.SQLParams(":itemid", item_.itemID, OracleDbType.Varchar2, 100),
+                              New LORVATIA.Database.SQLParams(":userid", userid_, OracleDbType.Varchar2, 100),
+                              New LORVATIA.Database.SQLParams(":duedate", duedate_, OracleDbType.Varchar2, 100)})
+            Errtext = conn.getError
+            If Errtext = "" Then
+                conn.TransExecute("update lib_item set itemstatusid = 2 where itemid = :itemid", New LORVATIA.Database.SQLParams() {
+                                  New LORVATIA.Database.SQLParams(":itemid", item_.itemID, OracleDbType.Varchar2, 100)})
+                Errtext = conn.getError
+            End If
+            If Errtext = "" Then
+                conn.TransExecute("delete from lib_ciritemrequest where itemid = :itemid and userid = :userid", New LORVATIA.Database.SQLParams() {
+                                  New LORVATIA.Database.SQLParams(":itemid", item_.itemID, OracleDbType.Varchar2, 100),
+                                  New LORVATIA.Database.SQLParams(":userid", userid_, OracleDbType.Varchar2, 100)})
+                Errtext = conn.getError
+            End If
+        End If
+        If Errtext = "" Then
+            conn.TransactionCommit()
+            conn.CloseConn()
+            Return True
+        End If
+        conn.TransactionRollback()
+        conn.CloseConn()
+        throwMessage = Errtext
+        _log.Log("Checkout: " & Errtext)
+        Return False
     End Function
 
+    ''' <summary>
+    ''' The patron's holds, oldest first; holdid is what DELETE api/HoldItem takes.
+    ''' </summary>
     Public Function GetItemHold(ByVal userid As String) As DataTable
-        Throw New NotImplementedException("issue 6")
+        Dim strSQL As String
+        strSQL = "select to_char(r.requestid) as holdid, to_char(r.itemid) as itemid, i.barcode, b.title, i.callno,"
+        strSQL &= " r.requestdate, r.requesttime, r.informdate, to_char(r.requestflag) as requestflag"
+        strSQL &= " from lib_ciritemrequest r join lib_item i on r.itemid = i.itemid"
+        strSQL &= " left join lib_bibinfo b on i.bibid = b.bibid"
+        strSQL &= " where r.userid = :userid and r.requestflag in (0,1)"
+        strSQL &= " order by r.requestdate, r.requesttime, r.requestid"
+        Dim db As New db
+        Dim dt As DataTable = db.GetDatatable(strSQL, New SQLParam(":userid", userid, OracleDbType.Varchar2, 100))
+        If dt Is Nothing Then
+            _log.Log("GetItemHold: " & db.ErrorMsg)
+            dt = New DataTable
+        End If
+        dt.TableName = "Holds"
+        Return dt
     End Function
 
+    ''' <summary>
+    ''' Stores a document-delivery request for one item (DDRequest.AddDD); "true" or the reason.
+    ''' </summary>
     Public Function DDrequestItem(ByVal userid As String, ByVal itemid As String) As String
-        Throw New NotImplementedException("issue 6")
+        Dim db As New db
+        Dim dtItem As DataTable = db.GetDatatable("select itemclassid, locationid, itemstatusid from lib_item where itemid = :itemid",
+                                                  New SQLParam(":itemid", itemid, OracleDbType.Varchar2, 100))
+        If dtItem Is Nothing Then Return db.ErrorMsg
+        If dtItem.Rows.Count = 0 Then Return "ไม่พบข้อมูลทรัพยากร"
+        Dim locationid As String = dtItem.Rows(0)("locationid").ToString
+
+        If Not DDRequest.IsDDLocationOpened(locationid) Then
+            Return "ห้องสมุดที่จัดเก็บทรัพยากรนี้ไม่เปิดให้บริการ Document Delivery"
+        End If
+        If dtItem.Rows(0)("itemstatusid").ToString <> "1" AndAlso dtItem.Rows(0)("itemstatusid").ToString <> "6" Then
+            Return "ทรัพยากรไม่อยู่ในสถานะที่ขอบริการได้"
+        End If
+
+        Dim _p As New CirPatron(userid)
+        Dim policy As New RequestPolicy(_p.PatrontypeID, dtItem.Rows(0)("itemclassid").ToString)
+        If Not policy.getRule OrElse Not policy.AllowBorrow Then
+            Return If(policy.ThrowMessage <> "", policy.ThrowMessage, "ไม่อนุญาตให้ขอยืม Document Delivery ")
+        End If
+
+        Dim cnt As Integer = db.ExecuteScalar("select count(*) from lib_ddrequest where userid = :userid and ddreqstatus = 0",
+                                              New SQLParam(":userid", userid, OracleDbType.Varchar2, 100))
+        If cnt >= policy.MAXDELIVERY Then
+            Return String.Format("ขอบริการ Document Delivery ครบ {0} รายการแล้ว", policy.MAXDELIVERY)
+        End If
+
+        Dim objDD As New GlobalVar.sDDRequest
+        objDD.userid = userid
+        objDD.itemid = itemid
+        objDD.DDLOCID = locationid
+        Dim dd As New DDRequest
+        If Not dd.AddDD(objDD) Then
+            Return "บันทึกการขอบริการ Document Delivery ไม่สำเร็จ"
+        End If
+        Return "true"
     End Function
 
 End Class

@@ -119,8 +119,14 @@ Public Module GlobalVar
         Throw New NotImplementedException("issue 4")
     End Sub
 
+    ''' <summary>
+    ''' The itemid of the item with this barcode, "" when no item has it.
+    ''' </summary>
     Public Function GetItemID(ByVal barcode As String) As String
-        Throw New NotImplementedException("issue 6")
+        Dim _db As New db
+        Dim result As String = _db.GetString("select itemid from lib_item where barcode = :barcode", New SQLParam() {New SQLParam(":barcode", barcode, OracleDbType.Varchar2, 100)})
+        If _db.ErrorMsg <> "" Then _log.Log("GetItemID: " & _db.ErrorMsg)
+        Return If(result, "")
     End Function
 
     Public Function GetNews(ByVal newsType As Integer) As DataTable

@@ -95,3 +95,12 @@ CREATE TABLE lib_nddpointdeliver (deliverid numeric PRIMARY KEY, officerid numer
 CREATE TABLE lib_nddlogisticcomp (logisticcompid numeric PRIMARY KEY, logisticcompname varchar(500), trackinglink varchar(1000));
 CREATE TABLE lib_nddrecord (ddrecid numeric PRIMARY KEY, userid numeric, itemid numeric, ddrecstatus numeric, requestdate varchar(8), requesttime varchar(6), deliverdate varchar(8), delivertime varchar(6), requestcode varchar(20), ddtypeid numeric, ddcost numeric, paymentstatus numeric, paymentevidentpath varchar(1000), downloadlink varchar(1000), sendfileemail varchar(200), copynumber numeric, ddpointid numeric, ddaddress varchar(1000), dddistrict numeric, ddprovince numeric, ddpostcode varchar(10), ddgeneralnote varchar(4000), ddofficernote varchar(4000), ddreqtypeid numeric, ddreceiveflag numeric, logisticcompid numeric, ddtrackingcode varchar(100), ddcurrentprocess numeric);
 CREATE TABLE lib_nddhistory (ddrecid numeric, ddhisdate varchar(8), ddhistime varchar(6), userflag numeric, actpersonid numeric, ddactid numeric, ddprocessid numeric);
+
+-- issue 6
+-- closed days of a location; loan days and hold limit per patron type, item class and location
+CREATE TABLE lib_holiday (locationid numeric, holidaydate date, holidayname varchar(200));
+ALTER TABLE lib_ptpolicy ADD COLUMN cirday numeric, ADD COLUMN maxhold numeric;
+CREATE SEQUENCE lib_circulation_seq;
+CREATE SEQUENCE lib_ciritemrequest_seq;
+ALTER TABLE lib_ciritemrequest ADD COLUMN requestid numeric, ADD COLUMN requestnote varchar(500);
+ALTER TABLE lib_ptuser ADD COLUMN lastaction varchar(20), ADD COLUMN lastactiondate varchar(20);
