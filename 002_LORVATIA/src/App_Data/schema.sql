@@ -114,3 +114,12 @@ CREATE TABLE lib_pinitem (userid numeric, itemid numeric, pindate varchar(8), pi
 -- stock-take: one row per item found in place; a reset closes the round (invstatus 0)
 CREATE SEQUENCE lib_inventory_seq;
 CREATE TABLE lib_inventory (invid numeric PRIMARY KEY DEFAULT nextval('lib_inventory_seq'), itemid numeric, officerid numeric, invdate varchar(8), invtime varchar(6), invstatus numeric DEFAULT 1, resetofficerid numeric);
+
+-- issue 6
+-- closed days of a location; loan days and hold limit per patron type, item class and location
+CREATE TABLE lib_holiday (locationid numeric, holidaydate date, holidayname varchar(200));
+ALTER TABLE lib_ptpolicy ADD COLUMN cirday numeric, ADD COLUMN maxhold numeric;
+CREATE SEQUENCE lib_circulation_seq;
+CREATE SEQUENCE lib_ciritemrequest_seq;
+ALTER TABLE lib_ciritemrequest ADD COLUMN requestid numeric, ADD COLUMN requestnote varchar(500);
+ALTER TABLE lib_ptuser ADD COLUMN lastaction varchar(20), ADD COLUMN lastactiondate varchar(20);
