@@ -123,8 +123,19 @@ Public Module GlobalVar
         Throw New NotImplementedException("issue 6")
     End Function
 
+    ''' <summary>
+    ''' The news of one type (LIB_OPACNEWS), newest first.
+    ''' </summary>
     Public Function GetNews(ByVal newsType As Integer) As DataTable
-        Throw New NotImplementedException("issue 7")
+        Dim _db As New db
+        Dim dt As DataTable = _db.GetDatatable("select newsid, newstitle, newsdetail, newsdate from lib_opacnews where newstype = :newstype order by newsdate desc, newsid desc",
+                                               New SQLParam() {New SQLParam(":newstype", newsType.ToString, OracleDbType.Varchar2, 100)})
+        If dt Is Nothing Then
+            _log.Log("GetNews: " & _db.ErrorMsg)
+            dt = New DataTable
+        End If
+        dt.TableName = "News"
+        Return dt
     End Function
 
     Public Function to_ShortDate(ByVal value As String) As String

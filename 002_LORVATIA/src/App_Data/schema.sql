@@ -95,3 +95,11 @@ CREATE TABLE lib_nddpointdeliver (deliverid numeric PRIMARY KEY, officerid numer
 CREATE TABLE lib_nddlogisticcomp (logisticcompid numeric PRIMARY KEY, logisticcompname varchar(500), trackinglink varchar(1000));
 CREATE TABLE lib_nddrecord (ddrecid numeric PRIMARY KEY, userid numeric, itemid numeric, ddrecstatus numeric, requestdate varchar(8), requesttime varchar(6), deliverdate varchar(8), delivertime varchar(6), requestcode varchar(20), ddtypeid numeric, ddcost numeric, paymentstatus numeric, paymentevidentpath varchar(1000), downloadlink varchar(1000), sendfileemail varchar(200), copynumber numeric, ddpointid numeric, ddaddress varchar(1000), dddistrict numeric, ddprovince numeric, ddpostcode varchar(10), ddgeneralnote varchar(4000), ddofficernote varchar(4000), ddreqtypeid numeric, ddreceiveflag numeric, logisticcompid numeric, ddtrackingcode varchar(100), ddcurrentprocess numeric);
 CREATE TABLE lib_nddhistory (ddrecid numeric, ddhisdate varchar(8), ddhistime varchar(6), userflag numeric, actpersonid numeric, ddactid numeric, ddprocessid numeric);
+
+-- issue 7
+CREATE TABLE lib_srljtaglist (jmarcid varchar(20), tagid varchar(10), subfield varchar(4000));
+CREATE TABLE lib_opacnews (newsid numeric PRIMARY KEY, newstype numeric, newstitle varchar(1000), newsdetail varchar(4000), newsdate varchar(8));
+CREATE TABLE lib_country (countrycode varchar(10) PRIMARY KEY, countryname varchar(200));
+CREATE TABLE lib_publisher (publisherid numeric PRIMARY KEY, publishername varchar(500));
+CREATE TABLE lib_mattype (mattypeid numeric PRIMARY KEY, mattypename varchar(200));
+CREATE TABLE lib_language (langcode varchar(10) PRIMARY KEY, langname varchar(200));
