@@ -1,38 +1,33 @@
 ''' <summary>Issue 7's jobs: record display, copies and holdings, related titles and news, lookup lists, suggestion outcome.</summary>
 Public Class Issue7Tests
-    ''' <summary>A MARC row: "$" in text stands for the subfield separator ChrW(31).</summary>
-    Private Shared Function Tag(table As String, id As String, t As String, text As String) As String
+    ''' <summary>A MARC row; "$" stands for the subfield separator ChrW(31).</summary>
+    Private Shared Function Tag(id As String, t As String, text As String, Optional table As String = "lib_bibdirdf") As String
         Return "insert into " & table & " values('" & id & "','" & t & "','" & text.Replace("$", ChrW(31)) & ChrW(30) & "')"
     End Function
 
-    ''' <summary>Two records, their copies (one available, one on loan and held by user 7101), a serial holding and an article.</summary>
+    ''' <summary>Three records, two copies (one on loan, held by user 7101), a serial holding, an article.</summary>
     Private Shared Function Records() As String
-        Sql("delete from lib_bibdirdf where bibid like 'b7000000%'", "delete from lib_bibinfo where bibid like 'b7000000%'",
-            "delete from lib_item where itemid in (70001,70002,70003)", "delete from lib_itemlabel where itemid in (70001,70002,70003)",
-            "delete from lib_itemstatus where itemstatusid in (7001,7002)", "delete from lib_location where locationid=7001",
-            "delete from lib_ciritemrequest where itemid=70002", "delete from lib_srlmarcholding where holdingid=7001",
-            "delete from lib_srltaglist where holdingid=7001", "delete from lib_srljfilter where jmarcid='j7000001'",
-            "delete from lib_srljtaglist where jmarcid='j7000001'", "delete from v_bib008bk where bibid like 'b7000000%'",
-            "insert into lib_bibinfo values('b70000001','First book','Smith, Ann.',1)", "insert into lib_bibinfo values('b70000002','Second book','Jones, Bo.',1)",
-            "insert into lib_bibinfo values('b70000003','Thesis','Lee, Cy.',1)",
-            Tag("lib_bibdirdf", "b70000001", "020", "  $a9741234567$c100 baht"), Tag("lib_bibdirdf", "b70000001", "100", "1 $aSmith, Ann."),
-            Tag("lib_bibdirdf", "b70000001", "245", "10$aFirst book :$bon cats /$cAnn Smith."), Tag("lib_bibdirdf", "b70000001", "260", "  $aBangkok :$bPress,$c2001."),
-            Tag("lib_bibdirdf", "b70000001", "500", "  $aIndex."), Tag("lib_bibdirdf", "b70000001", "504", "  $aBibliography."),
-            Tag("lib_bibdirdf", "b70000001", "650", " 0$aCats."), Tag("lib_bibdirdf", "b70000001", "700", "1 $aLee, Cy."),
-            Tag("lib_bibdirdf", "b70000001", "856", "40$uhttp://e.example/1$yFull text"),
-            Tag("lib_bibdirdf", "b70000002", "245", "10$aSecond book."), Tag("lib_bibdirdf", "b70000002", "650", " 0$aCats."),
-            Tag("lib_bibdirdf", "b70000003", "650", " 0$aCats."),
-            "insert into v_bib008bk values('b70000001','o',' ')", "insert into v_bib008bk values('b70000003','o','m')",
+        Sql("delete from lib_bibdirdf where bibid like 'b7000000%'", "delete from lib_bibinfo where bibid like 'b7000000%'", "delete from v_bib008bk where bibid like 'b7000000%'",
+            "delete from lib_item where itemid in (70001,70002)", "delete from lib_itemlabel where itemid=70001", "delete from lib_itemstatus where itemstatusid in (7001,7002)",
+            "delete from lib_location where locationid=7001", "delete from lib_ciritemrequest where itemid=70002", "delete from lib_srlmarcholding where holdingid=7001",
+            "delete from lib_srltaglist where holdingid=7001", "delete from lib_srljfilter where jmarcid='j7000001'", "delete from lib_srljtaglist where jmarcid='j7000001'",
+            "insert into lib_bibinfo values('b70000001','First book','Smith, Ann.',1),('b70000002','Second book','Jones, Bo.',1),('b70000003','Thesis','Lee, Cy.',1)",
+            Tag("b70000001", "020", "  $a9741234567$c100 baht"), Tag("b70000001", "100", "1 $aSmith, Ann."),
+            Tag("b70000001", "245", "10$aFirst book :$bon cats /$cAnn Smith."), Tag("b70000001", "260", "  $aBangkok :$bPress,$c2001."),
+            Tag("b70000001", "500", "  $aIndex."), Tag("b70000001", "504", "  $aBibliography."),
+            Tag("b70000001", "650", " 0$aCats."), Tag("b70000001", "700", "1 $aLee, Cy."),
+            Tag("b70000001", "856", "40$uhttp://e.example/1$yFull text"),
+            Tag("b70000002", "245", "10$aSecond book."), Tag("b70000002", "650", " 0$aCats."),
+            Tag("b70000003", "650", " 0$aCats."),
+            "insert into v_bib008bk values('b70000001','o',' '),('b70000003','o','m')",
             "insert into lib_location(locationid,locationinitial,locationnamethai) values(7001,'ML','Main')",
-            "insert into lib_itemstatus values(7001,'Available')", "insert into lib_itemstatus values(7002,'Checked out')",
-            "insert into lib_item(itemid,barcode,bibid,copy,callno,locationid,itemstatusid) values(70001,'B70001','b70000001',1,'025.04',7001,7001)",
-            "insert into lib_item(itemid,barcode,bibid,copy,callno,locationid,itemstatusid) values(70002,'B70002','b70000001',2,'025.04',7001,7002)",
+            "insert into lib_itemstatus values(7001,'Available'),(7002,'Checked out')",
+            "insert into lib_item(itemid,barcode,bibid,copy,callno,locationid,itemstatusid) values(70001,'B70001','b70000001',1,'025.04',7001,7001),(70002,'B70002','b70000001',2,'025.04',7001,7002)",
             "insert into lib_ciritemrequest(itemid,userid,requestflag) values(70002,7101,0)",
             "insert into lib_srlmarcholding values(7001,7001,'b70000001','00000ny')",
-            "insert into lib_srltaglist values(7001,'853','  " & ChrW(31) & "aVol." & ChrW(31) & "i(year)')",
-            "insert into lib_srltaglist values(7001,'863','  " & ChrW(31) & "a1" & ChrW(31) & "i2001')",
+            "insert into lib_srltaglist values(7001,'853','  " & ChrW(31) & "aVol." & ChrW(31) & "i(year)'),(7001,'863','  " & ChrW(31) & "a1" & ChrW(31) & "i2001')",
             "insert into lib_srljfilter values('j7000001','An article')",
-            Tag("lib_srljtaglist", "j7000001", "245", "10$aAn article."), Tag("lib_srljtaglist", "j7000001", "773", "0 $tJournal$gp. 10-20"))
+            Tag("j7000001", "245", "10$aAn article.", "lib_srljtaglist"), Tag("j7000001", "773", "0 $tJournal$gp. 10-20", "lib_srljtaglist"))
         Return Officer()
     End Function
 
@@ -81,7 +76,7 @@ Public Class Issue7Tests
         Sql("delete from lib_opacsuggest where stype='7'", "delete from lib_opacnews where newsid in (7001,7002)",
             "insert into lib_opacsuggest(bibid,title,stype,sorder) values('b70000002','Second book','7',2)",
             "insert into lib_opacsuggest(bibid,title,stype,sorder) values('b70000001','First book','7',1)",
-            "insert into lib_opacnews values(7001,1,'Old news','a','20200101')", "insert into lib_opacnews values(7002,1,'New hours','b','20210101')")
+            "insert into lib_opacnews values(7001,1,'Old news','a','20200101'),(7002,1,'New hours','b','20210101')")
         Dim related = Body(Send("GET", "api/GetBookRelated/b70000001/5", , tok))
         Assert.Contains("""BIBID"":""b70000002""", related)
         Assert.Contains("""BIBID"":""b70000003""", related)
@@ -98,13 +93,11 @@ Public Class Issue7Tests
         Dim tok = Records()
         Sql("delete from lib_collection where collectionid in (7001,7002)", "delete from lib_country where countrycode='7x'",
             "delete from lib_publisher where publisherid=7001", "delete from lib_mattype where mattypeid=7001", "delete from lib_language where langcode='7x'",
-            "insert into lib_collection values(7001,'General')", "insert into lib_collection values(7002,'Reference')",
+            "insert into lib_collection values(7001,'General'),(7002,'Reference')",
             "insert into lib_country values('7x','Testland')", "insert into lib_publisher values(7001,'Test Press')",
             "insert into lib_mattype values(7001,'Test type')", "insert into lib_language values('7x','Testish')")
         Assert.Contains("""LOCATIONID"":7001.0,""LOCATIONINITIAL"":""ML"",""LOCATIONNAMETHAI"":""Main""", Body(Send("GET", "api/Location", , tok)))
-        Dim coll = Body(Send("GET", "api/Collection", , tok))
-        Assert.Contains("""COLLECTIONID"":7001.0,""COLLECTIONNAME"":""General""", coll)
-        Assert.Contains("""COLLECTIONNAME"":""Reference""", coll)
+        Assert.Contains("""General""},{""COLLECTIONID"":7002.0,""COLLECTIONNAME"":""Reference""", Body(Send("GET", "api/Collection", , tok)))
         Assert.Contains("""COUNTRYCODE"":""7x"",""COUNTRYNAME"":""Testland""", Body(Send("GET", "api/Country", , tok)))
         Assert.Contains("""PUBLISHERNAME"":""Test Press""", Body(Send("GET", "api/Publisher", , tok)))
         Assert.Contains("""MATTYPENAME"":""Test type""", Body(Send("GET", "api/MaterialType", , tok)))
@@ -133,12 +126,12 @@ Public Class Issue7Tests
     <Fact>
     Sub MaterialTypeAndAvailableCountRules()
         Dim tok = Records()
-        ' thesis code "m" wins over ebook "o"; no 008 row keeps the type; an article is 9; an unknown record gives no content
+        ' thesis "m" wins over ebook "o"; no 008 row keeps the type; an article is 9
         Assert.Equal("""11""", Body(Send("GET", "api/GetBookNewMatType/b70000003", , tok)))
         Assert.Equal("""1""", Body(Send("GET", "api/GetBookNewMatType/b70000002", , tok)))
         Assert.Equal("""9""", Body(Send("GET", "api/GetBookNewMatType/j7000001", , tok)))
         Assert.Equal(HttpStatusCode.NoContent, Send("GET", "api/GetBookNewMatType/b79999999", , tok).StatusCode)
-        ' only copies whose status reads "available" count; none gives no content
+        ' only copies whose status reads "available" count
         Sql("update lib_item set itemstatusid=7002 where itemid=70001")
         Assert.Equal(HttpStatusCode.NoContent, Send("GET", "api/GetItemOnShelf/b70000001", , tok).StatusCode)
         Assert.Equal(HttpStatusCode.NoContent, Send("GET", "api/GetItem/b70000002", , tok).StatusCode)
