@@ -123,3 +123,11 @@ CREATE SEQUENCE lib_circulation_seq;
 CREATE SEQUENCE lib_ciritemrequest_seq;
 ALTER TABLE lib_ciritemrequest ADD COLUMN requestid numeric, ADD COLUMN requestnote varchar(500);
 ALTER TABLE lib_ptuser ADD COLUMN lastaction varchar(20), ADD COLUMN lastactiondate varchar(20);
+
+-- issue 7
+CREATE TABLE lib_srljtaglist (jmarcid varchar(20), tagid varchar(10), subfield varchar(4000));
+CREATE TABLE lib_opacnews (newsid numeric PRIMARY KEY, newstype numeric, newstitle varchar(1000), newsdetail varchar(4000), newsdate varchar(8));
+CREATE TABLE lib_country (countrycode varchar(10) PRIMARY KEY, countryname varchar(200));
+CREATE TABLE lib_publisher (publisherid numeric PRIMARY KEY, publishername varchar(500));
+CREATE TABLE lib_mattype (mattypeid numeric PRIMARY KEY, mattypename varchar(200));
+CREATE TABLE lib_language (langcode varchar(10) PRIMARY KEY, langname varchar(200));
