@@ -95,3 +95,8 @@ CREATE TABLE lib_nddpointdeliver (deliverid numeric PRIMARY KEY, officerid numer
 CREATE TABLE lib_nddlogisticcomp (logisticcompid numeric PRIMARY KEY, logisticcompname varchar(500), trackinglink varchar(1000));
 CREATE TABLE lib_nddrecord (ddrecid numeric PRIMARY KEY, userid numeric, itemid numeric, ddrecstatus numeric, requestdate varchar(8), requesttime varchar(6), deliverdate varchar(8), delivertime varchar(6), requestcode varchar(20), ddtypeid numeric, ddcost numeric, paymentstatus numeric, paymentevidentpath varchar(1000), downloadlink varchar(1000), sendfileemail varchar(200), copynumber numeric, ddpointid numeric, ddaddress varchar(1000), dddistrict numeric, ddprovince numeric, ddpostcode varchar(10), ddgeneralnote varchar(4000), ddofficernote varchar(4000), ddreqtypeid numeric, ddreceiveflag numeric, logisticcompid numeric, ddtrackingcode varchar(100), ddcurrentprocess numeric);
 CREATE TABLE lib_nddhistory (ddrecid numeric, ddhisdate varchar(8), ddhistime varchar(6), userflag numeric, actpersonid numeric, ddactid numeric, ddprocessid numeric);
+
+-- issue 5
+-- fines of a loan (finetype 1 overdue, 2 lost item) and what has been paid of each; a patron's deposit
+CREATE TABLE lib_cirfine (fineid numeric PRIMARY KEY, cirid numeric, userid numeric, finetype numeric, fineamount numeric(12,2), payamount numeric(12,2) DEFAULT 0, finedate varchar(8));
+ALTER TABLE lib_ptuser ADD COLUMN IF NOT EXISTS deposit numeric(12,2);
