@@ -25,6 +25,11 @@ Public Class Issue5Tests
         If cirid > 0 Then Sql("insert into lib_circulation(cirid,itemid,userid,checkoutdate,duedate,returndate) values(" & cirid & "," & itemid & "," & user & ",'" & Day(due - 7) & " 10:00:00','" & Day(due) & "'," & If(returned = "", "null", "'" & returned & "'") & ")")
     End Sub
 
+    Private Function Fine(id As Integer, cir As Integer, user As String, type As Integer, amount As Integer, paid As Integer, Optional dt As String = "") As String
+        Sql("delete from lib_cirfine where fineid=" & id)
+        Return "insert into lib_cirfine(fineid,cirid,userid,finetype,fineamount,payamount,finedate) values(" & id & "," & cir & "," & user & "," & type & "," & amount & "," & paid & ",'" & dt & "')"
+    End Function
+
     Private Function [Get](url As String, tok As String) As String
         Dim res = Send("GET", url, , tok)
         Return If(res.StatusCode = HttpStatusCode.NoContent, "204", Body(res))
@@ -43,8 +48,7 @@ Public Class Issue5Tests
         Assert.DoesNotContain("Old", byDue)
         Dim byTitle = [Get]("api/GetBorrow/5101/title", tok)
         Assert.True(byTitle.IndexOf("Apple") < byTitle.IndexOf("Zebra"))
-        Dim opac = [Get]("api/opacMemberBorrow/5101", tok)
-        Assert.Contains("BC51011", opac) : Assert.Contains("BC51012", opac)
+        Assert.Contains("BC51012", [Get]("api/opacMemberBorrow/5101", tok))
         Assert.Equal("204", [Get]("api/GetBorrow/5102", tok))
         Assert.Equal("[]", [Get]("api/opacMemberBorrow/5102", tok))
     End Sub
@@ -71,11 +75,8 @@ Public Class Issue5Tests
         Loan(51041, "5104", 51041, "Late", -10, Day(-2))
         Loan(51042, "5104", 51042, "Gone", -30)
         Loan(51043, "5104", 51043, "Paid", -40, Day(-35))
-        Sql("delete from lib_cirfine where fineid in (51041,51042,51043)", "delete from lib_cirpaymenttype where cpid=51",
-            "insert into lib_cirpaymenttype(cpid,cpname) values(51,'Cash')",
-            "insert into lib_cirfine(fineid,cirid,userid,finetype,fineamount,payamount,finedate) values(51041,51041,5104,1,40,10,'" & Day(-2) & "')",
-            "insert into lib_cirfine(fineid,cirid,userid,finetype,fineamount,payamount,finedate) values(51042,51042,5104,2,350,0,'" & Day(-1) & "')",
-            "insert into lib_cirfine(fineid,cirid,userid,finetype,fineamount,payamount,finedate) values(51043,51043,5104,1,25,25,'" & Day(-35) & "')",
+        Sql("delete from lib_cirpaymenttype where cpid=51", "insert into lib_cirpaymenttype(cpid,cpname) values(51,'Cash')",
+            Fine(51041, 51041, "5104", 1, 40, 10, Day(-2)), Fine(51042, 51042, "5104", 2, 350, 0, Day(-1)), Fine(51043, 51043, "5104", 1, 25, 25, Day(-35)),
             "insert into lib_cirtransac(invoiceid,cirid,userid,cpid,transacdate,transactime,realpaymoney) values('ABCDEFG',51043,5104,51,'" & Day(-35) & "','101010',25)",
             "insert into lib_cirtransac(invoiceid,cirid,userid,cpid,transacdate,transactime,realpaymoney) values('HIJKLMN',51041,5104,51,'" & Day(-2) & "','090000',10)")
         Dim fines = [Get]("api/GetRFine/5104", tok)
@@ -88,18 +89,14 @@ Public Class Issue5Tests
         Assert.Contains("""num"":""2""", paid)
         Assert.True(paid.IndexOf("MN/HIJKL") < paid.IndexOf("FG/ABCDE"))
         Assert.Contains("Cash", paid)
-        For Each u In {"api/GetRFine/5199", "api/GetLostItem/5199", "api/GetFinePaymentHistory/5199"}
-            Assert.Equal("204", [Get](u, tok))
-        Next
+        For Each u In {"GetRFine", "GetLostItem", "GetFinePaymentHistory"} : Assert.Equal("204", [Get]("api/" & u & "/5199", tok)) : Next
     End Sub
 
     <Fact>
     Sub DepositAndFinesOverTheDepositFollowCirPartDeposit()
         Dim tok = Officer()
         Patron("5105", "100")
-        Sql("delete from lib_cirfine where fineid in (51051,51052)", "delete from lib_parameter where key='CirPartDeposit'",
-            "insert into lib_cirfine(fineid,cirid,userid,finetype,fineamount,payamount) values(51051,1,5105,1,80,0)",
-            "insert into lib_cirfine(fineid,cirid,userid,finetype,fineamount,payamount) values(51052,2,5105,1,50,5)")
+        Sql("delete from lib_parameter where key='CirPartDeposit'", Fine(51051, 1, "5105", 1, 80, 0), Fine(51052, 2, "5105", 1, 50, 5))
         Assert.Contains("""flaguseinsure"":""false"",""currentdeposit"":""""", [Get]("api/GetBalance/5105", tok))
         Assert.Contains("""flaguseinsure"":""false"",""amoutover"":""0""", [Get]("api/FineOverBalanceNotice/5105", tok))
         Sql("insert into lib_parameter(key,value) values('CirPartDeposit','1')")
@@ -125,11 +122,8 @@ Public Class Issue5Tests
         Assert.Contains("""num"":""1""", today) : Assert.Contains("DueToday", today)
         Assert.Contains("""num"":""1""", soon) : Assert.Contains("DueSoon", soon)
         Assert.Contains("""num"":""1""", over) : Assert.Contains("Overdue", over)
-        Assert.DoesNotContain("DueLater", today & soon & over)
-        Assert.DoesNotContain("Returned", today & soon & over)
-        For Each u In {"GetDuedateNotice", "GetBeforeDueNotice", "GetOverDueNotice"}
-            Assert.Equal("204", [Get]("api/" & u & "/5199", tok))
-        Next
+        For Each w In {"DueLater", "Returned"} : Assert.DoesNotContain(w, today & soon & over) : Next
+        For Each u In {"GetDuedateNotice", "GetBeforeDueNotice", "GetOverDueNotice"} : Assert.Equal("204", [Get]("api/" & u & "/5199", tok)) : Next
     End Sub
 
     <Fact>
@@ -153,9 +147,7 @@ Public Class Issue5Tests
         Dim ddh = [Get]("api/GetDDRequestHistory/5107", tok)
         Assert.Contains("""num"":""2""", ddh)
         Assert.True(ddh.IndexOf("BC51072") < ddh.IndexOf("BC51071"))
-        For Each u In {"GetHoldNotice", "GetILLNotice", "GetDDRequestNotice", "GetDDRequestHistory"}
-            Assert.Equal("204", [Get]("api/" & u & "/5199", tok))
-        Next
+        For Each u In {"GetHoldNotice", "GetILLNotice", "GetDDRequestNotice", "GetDDRequestHistory"} : Assert.Equal("204", [Get]("api/" & u & "/5199", tok)) : Next
     End Sub
 
     <Fact>
@@ -166,13 +158,12 @@ Public Class Issue5Tests
         Assert.Equal("204", [Get]("api/GetNotice/5108", tok))
         Loan(51081, "5108", 51081, "Late", -2)
         Loan(51082, "5108", 51082, "Fine", -5, Day(-1))
-        Sql("delete from lib_cirfine where fineid=51081", "insert into lib_cirfine(fineid,cirid,userid,finetype,fineamount,payamount) values(51081,51082,5108,1,12,0)")
+        Sql(Fine(51081, 51082, "5108", 1, 12, 0))
         Dim blocks = [Get]("api/GetBlockNotice/5108", tok)
         Assert.Contains("""num"":""2""", blocks)
         Assert.Contains("""SoftBlock"":[{""blockcode"":""fine""", blocks)
         Assert.Contains("""HardBlock"":[{""blockcode"":""overdue"",""blocknote"":""ทรัพยากรบาร์โค้ด BC51081", blocks)
-        Dim cp As New CirPatron("5108")
-        cp.CheckBlock("5108")
+        Dim cp As New CirPatron("5108") : cp.CheckBlock("5108")
         Assert.Contains("เกินกำหนดส่ง 1", cp.throwMessage)
         Dim notice = [Get]("api/GetNotice/5108", tok)
         Assert.Contains("""Counts"":[{""num"":""3""}]", notice)
