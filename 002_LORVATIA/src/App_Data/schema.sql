@@ -131,3 +131,8 @@ CREATE TABLE lib_country (countrycode varchar(10) PRIMARY KEY, countryname varch
 CREATE TABLE lib_publisher (publisherid numeric PRIMARY KEY, publishername varchar(500));
 CREATE TABLE lib_mattype (mattypeid numeric PRIMARY KEY, mattypename varchar(200));
 CREATE TABLE lib_language (langcode varchar(10) PRIMARY KEY, langname varchar(200));
+
+-- issue 5
+-- fines of a loan (finetype 1 overdue, 2 lost item) and what has been paid of each; a patron's deposit
+CREATE TABLE lib_cirfine (fineid numeric PRIMARY KEY, cirid numeric, userid numeric, finetype numeric, fineamount numeric(12,2), payamount numeric(12,2) DEFAULT 0, finedate varchar(8));
+ALTER TABLE lib_ptuser ADD COLUMN IF NOT EXISTS deposit numeric(12,2);
