@@ -1,7 +1,7 @@
 #!/bin/sh
 # Starts 002_LORVATIA (built into 002_LORVATIA/src/bin) on http://127.0.0.1:8080:
 # fastcgi-mono-server4 on 127.0.0.1:9080 behind nginx (002_LORVATIA/host/nginx.conf).
-# The database is not started here (see scripts/db.sh).
+# The database is not started here (see scripts/db.sh); the Solr stand-in and the FTP server are.
 # Usage: scripts/start-lorvatia.sh [stop]
 set -e
 ROOT=$(cd "$(dirname "$0")/.." && pwd)
@@ -22,10 +22,14 @@ stop() {
 
 if [ "$1" = "stop" ]; then
     stop
+    sh "$ROOT/scripts/solr.sh" stop
+    sh "$ROOT/scripts/ftp.sh" stop
     exit 0
 fi
 
 stop
+sh "$ROOT/scripts/solr.sh"
+sh "$ROOT/scripts/ftp.sh"
 mkdir -p "$RUN" "$RUN/files/imageslip" "$RUN/images/opacmemberimages"
 
 MONO_IOMAP=all nohup fastcgi-mono-server4 /applications=/:"$APP" \

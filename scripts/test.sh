@@ -6,4 +6,6 @@ cd "$ROOT"
 export MONO_IOMAP=all
 bash scripts/test-libs.sh
 bash scripts/db.sh
+sh scripts/solr.sh
+sh scripts/ftp.sh
 dotnet test tests/LORVATIA.Tests/LORVATIA.Tests.vbproj

@@ -123,3 +123,8 @@ CREATE SEQUENCE lib_circulation_seq;
 CREATE SEQUENCE lib_ciritemrequest_seq;
 ALTER TABLE lib_ciritemrequest ADD COLUMN requestid numeric, ADD COLUMN requestnote varchar(500);
 ALTER TABLE lib_ptuser ADD COLUMN lastaction varchar(20), ADD COLUMN lastactiondate varchar(20);
+
+-- issue 8
+-- OPAC search terms, one row per term searched (field, term, source "1" = OPAC)
+CREATE SEQUENCE lib_keywordhistory_seq;
+CREATE TABLE lib_keywordhistory (khid numeric PRIMARY KEY, keyword varchar(4000), keyfield varchar(100), source varchar(10), searchdate varchar(8), searchtime varchar(6));

@@ -68,7 +68,7 @@ Namespace Controllers
             Else
                 Dim search As New Query
                 Dim _dt As New DataTable
-                _dt = search.AddToTableNtkNttNto(keyword.Ntk, keyword.Ntt, keyword.Ntk)
+                _dt = search.AddToTableNtkNttNto(keyword.Ntk, keyword.Ntt, keyword.Nto)
                 Dim solr_ = New SolrnetSearch(_dt, keyword.CurrentPage, keyword.RowPerPage, keyword.Orderby, 2)
                 If solr_.GetCountRows = 0 Then
                     result = StatusCode(HttpStatusCode.NoContent)
