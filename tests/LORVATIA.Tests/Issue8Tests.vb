@@ -163,4 +163,22 @@ Public Class Issue8Tests
         Assert.Equal("[{""USERID"":""8001"",""FIRSTNAME"":""Ann"",""LASTNAME"":""Lee"",""EMAIL"":""a@x"",""MOBILE"":""081""}]", Body(Json("GET", "api/UserInfo/8001", tok)))
         Assert.Equal(HttpStatusCode.BadRequest, Json("POST", "api/UserInfo/8009", tok, New With {.password = "secret", .UserInfo = New With {.Lastname = "X"}}).StatusCode)
     End Sub
+
+    ' The upload itself reads HttpContext.Current, which the in-memory server has not: checked with curl on the started app.
+    <Fact>
+    Sub UserPicGoesToTheFtpFolderOfItsParameterAndRefusesBadUsers()
+        Dim tok = Users()
+        Sql("delete from lib_picparameter where parameterid = 7", "insert into lib_picparameter(parameterid,picprotocal,serveraddr,folderpath) values (7,'http://','127.0.0.1:8080','images/opacmemberimages')")
+        Dim local = IO.Path.Combine(IO.Path.GetTempPath(), "lorvatia8-" & Guid.NewGuid.ToString("N") & ".jpg")
+        Dim pic = Text.Encoding.ASCII.GetBytes("JPEG-8001-" & Guid.NewGuid.ToString)
+        IO.File.WriteAllBytes(local, pic)
+        Assert.True(New OpacFunction().UploadPicToFTP(local, "8001", 7))
+        Using wc As New WebClient With {.Credentials = New NetworkCredential("lorvatia", "lorvatia")}
+            Assert.Equal(pic, wc.DownloadData("ftp://127.0.0.1:2121/images/opacmemberimages/8001.jpg"))
+        End Using
+        Assert.False(New OpacFunction().UploadPicToFTP(local, "8001", 8999))
+        IO.File.Delete(local)
+        Assert.Equal(HttpStatusCode.BadRequest, Json("POST", "api/UserPic/8009", tok).StatusCode)
+        Assert.Equal(HttpStatusCode.BadRequest, Json("POST", "api/UserPic/0", tok).StatusCode)
+    End Sub
 End Class
