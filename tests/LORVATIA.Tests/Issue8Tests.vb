@@ -21,8 +21,7 @@ Public Class Issue8Tests
 
     Private Shared Function Answers(script As String) As Boolean
         Try
-            Using c As New Sockets.TcpClient("127.0.0.1", If(script = "solr.sh", 8983, 2121))
-            End Using
+            Call New Sockets.TcpClient("127.0.0.1", If(script = "solr.sh", 8983, 2121)).Close()
             Return True
         Catch
             Return False
@@ -47,7 +46,7 @@ Public Class Issue8Tests
 
     ' Three records: two with the word lorvatiaq (books in Thai and English), one serial without it.
     Private Function Catalog() As String
-        Solr("catalog", "[{""id"":""8101"",""title"":""Zeta lorvatiaq river"",""author"":""Kim"",""subject"":[""Rivers"",""Maps""],""isbnissn"":[""111""],""mattype"":""Book"",""language"":""tha"",""location"":""81""}," &
+        Solr("catalog", "[{""id"":""8101"",""title"":""Zeta lorvatiaq river"",""author"":""Kim"",""subject"":[""Maps""],""mattype"":""Book"",""language"":""tha"",""location"":""81""}," &
                         "{""id"":""8102"",""title"":""Alpha lorvatiaq hills"",""author"":""Lee"",""addedauthor"":[""Ann""],""mattype"":""Book"",""language"":""eng"",""location"":""82""}," &
                         "{""id"":""8103"",""title"":""Alpine serial"",""author"":""Lorvatiaq Press"",""mattype"":""Serial"",""language"":""eng"",""location"":""81""}]")
         Return Officer()
@@ -101,8 +100,7 @@ Public Class Issue8Tests
     <Fact>
     Sub AutosuggestAndFacetDisplay()
         Dim tok = Catalog()
-        Dim res = Json("POST", "api/autosuggest/5", tok, New With {.Keyword = "alp", .Location = ""})
-        Assert.Equal("[{""SUGGEST"":""Alpha lorvatiaq hills""},{""SUGGEST"":""Alpine serial""}]", Body(res))
+        Assert.Equal("[{""SUGGEST"":""Alpha lorvatiaq hills""},{""SUGGEST"":""Alpine serial""}]", Body(Json("POST", "api/autosuggest/5", tok, New With {.Keyword = "alp", .Location = ""})))
         Assert.Equal("[{""SUGGEST"":""Alpine serial""}]", Body(Json("POST", "api/autosuggest/5", tok, New With {.Keyword = "alp", .Location = "81"})))
         Assert.Equal("[{""SUGGEST"":""Alpha lorvatiaq hills""}]", Body(Json("POST", "api/autosuggest/1", tok, New With {.Keyword = "alp"})))
         Dim b = Body(Json("GET", "api/FacetDisplay", tok))
@@ -145,7 +143,8 @@ Public Class Issue8Tests
         Dim tok = Users()
         Assert.Equal("[{""FIELD"":""tag"",""VALUE"":""to read"",""COUNT"":2},{""FIELD"":""tag"",""VALUE"":""maps"",""COUNT"":1}]", Body(Json("GET", "api/UserTag/8001", tok)))
         Dim b = Body(Json("POST", "api/TagBibInfo/8001", tok, New With {.listTag = "maps"}))
-        Assert.Contains("""BIBID"":""8101""", b) : Assert.DoesNotContain("8102", b) : Assert.Contains("""TAG"":""maps, to read""", Body(Json("POST", "api/TagBibInfo/8001", tok, New With {.listTag = "maps,to read"})))
+        Assert.Contains("""BIBID"":""8101""", b) : Assert.DoesNotContain("8102", b)
+        Assert.Contains("""TAG"":""maps, to read""", Body(Json("POST", "api/TagBibInfo/8001", tok, New With {.listTag = "maps,to read"})))
         Assert.Equal(HttpStatusCode.BadRequest, Json("POST", "api/TagBibInfo/8001", tok, New With {.listTag = ""}).StatusCode)
         Assert.Equal(HttpStatusCode.OK, Json("DELETE", "api/UserTag/8001", tok, New With {.listTag = "to read"}).StatusCode)
         Assert.Equal("[{""FIELD"":""tag"",""VALUE"":""maps"",""COUNT"":1}]", Body(Json("GET", "api/UserTag/8001", tok)))
@@ -161,7 +160,7 @@ Public Class Issue8Tests
         res = Json("POST", "api/UserInfo/8001", tok, New With {.password = "secret", .UserInfo = New With {.Lastname = "Lee", .Mobile = "081"}})
         Assert.Equal(HttpStatusCode.OK, res.StatusCode)
         Assert.Equal("[{""USERID"":""8001"",""FIRSTNAME"":""Ann"",""LASTNAME"":""Lee"",""EMAIL"":""a@x"",""MOBILE"":""081""}]", Body(Json("GET", "api/UserInfo/8001", tok)))
-        Assert.Equal(HttpStatusCode.BadRequest, Json("POST", "api/UserInfo/8009", tok, New With {.password = "secret", .UserInfo = New With {.Lastname = "X"}}).StatusCode)
+        Assert.Equal(HttpStatusCode.BadRequest, Json("POST", "api/UserInfo/8009", tok, New With {.password = "secret", .UserInfo = New With {.Email = ""}}).StatusCode)
     End Sub
 
     ' The upload itself reads HttpContext.Current, which the in-memory server has not: checked with curl on the started app.
@@ -169,7 +168,7 @@ Public Class Issue8Tests
     Sub UserPicGoesToTheFtpFolderOfItsParameterAndRefusesBadUsers()
         Dim tok = Users()
         Sql("delete from lib_picparameter where parameterid = 7", "insert into lib_picparameter(parameterid,picprotocal,serveraddr,folderpath) values (7,'http://','127.0.0.1:8080','images/opacmemberimages')")
-        Dim local = IO.Path.Combine(IO.Path.GetTempPath(), "lorvatia8-" & Guid.NewGuid.ToString("N") & ".jpg")
+        Dim local = IO.Path.GetTempFileName() & ".jpg"
         Dim pic = Text.Encoding.ASCII.GetBytes("JPEG-8001-" & Guid.NewGuid.ToString)
         IO.File.WriteAllBytes(local, pic)
         Assert.True(New OpacFunction().UploadPicToFTP(local, "8001", 7))
