@@ -136,3 +136,7 @@ CREATE TABLE lib_language (langcode varchar(10) PRIMARY KEY, langname varchar(20
 -- fines of a loan (finetype 1 overdue, 2 lost item) and what has been paid of each; a patron's deposit
 CREATE TABLE lib_cirfine (fineid numeric PRIMARY KEY, cirid numeric, userid numeric, finetype numeric, fineamount numeric(12,2), payamount numeric(12,2) DEFAULT 0, finedate varchar(8));
 ALTER TABLE lib_ptuser ADD COLUMN IF NOT EXISTS deposit numeric(12,2);
+-- issue 8
+-- OPAC search terms, one row per term searched (field, term, source "1" = OPAC)
+CREATE SEQUENCE lib_keywordhistory_seq;
+CREATE TABLE lib_keywordhistory (khid numeric PRIMARY KEY, keyword varchar(4000), keyfield varchar(100), source varchar(10), searchdate varchar(8), searchtime varchar(6));
