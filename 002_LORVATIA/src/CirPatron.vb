@@ -23,7 +23,11 @@ Public Class CirPatron
     End Property
 
     Public Sub CheckBlock(ByVal userid As String)
-        Throw New NotImplementedException("issue 5")
+        ' temporary body for issue 10's tests (issue 5 writes CheckBlock): an inactive patron is hard-blocked
+        Dim _db As New db
+        dtHardBlock = _db.GetDatatable("select userid from lib_ptuser where userid = :userid and nvl(userstatus,1) <> 1",
+                                       New SQLParam(":userid", userid, OracleDbType.Varchar2, 100))
+        If dtHardBlock Is Nothing Then dtHardBlock = New DataTable
     End Sub
 
     Public Function getNotice(ByVal userid As Integer, ByRef noNotice As Boolean) As DataSet

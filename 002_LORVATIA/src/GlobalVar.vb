@@ -157,8 +157,18 @@ Public Module GlobalVar
         Throw New NotImplementedException("issue 7")
     End Function
 
+    ''' <summary>
+    ''' A stored date "yyyyMMdd" (a Thai-calendar year above 2400 counts back 543 years) as a short date
+    ''' in the current culture, so that CType(..., DateTime) reads it back; "" when it is no date.
+    ''' </summary>
     Public Function to_ShortDate(ByVal value As String) As String
-        Throw New NotImplementedException("issue 10")
+        Dim d As DateTime
+        value = If(value, "").Trim
+        If value.Length < 8 OrElse Not DateTime.TryParseExact(value.Substring(0, 8), "yyyyMMdd", Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, d) Then
+            Return ""
+        End If
+        If d.Year > 2400 Then d = d.AddYears(-543)
+        Return d.ToString("d", Globalization.CultureInfo.CurrentCulture)
     End Function
 
     Public Function TimeServer() As DateTime

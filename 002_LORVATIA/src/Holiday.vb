@@ -7,7 +7,8 @@ Public Class Holiday
     End Sub
 
     Public Function CirCheckHoliday(ByVal duedate As DateTime) As DateTime
-        Throw New NotImplementedException("issue 6")
+        ' temporary body for issue 10's tests (issue 6 writes CirCheckHoliday)
+        Return duedate
     End Function
 
 End Class
