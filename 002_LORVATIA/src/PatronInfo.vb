@@ -99,7 +99,8 @@ Public Class PatronInfo
             strSQL &= " when not matched then insert( USERID, EMAIL) values(:iuserid, :iddemail)"
             Dim param() As SQLParam = {New SQLParam(":muserid", nddContact.Userid, OracleDbType.Varchar2, 100),
                                         New SQLParam(":iddemail", nddContact.Email, OracleDbType.Varchar2, 100),
-                                        New SQLParam(":iuserid", nddContact.Userid, OracleDbType.Varchar2, 100)}
+                                        New SQLParam(":iuserid", nddContact.Userid, OracleDbType.Varchar2, 100),
+                                        New SQLParam(":iddemail", nddContact.Email, OracleDbType.Varchar2, 100)}
             db.Execute(strSQL, param)
         Catch ex As Exception
             Return "error"

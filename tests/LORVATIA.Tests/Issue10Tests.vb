@@ -75,4 +75,192 @@ Public Class Issue10Tests
         Assert.Equal("""Alert 10""", g("RDRequestAlert"))
         Assert.Equal("[{""url"":""/""}]", g("NDDPayslipURL"))
     End Sub
+    <Fact>
+    Sub EligibilityAndQuota()
+        Dim tok = Officer()
+        Base()
+        Sql("delete from lib_nddrecord where userid=100101", "insert into lib_nddrecord(ddrecid,userid,ddrecstatus) values(100501,100101,1),(100502,100101,0)",
+            "delete from lib_ndditemclass where itemclassid=1031", "insert into lib_ndditemclass values(1031,1,1,0)",
+            "delete from lib_nddcollection where collectionid=1041", "insert into lib_nddcollection values(1041,1,0,1)")
+        Dim g = Function(url As String) Body(Send("GET", "api/" & url, , tok))
+        Assert.Equal("true", g("NDDUserPrivilege/" & U))
+        Assert.Equal("false", g("NDDUserPrivilege/100199"))
+        Assert.Equal("5", g("NDDUserQuota/" & U))
+        Assert.Equal("4", g("NDDUserRemainingQuota/" & U))
+        Assert.Equal("2", g("NDDUserPriority/" & U))
+        Assert.Equal("0", g("NDDUserPriority/100199"))
+        Dim b = Basket(tok, 1, "100201", "", "0")
+        Assert.Equal("{""Result"":[{""result"":""True"",""Message"":""""}]}", g("NDDRDQuota/" & U & "/" & b))
+        Assert.Equal("{""Result"":[{""result"":""True"",""Message"":""""}]}", g("NDDAllowIfNotPaid/" & U))
+        Assert.Equal("{""Result"":[{""result"":""True"",""Message"":""""}]}", g("NDDAllowIfNotReceived/" & U))
+        Assert.Equal("[{""realitemflag"":""0"",""copyflag"":""1"",""fileflag"":""1""}]", g("NDDRequestTypeOpen"))
+        Assert.Equal("[{""ITEMCLASSID"":1031.0,""COLLECTIONID"":1041.0,""REALITEMFLAG"":1.0,""COPYFLAG"":0.0,""FILEFLAG"":0.0}]", g("NDDRequestTypeOpen/100201"))
+        Assert.Equal("{""NDDtypeOpen"":[{""LOCATIONID"":1001.0,""LOCATIONNAME"":""L10"",""HOMEDELFLAG"":0.0,""POINTDELFLAG"":0.0,""FILEDELFLAG"":1.0}]}", g("NDDTypeOpen/1001"))
+    End Sub
+
+    <Fact>
+    Sub UnpaidOrUnreceivedRequestsStopNewOnesUnlessAParameterAllowsThem()
+        Dim tok = Officer()
+        Base()
+        Request("100301", 1)
+        Sql("update lib_nddrequest set totalcost=50, paymentstatus=0 where requestid=100301")
+        Request("100302", 6)
+        Dim g = Function(url As String) Body(Send("GET", "api/" & url, , tok))
+        Assert.Contains("""result"":""False""", g("NDDAllowIfNotPaid/" & U))
+        Assert.Contains("""result"":""False""", g("NDDAllowIfNotReceived/" & U))
+        Sql("update lib_nddrequest set paymentstatus=2 where requestid=100301")
+        Assert.Contains("""result"":""True""", g("NDDAllowIfNotPaid/" & U))
+        Sql("update lib_nddrequest set paymentstatus=0 where requestid=100301", "update lib_parameter set value='1' where key in ('CONTINUEIFNOTPAID','CONTINUERDREQUEST')")
+        Assert.Contains("""result"":""True""", g("NDDAllowIfNotPaid/" & U))
+        Assert.Contains("""result"":""True""", g("NDDAllowIfNotReceived/" & U))
+    End Sub
+
+    Private Sub Created(res As HttpResponseMessage)
+        Assert.Equal("Created", res.StatusCode.ToString & Body(res))
+    End Sub
+
+    <Fact>
+    Sub ContactAddressEmailAndPointAreSeenByTheNextGet()
+        Dim tok = Officer()
+        Base()
+        Sql("delete from lib_nddcontact where userid=100101", "delete from lib_nddpoint where pointid in (1061,1062)", "insert into lib_nddpoint(pointid,pointname,pointtype,mappath,status) values(1061,'Gate10',1,'m10',1),(1062,'Old10',1,'',0)")
+        Assert.Equal(HttpStatusCode.NoContent, Send("GET", "api/NDDMemberAddress/" & U, , tok).StatusCode)
+        Created(Send("POST", "api/NDDMemberAddress/" & U, New With {.address = "1 Road", .provinceid = "1001", .districtid = "10011", .postcode = "10100", .tel = "0801", .email = "a@x.org"}, tok))
+        Assert.Equal("[{""USERID"":""100101"",""ADDRESS"":""1 Road"",""PROVINCEID"":""1001"",""PROVINCENAME"":""Prov A10"",""DISTRICTID"":""10011"",""DISTRICTNAME"":""Dist A10"",""POSTCODE"":""10100"",""TEL"":""0801"",""EMAIL"":""a@x.org""}]", Body(Send("GET", "api/NDDMemberAddress/" & U, , tok)))
+        Created(Send("POST", "api/NDDMemberEmail/" & U, New With {.email = "b@x.org"}, tok))
+        Assert.Equal("[{""USERID"":""100101"",""EMAIL"":""b@x.org""}]", Body(Send("GET", "api/NDDMemberEmail/" & U, , tok)))
+        Assert.Contains("""ADDRESS"":""1 Road""", Body(Send("GET", "api/NDDMemberAddress/" & U, , tok)))
+        Created(Send("POST", "api/NDDMemberPoint/" & U, New With {.pointid = "1061"}, tok))
+        Assert.Equal("[{""USERID"":""100101"",""POINTID"":1061.0,""POINTNAME"":""Gate10"",""POINTTYPE"":1.0,""MAPPATH"":""m10""}]", Body(Send("GET", "api/NDDMemberPoint/" & U, , tok)))
+        Send("POST", "api/NDDMemberPoint/" & U, New With {.pointid = "1062"}, tok)
+        Assert.Equal(HttpStatusCode.NoContent, Send("GET", "api/NDDMemberPoint/" & U, , tok).StatusCode)
+    End Sub
+
+    <Fact>
+    Sub BasketAddEditRemoveAndList()
+        Dim tok = Officer()
+        Base()
+        Dim b1 = Basket(tok, 1, "100201", "", "0")
+        Dim b2 = Basket(tok, 3, "100202", "1-5", "5")
+        Assert.Equal(CInt(b1) + 1, CInt(b2))
+        Dim list = Body(Send("GET", "api/NDDBasketlist/" & U, , tok))
+        Assert.Contains("{""Counts"":[{""num"":""2""}],""RealItemCopy"":[{""TITLE"":""Book Ten"",""DDFORMAT"":1,""DDFORMATSTR"":""Real Item""", list)
+        Assert.Contains("""CALLNOSHOW"":""QA10/Unit 2/Copy 1"",""LOCATIONINITIAL"":""L10"",""LOCATIONACTIVE"":""1""", list)
+        Assert.Contains("""File"":[{""TITLE"":""Book Ten"",""DDFORMAT"":3,""DDFORMATSTR"":""File""", list)
+        Assert.Equal("2", Body(Send("GET", "api/NDDBasketCount/" & U, , tok)))
+        Assert.Equal("[{""result"":""True"",""message"":""""}]", Body(Send("PUT", "api/NDDEditBasket/" & U & "/" & b2, New With {.DDFORMAT = "2", .PAGE = "2-9", .COPYNUM = "", .FEE = "20", .ITEMID = "", .JMARCID = "", .MATTYPEID = ""}, tok)))
+        Dim one = Body(Send("GET", "api/NDDBasket/" & b2, , tok))
+        Assert.Contains("""DDFORMAT"":2,""DDFORMATSTR"":""Copy""", one)
+        Assert.Contains("""PAGE"":""2-9"",""COPYNUM"":1.0,""FEE"":20.0", one)
+        Assert.Equal("[{""result"":""True"",""message"":""""}]", Body(Send("PUT", "api/NDDRemovefromBasket/" & U & "/" & b1, , tok)))
+        Assert.Equal("1", Body(Send("GET", "api/NDDBasketCount/" & U, , tok)))
+        Assert.Equal(HttpStatusCode.NoContent, Send("GET", "api/NDDBasket/" & b1, , tok).StatusCode)
+    End Sub
+
+    <Fact>
+    Sub BasketRefusesBadFormatFeeItemAndDuplicates()
+        Dim tok = Officer()
+        Base()
+        Basket(tok, 2, "100201", "1", "3")
+        Dim add = Function(format As String, item As String, fee As String) Body(Send("PUT", "api/NDDAddBasket/" & U, New With {.DDFORMAT = format, .ITEMID = item, .JMARCID = "", .PAGE = "", .COPYNUM = "1", .FEE = fee, .MATTYPEID = "1"}, tok))
+        Assert.Contains("ddformat not accept", add("4", "100201", "0"))
+        Assert.Contains("Fee must be 0 - 999999", add("1", "100201", "1000000"))
+        Assert.Contains("Item not found", add("1", "100299", "0"))
+        Assert.Contains("Current Item status is out of service", add("1", "100203", "0"))
+        Assert.Contains("Duplicate item", add("2", "100201", "0"))
+    End Sub
+
+    <Fact>
+    Sub PageFormatsCountRomanAndArabicPages()
+        Dim tok = Officer()
+        Dim check = Function(page As String) Body(Send("GET", "api/NDDCheckPageformat?page=" & Uri.EscapeDataString(page), , tok))
+        Assert.Equal("[{""result"":""True"",""message"":"""",""countpage"":""9""}]", check("i-v, 1-3, 3, 10, iv"))
+        Assert.Equal("[{""result"":""True"",""message"":"""",""countpage"":""4""}]", check("ix-xii"))
+        Assert.Contains("Page must be number", check("1-a"))
+        Assert.Contains("Wrong format", check("5-2"))
+        Assert.Contains("Wrong format", check("1-2-3"))
+        Assert.Contains("Page no. can not be zero.", check("0"))
+        Assert.Contains("Decimal value not accept", check("1.5"))
+    End Sub
+    Private Function AddRequest(tok As String, userid As String, baskets As String, Optional ddtypeid As String = "3") As String
+        Return Body(Send("POST", "api/NDDAddRequest/" & userid & "/" & baskets, New With {.DDTYPEID = ddtypeid, .ADDRESS = "1 Road", .DISTRICTID = "10011", .PROVINCEID = "1001", .POSTCODE = "10100",
+                                                                                       .TEL = "0801", .EMAIL = "a@x.org", .TOTALCOST = "999", .SHIPPINGCOST = "0", .POINTID = "", .POINTDELIVERDATE = "", .POINTDELIVERTIME = ""}, tok))
+    End Function
+
+    <Fact>
+    Sub SubmitARequestMakesOneRequestPerFormatGroupWithCodesFeesAndHistory()
+        Dim tok = Officer()
+        Base()
+        Dim b1 = Basket(tok, 1, "100201", "", "0")
+        Dim b2 = Basket(tok, 2, "100202", "1-4", "10")
+        Dim b3 = Basket(tok, 3, "100201", "1-2", "5")
+        Dim txt = AddRequest(tok, U, b1 & ", " & b2 & "," & b3)
+        Assert.Contains("{""Result"":[{""result"":""True"",""Message"":""""}],""RequestHeader"":[{""HEADERDSP"":""Home From L10""", txt)
+        Dim codes = Scalar("select string_agg(requestcode || ':' || totalcost || ':' || rqcurrentprocess || ':' || paymentstatus || ':' || sendfileemail, ',' order by requestcode) from lib_nddrequest where userid=100101")
+        Dim n = CInt(Scalar("select nvl(max(substr(requestcode,-5)),0) from lib_nddrequest where userid<>100101"))
+        Assert.Equal(String.Format("RD1001{0:00000}:45:1:0:a@x.org,RD1001{1:00000}:40:1:0:a@x.org", n + 1, n + 2), codes)
+        Assert.Equal("1:1,2:1,3:1", Scalar("select string_agg(ddreqtypeid || ':' || rdcurrentprocess, ',' order by ddreqtypeid) from lib_nddreqitem i join lib_nddrequest r on r.requestid=i.requestid where r.userid=100101"))
+        Assert.Equal("2", Scalar("select count(*) from lib_nddreqhistory h join lib_nddrequest r on r.requestid=h.requestid where r.userid=100101 and h.condid=1 and h.userflag=2"))
+        Assert.Equal("3", Scalar("select count(*) from lib_ndditemhistory h join lib_nddreqitem i on i.rditemid=h.rditemid join lib_nddrequest r on r.requestid=i.requestid where r.userid=100101 and h.actid=1"))
+        Assert.Equal("27,27", Scalar("select string_agg(itemstatusid::text, ',') from lib_item where itemid in (100201,100202)"))
+        Assert.Equal(HttpStatusCode.NoContent, Send("GET", "api/NDDBasketCount/" & U, , tok).StatusCode)
+        Assert.Contains("DDINBASKETID not found or DDINBASKETID not active", AddRequest(tok, U, b1))
+    End Sub
+
+    <Fact>
+    Sub SubmitRefusesBlockedPatronsQuotaAndBadInput()
+        Dim tok = Officer()
+        Base(1)
+        Dim b1 = Basket(tok, 1, "100201", "", "0")
+        Dim b2 = Basket(tok, 1, "100202", "", "0")
+        Assert.Contains("""result"":""False"",""Message"":""The request exceed the maximum number of quota.""}],""RequestHeader"":[]", AddRequest(tok, U, b1 & "," & b2))
+        Assert.Contains("""result"":""False"",""Message"":""The request exceed the maximum number of quota.""", Body(Send("GET", "api/NDDRDQuota/" & U & "/" & b1 & "," & b2, , tok)))
+        Assert.Contains("ddbasketid must contain only numbers separated by commas.", AddRequest(tok, U, b1 & ";1"))
+        Assert.Contains("ddformat not accept", AddRequest(tok, U, b1, "7"))
+        Assert.Contains("Delivery request is not allowed for user", AddRequest(tok, "100102", b1))
+        Sql("update lib_nddrequesttype set maxrequest=1 where ddreqtypeid=2", "update lib_nddbasket set ddformat=2 where userid=100101")
+        Assert.Contains("The request exceed the maximum number of quota.", AddRequest(tok, U, b1 & "," & b2))
+        Assert.Equal("0", Scalar("select count(*) from lib_nddrequest where userid=100101"))
+        Sql("update lib_item set itemstatusid=2 where itemid=100201")
+        Assert.Contains("out of service", AddRequest(tok, U, b1))
+    End Sub
+
+    <Fact>
+    Sub RequestsAndTracking()
+        Dim tok = Officer()
+        Base()
+        Request("100311", 1, 3, , "100411,1,100201,null")
+        Request("100312", 2, 2, , "100412,1,100202,null;100413,1,null,null")
+        Sql("update lib_nddrequest set requestdate='25690101' where requestid=100312", "update lib_nddrequest set requestdate='25690102' where requestid=100311",
+            "update lib_nddreqitem set jmarcid='j10', ddreqtypeid=2 where rditemid=100413", "delete from lib_srljfilter where jmarcid='j10'", "insert into lib_srljfilter values('j10','Journal Ten')",
+            "delete from lib_nddprocess where processid=1", "insert into lib_nddprocess(processid,actdetail) values(1,'Waiting10')",
+            "insert into lib_nddreqhistory(requestid,userflag,actpersonid,condid,hisdate,histime) values(100312,2,100101,1,'25690101','090000'),(100312,2,100101,4,'25690101','100000')")
+        Dim g = Function(url As String) Body(Send("GET", "api/" & url, , tok))
+        Assert.Contains("[{""HEADERDSP"":""Home From L10"",""DDTYPEID"":3.0,""REQUESTID"":100311.0,""REQUESTCODE"":""RD99100311""", g("NDDRequestHeader/" & U))
+        Assert.Contains("""REQUESTID"":100312.0", g("NDDRequestHeader/" & U))
+        Assert.Equal(HttpStatusCode.NoContent, Send("GET", "api/NDDRequestHeader/100199", , tok).StatusCode)
+        Dim one = g("NDDRequestHeader/" & U & "/100312")
+        Assert.Contains("""REQUESTID"":100312.0", one)
+        Assert.DoesNotContain("100311", one)
+        Assert.Equal(HttpStatusCode.InternalServerError, Send("GET", "api/NDDRequestHeader/" & U & "/1)or(1", , tok).StatusCode)
+        Dim active = g("NDDRequestHeaderActive/" & U)
+        Assert.Contains("{""Counts"":[{""num"":""1""}],""RequestHeader"":[{""HEADERDSP"":""Home From L10""", active)
+        Assert.DoesNotContain("100312", active)
+        Assert.Equal("2", g("NDDRequestHeaderCount/" & U))
+        Assert.Contains("""REQPROCESS"":""Cancelled10""", g("NDDRequestDetails/100312"))
+        Dim items = g("NDDItemList/100312")
+        Assert.Contains("""DDREQTYPE"":""Real10"",""BARCODE"":""X100202""", items)
+        Assert.Contains("""CALLNOSHOW"":""j10"",""TITLE"":""Journal Ten""", items)
+        Assert.Contains("""ACTDETAIL"":""Waiting10""", items)
+        Assert.Equal(items, g("NDDItemListBycode/RD99100312"))
+        Assert.Equal(HttpStatusCode.NoContent, Send("GET", "api/NDDItemListBycode/RD0", , tok).StatusCode)
+        Dim track = g("NDDTracking/100312")
+        Assert.Contains("""CONDID"":4.0,""HISDATE"":""25690101"",""HISTIME"":""100000"",""ACTION"":""Cancel10"",""REQPROCESS"":""Cancelled10"",""REMARKSTATUS"":0.0,""ICONFLAG"":2", track)
+        Assert.Contains("""ACTION"":""Send10"",""REQPROCESS"":""Sent10"",""REMARKSTATUS"":1.0,""ICONFLAG"":0", track)
+        Sql("update lib_nddrequest set pointid=1061, pointname='Gate10', pointdelvdate='25690102', pointdelvtime='1000' where requestid=100311")
+        Assert.Equal("{""REQUESTID"":""100311"",""REQUESTCODE"":""RD99100311"",""POINTID"":""1061"",""POINTNAME"":""Gate10"",""POINTDELVDATE"":""MON 02 JAN"",""POINTDELVTIME"":""1000""}", g("NDDRequestDetailsByCode/RD99100311"))
+        Assert.Equal("false", Body(Send("POST", "api/CheckDelivered/RD99100311", , tok)))
+        Sql("update lib_nddrequest set rqcurrentprocess=10 where requestid=100311")
+        Assert.Equal("true", Body(Send("POST", "api/CheckDelivered/RD99100311", , tok)))
+    End Sub
 End Class
