@@ -61,8 +61,8 @@ and userid = :userid "
         Dim _db As New db
         Dim dt = _db.GetDatatable(sql, basketParams.ToArray())
 
-        ' Number of basket items per item class, added to the patron's existing load below.
-        Dim datagrp = From r In dt.AsEnumerable()
+        ' Number of real-item basket rows per item class, added to the patron's existing load below.
+        Dim datagrp = From r In dt.AsEnumerable() Where r("DDFORMAT").ToString = "1"
                       Group By itemclassid = r("itemclassid").ToString Into Group
                       Select itemclassid, countval = Group.Count()
 

@@ -13,7 +13,7 @@ Public Class Issue10Tests
             "delete from lib_nddrequesttype where ddreqtypeid in (1,2,3)",
             "insert into lib_nddrequesttype values(1,'Real10','real',1,'agree real',0,0,null),(2,'Copy10','copy',1,'agree copy',2.5,20,5),(3,'File10','file',1,'agree file',1,100,1)",
             "delete from lib_location where locationid=1001", "insert into lib_location(locationid,locationinitial,locationnamethai) values(1001,'L10','Lib10')",
-            "delete from lib_nddlocation where locationid=1001", "insert into lib_nddlocation values(1001,0,35,1,1,1,1)",
+            "delete from lib_nddlocation where locationid=1001", "insert into lib_nddlocation values(1001,1,35,1,1,1,1)",
             "delete from lib_ptuser where userid in (100101,100102)", "delete from lib_ptmember where memberid=100101",
             "insert into lib_ptmember(memberid,fnamethai,lnamethai) values(100101,'Mali','Suk')",
             "insert into lib_ptuser(userid,memberid,pttypeid,locationid,userstatus) values(100101,100101,1091,1001,1),(100102,100101,1091,1001,0)",
@@ -193,7 +193,8 @@ Public Class Issue10Tests
         Base()
         Dim b1 = Basket(tok, 1, "100201", "", "0")
         Dim b2 = Basket(tok, 2, "100202", "1-4", "10")
-        Dim b3 = Basket(tok, 3, "100201", "1-2", "5")
+        Dim j = Body(Send("PUT", "api/NDDAddBasket/" & U, New With {.DDFORMAT = "3", .ITEMID = "", .JMARCID = "j10", .PAGE = "1-2", .COPYNUM = "1", .FEE = "5", .MATTYPEID = "2"}, tok))
+        Dim b3 = Text.RegularExpressions.Regex.Match(j, """ddinbasketid"":""(\d+)""").Groups(1).Value
         Dim txt = AddRequest(tok, U, b1 & ", " & b2 & "," & b3)
         Assert.Contains("{""Result"":[{""result"":""True"",""Message"":""""}],""RequestHeader"":[{""HEADERDSP"":""Home From L10""", txt)
         Dim codes = Scalar("select string_agg(requestcode || ':' || totalcost || ':' || rqcurrentprocess || ':' || paymentstatus || ':' || sendfileemail, ',' order by requestcode) from lib_nddrequest where userid=100101")
@@ -262,5 +263,54 @@ Public Class Issue10Tests
         Assert.Equal("false", Body(Send("POST", "api/CheckDelivered/RD99100311", , tok)))
         Sql("update lib_nddrequest set rqcurrentprocess=10 where requestid=100311")
         Assert.Equal("true", Body(Send("POST", "api/CheckDelivered/RD99100311", , tok)))
+    End Sub
+    <Fact>
+    Sub PatronApprovesOrRejectsAChangeCancelsOrReceivesARequest()
+        Dim tok = Officer()
+        Base()
+        Request("100321", 5, , , "100421,5,null,null;100422,3,null,null,1")
+        Assert.Equal("200", Body(Send("PUT", "api/NDDApproveChange/100321", , tok)))
+        Assert.Equal("4:0", Scalar("select rqcurrentprocess || ':' || changeflag from lib_nddrequest where requestid=100321"))
+        Assert.Equal("12:0:1,3:0:0", Scalar("select string_agg(rdcurrentprocess || ':' || changeflag || ':' || rdstatus, ',' order by rditemid) from lib_nddreqitem where requestid=100321"))
+        Assert.Equal("7:2:100101", Scalar("select condid || ':' || userflag || ':' || actpersonid from lib_nddreqhistory where requestid=100321"))
+        Assert.Equal("2", Scalar("select count(*) from lib_ndditemhistory where rditemid in (100421,100422) and actid=6"))
+        Assert.Equal(HttpStatusCode.InternalServerError, Send("PUT", "api/NDDApproveChange/100321", , tok).StatusCode)
+
+        Request("100322", 5, , , "100423,1,100201,null;100424,5,null,null")
+        Sql("update lib_item set itemstatusid=27 where itemid=100201")
+        Assert.Equal("200", Body(Send("PUT", "api/NDDRejectChange/100322", , tok)))
+        Assert.Equal("2:2:1:0,2:2:0:0", Scalar("select string_agg(r.rqcurrentprocess || ':' || rdcurrentprocess || ':' || i.changeflag || ':' || rdstatus, ',' order by rditemid) from lib_nddreqitem i join lib_nddrequest r on r.requestid=i.requestid where r.requestid=100322"))
+        Assert.Equal("1", Scalar("select itemstatusid from lib_item where itemid=100201"))
+        Assert.Equal("4", Scalar("select condid from lib_nddreqhistory where requestid=100322"))
+        Assert.Equal(HttpStatusCode.InternalServerError, Send("PUT", "api/NDDRejectChange/100399", , tok).StatusCode)
+
+        Request("100323", 1, , , "100425,1,100202,null")
+        Sql("update lib_item set itemstatusid=27 where itemid=100202")
+        Assert.Contains("the request must rejected by owner", Body(Send("POST", "api/NDDRejectRquest/100102/100323", , tok)))
+        Assert.Equal("200", Body(Send("POST", "api/NDDRejectRquest/" & U & "/100323", , tok)))
+        Assert.Equal("2:3:0:1", Scalar("select r.rqcurrentprocess || ':' || rdcurrentprocess || ':' || rdstatus || ':' || t.itemstatusid from lib_nddreqitem i join lib_nddrequest r on r.requestid=i.requestid join lib_item t on t.itemid=i.itemid where r.requestid=100323"))
+        Assert.Contains("Current process must be order sent to reject request.", Body(Send("POST", "api/NDDRejectRquest/" & U & "/100323", , tok)))
+        Assert.Contains("No request found.", Body(Send("POST", "api/NDDRejectRquest/" & U & "/100399", , tok)))
+    End Sub
+
+    <Fact>
+    Sub ReceivingALoanedItemMovesItsDueDate()
+        Dim tok = Officer()
+        Base()
+        Dim checkout = Date.Now.AddDays(-3).AddHours(-2)
+        Dim th = New Globalization.ThaiBuddhistCalendar().GetYear(checkout).ToString & checkout.ToString("MMdd HH:mm:ss")
+        Sql("delete from lib_circulation where cirid in (100431,100432)",
+            "insert into lib_circulation(cirid,itemid,userid,checkoutdate,duedate) values(100431,100201,100101,'" & th & "','25691220'),(100432,100202,100101,'" & th & "','25691220')",
+            "insert into lib_parameter values('CirRDdiffdatetransit','2')")
+        Request("100331", 6, 2, , "100441,6,100201,100431")
+        Request("100332", 9, 3, , "100442,9,100202,100432")
+        Assert.Equal("200", Body(Send("POST", "api/NDDUserReceived/" & U & "/100331", , tok)))
+        Assert.Equal("7:7:11", Scalar("select r.rqcurrentprocess || ':' || rdcurrentprocess || ':' || h.condid from lib_nddreqitem i join lib_nddrequest r on r.requestid=i.requestid join lib_nddreqhistory h on h.requestid=r.requestid where r.requestid=100331"))
+        Assert.Equal("8", Scalar("select actid from lib_ndditemhistory where rditemid=100441"))
+        Assert.Equal("20261223:5:RD restart due date", Scalar("select duedate || ':' || cirflag || ':' || cirnote from lib_circulation where cirid=100431"))
+        Assert.Equal("200", Body(Send("POST", "api/NDDUserReceived/" & U & "/100332", , tok)))
+        Assert.Equal("10:10:14", Scalar("select r.rqcurrentprocess || ':' || rdcurrentprocess || ':' || h.condid from lib_nddreqitem i join lib_nddrequest r on r.requestid=i.requestid join lib_nddreqhistory h on h.requestid=r.requestid where r.requestid=100332"))
+        Assert.Equal("20261222", Scalar("select duedate from lib_circulation where cirid=100432"))
+        Assert.Contains("current process not accept for member received", Body(Send("POST", "api/NDDUserReceived/" & U & "/100331", , tok)))
     End Sub
 End Class
