@@ -405,7 +405,9 @@ SaveResult:
             ' GetFileName keeps only the last path segment of the given name, so the file lands in
             ' the chosen folder.
             Dim imagename As String = Path.GetFileName(payslip.Imagename)
-            myImage.Save(filepath + "\" + imagename)
+            Using fs As New FileStream(filepath + "\" + imagename, FileMode.Create)
+                myImage.Save(fs, myImage.RawFormat)
+            End Using
 
             Dim request As WebClient = New WebClient
             request.UseDefaultCredentials = False

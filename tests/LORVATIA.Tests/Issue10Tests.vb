@@ -1,5 +1,3 @@
-Imports System.Reflection
-
 ''' <summary>Issue 10's jobs: document delivery for patrons.</summary>
 Public Class Issue10Tests
     Private Const U As String = "100101"
@@ -312,5 +310,56 @@ Public Class Issue10Tests
         Assert.Equal("10:10:14", Scalar("select r.rqcurrentprocess || ':' || rdcurrentprocess || ':' || h.condid from lib_nddreqitem i join lib_nddrequest r on r.requestid=i.requestid join lib_nddreqhistory h on h.requestid=r.requestid where r.requestid=100332"))
         Assert.Equal("20261222", Scalar("select duedate from lib_circulation where cirid=100432"))
         Assert.Contains("current process not accept for member received", Body(Send("POST", "api/NDDUserReceived/" & U & "/100331", , tok)))
+    End Sub
+    ''' <summary>Points app settings at the test's folders and FTP server, in the configuration Mono holds for this run.</summary>
+    Private Sub Settings(ParamArray pairs As String())
+        Dim flags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static Or Reflection.BindingFlags.Instance
+        Dim sys = GetType(Configuration.ConfigurationManager).GetFields(flags).Select(Function(f) f.GetValue(Nothing)).First(Function(v) TypeOf v Is Configuration.Internal.IInternalConfigSystem)
+        Dim cfg = CType(sys.GetType().GetFields(flags).First(Function(f) GetType(Configuration.Configuration).IsAssignableFrom(f.FieldType)).GetValue(sys), Configuration.Configuration)
+        For i = 0 To pairs.Length - 1 Step 2
+            cfg.AppSettings.Settings.Remove(pairs(i))
+            cfg.AppSettings.Settings.Add(pairs(i), pairs(i + 1))
+        Next
+    End Sub
+
+    <Fact>
+    Sub PaymentSlipIsSavedSentByFtpAndMarksTheRequestPaid()
+        Dim tok = Officer()
+        Base()
+        Request("100341", 1)
+        Sql("delete from lib_picparameter where parameterid=12", "insert into lib_picparameter values(12,'ftp://','127.0.0.1','imageslip','lorvatia','lorvatia')")
+        Dim root = IO.Path.Combine(IO.Path.GetTempPath(), "lorvatia10-" & Guid.NewGuid().ToString("N"))
+        IO.Directory.CreateDirectory(IO.Path.Combine(root, "ftp", "imageslip"))
+        Dim l As New Sockets.TcpListener(IPAddress.Loopback, 0)
+        l.Start()
+        Dim port = CType(l.LocalEndpoint, IPEndPoint).Port
+        l.Stop()
+        Settings("FileDir", IO.Path.Combine(root, "files"), "ImageDir", "imageslip", "FtpImageUrl", "ftp://127.0.0.1:" & port & "/", "FtpUsr", "lorvatia", "FtpPwd", "lorvatia")
+        Using ftp = Process.Start(New ProcessStartInfo("/usr/bin/python3", "-m pyftpdlib -i 127.0.0.1 -p " & port & " -u lorvatia -P lorvatia -w -d " & IO.Path.Combine(root, "ftp")) With {.UseShellExecute = False, .RedirectStandardError = True})
+            Try
+                For i = 1 To 50
+                    Try
+                        Using c As New Sockets.TcpClient("127.0.0.1", port)
+                        End Using
+                        Exit For
+                    Catch ex As Sockets.SocketException
+                        Threading.Thread.Sleep(100)
+                    End Try
+                Next
+                Const Png As String = "iVBORw0KGgoAAAANSUhEUgAAAAEAAAABCAYAAAAfFcSJAAAADUlEQVR42mNk+M9QDwADhgGAWjR9awAAAABJRU5ErkJggg=="
+                Assert.Equal(HttpStatusCode.OK, Send("POST", "api/NDDPaySlipUpload/100341", New With {.Imagename = "slip100341.png", .ImageData = Png}, tok).StatusCode)
+                Assert.True(IO.File.Exists(IO.Path.Combine(root, "ftp", "imageslip", "slip100341.png")))
+                Assert.True(IO.File.Exists(IO.Path.Combine(root, "files", "imageslip", "slip100341.png")))
+                Assert.Equal("1:slip100341.png", Scalar("select paymentstatus || ':' || paymentevidencepath from lib_nddrequest where requestid=100341"))
+                Assert.Contains("""PAYMENTSLIP"":""/imageslip/slip100341.png""", Body(Send("GET", "api/NDDRequestDetails/100341", , tok)))
+                Assert.Equal(HttpStatusCode.BadRequest, Send("POST", "api/NDDPaySlipUpload/100341", New With {.Imagename = "x.png"}, tok).StatusCode)
+                Assert.Equal(HttpStatusCode.InternalServerError, Send("POST", "api/NDDPaySlipUpload/100341", New With {.Imagename = "x.png", .ImageData = "bm90IGFuIGltYWdl"}, tok).StatusCode)
+                Sql("delete from lib_picparameter where parameterid=12")
+                Assert.Equal(HttpStatusCode.InternalServerError, Send("POST", "api/NDDPaySlipUpload/100341", New With {.Imagename = "y.png", .ImageData = Png}, tok).StatusCode)
+            Finally
+                ftp.Kill()
+                IO.Directory.Delete(root, True)
+            End Try
+        End Using
     End Sub
 End Class
