@@ -1,6 +1,6 @@
 #!/bin/sh
 # Starts the FTP server for picture uploads (python3-pyftpdlib) in the background on 127.0.0.1:2121,
-# account lorvatia/lorvatia, folder /tmp/lorvatia/ftp. Usage: scripts/ftp.sh [stop]
+# account lorvatia/lorvatia, folder /tmp/lorvatia-ftp/root. Usage: scripts/ftp.sh [stop]
 RUN=/tmp/lorvatia-ftp
 PORT=${FTP_PORT:-2121}
 mkdir -p "$RUN/root/images/opacmemberimages" "$RUN/root/imageslip/signature"
