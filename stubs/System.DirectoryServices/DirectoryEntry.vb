@@ -34,7 +34,7 @@ Namespace System.DirectoryServices
                 Try
                     Return conn.Read(BaseDN)
                 Finally
-                    conn.Disconnect()
+                    Release(conn)
                 End Try
             End Get
         End Property
@@ -47,7 +47,7 @@ Namespace System.DirectoryServices
                     Try
                         _Properties = New PropertyCollection(conn.Read(BaseDN))
                     Finally
-                        conn.Disconnect()
+                        Release(conn)
                     End Try
                 End If
                 Return _Properties
@@ -96,7 +96,7 @@ Namespace System.DirectoryServices
                     conn.Bind(3, dn, If(Password, ""))
                 End If
             Catch
-                conn.Disconnect()
+                Release(conn)
                 Throw
             End Try
             Return conn
@@ -109,11 +109,23 @@ Namespace System.DirectoryServices
         Friend Function Reader() As LdapConnection
             Dim conn = Bind()
             If Not conn.Bound Then
-                conn.Disconnect()
+                Release(conn)
                 Throw New LdapException("Operations Error", LdapException.OPERATIONS_ERROR, "In order to perform this operation a successful bind must be completed")
             End If
             Return conn
         End Function
+
+        ''' <summary>
+        ''' Ends a connection. Novell's Disconnect aborts the connection's reader thread, which now and
+        ''' then brings Mono 6.8 down; shutting the socket lets that thread read the end and close the
+        ''' connection itself.
+        ''' </summary>
+        Friend Shared Sub Release(ByVal conn As LdapConnection)
+            Dim flags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+            Dim inner = GetType(LdapConnection).GetField("conn", flags).GetValue(conn)
+            Dim client As Net.Sockets.TcpClient = inner.GetType().GetField("socket", flags).GetValue(inner)
+            client.Client.Shutdown(Net.Sockets.SocketShutdown.Both)
+        End Sub
 
         Friend Shared Function Escape(ByVal value As String) As String
             Dim sb As New Text.StringBuilder()

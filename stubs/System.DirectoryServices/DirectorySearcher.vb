@@ -46,7 +46,7 @@ Namespace System.DirectoryServices
                 If Not found.hasMore() Then Return Nothing
                 Return New SearchResult(SearchRoot, found.next())
             Finally
-                conn.Disconnect()
+                DirectoryEntry.Release(conn)
             End Try
         End Function
 

@@ -16,7 +16,7 @@ Public Class Issue10Tests
             "delete from lib_ptpolicy where pttypeid=1091", "insert into lib_ptpolicy values(1031," & maxoccup & ",1001,1091)",
             "delete from lib_item where itemid between 100201 and 100203", "delete from lib_bibinfo where bibid='b10201'", "insert into lib_bibinfo(bibid,title) values('b10201','Book Ten')",
             "insert into lib_item(itemid,barcode,bibid,unit,copy,callno,itemclassid,locationid,collectionid,itemstatusid) values(100201,'X1','b10201','2',1,'QA',1031,1001,1041,1),(100202,'X2','b10201','',0,'QA',1031,1001,1041,6),(100203,'X3','b10201','',0,'QA',1031,1001,1041,3)",
-            "delete from lib_nddbasket where userid in (100101,100102)", "delete from lib_nddrequest where userid in (100101,100102)",
+            "delete from lib_nddbasket where userid in (100101,100102)", "delete from lib_nddrequest where userid in (100101,100102)", "delete from lib_circulation where userid in (100101,100102)",
             "delete from lib_nddreqprocess where reqprocessid in (1,2)", "insert into lib_nddreqprocess values(1,'Sent',1),(2,'Cancelled',0)",
             "delete from lib_nddreqcondition where condid in (1,4)", "insert into lib_nddreqcondition values(1,'Send',1),(4,'Cancel',2)",
             "delete from lib_parameter where key in ('NDDContact','RdRequestAlert','grpsumcir','CONTINUEIFNOTPAID','CONTINUERDREQUEST','CirRDdiffdatetransit')",
@@ -46,21 +46,9 @@ Public Class Issue10Tests
         Return Body(Send("POST", "api/NDDAddRequest/" & userid & "/" & baskets, New With {.DDTYPEID = ddtypeid, .ADDRESS = "1 Road", .DISTRICTID = "10011", .PROVINCEID = "1001", .POSTCODE = "10100", .TEL = "0801", .EMAIL = "a@x.org", .TOTALCOST = "999"}, tok))
     End Function
 
-    ''' <summary>Points app settings at the test's values, in the configuration Mono holds for this run.</summary>
-    Private Sub Settings(ParamArray pairs As String())
-        Dim flags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static Or Reflection.BindingFlags.Instance
-        Dim sys = GetType(Configuration.ConfigurationManager).GetFields(flags).Select(Function(f) f.GetValue(Nothing)).First(Function(v) TypeOf v Is Configuration.Internal.IInternalConfigSystem)
-        Dim cfg = CType(sys.GetType().GetFields(flags).First(Function(f) GetType(Configuration.Configuration).IsAssignableFrom(f.FieldType)).GetValue(sys), Configuration.Configuration)
-        For i = 0 To pairs.Length - 1 Step 2
-            cfg.AppSettings.Settings.Remove(pairs(i))
-            cfg.AppSettings.Settings.Add(pairs(i), pairs(i + 1))
-        Next
-    End Sub
-
     <Fact>
     Sub ReferenceDataAndFees()
         Base()
-        Settings("ImageUrl", "http://img", "ImageDir", "slip10")
         Assert.Contains("""PROVINCENAME"":""PA""},{""PROVINCEID"":1002.0,""PROVINCENAME"":""PB""}", G("NDDProvince"))
         Assert.Equal("[{""PROVINCEID"":1002.0,""PROVINCENAME"":""PB""}]", G("NDDProvince/1002"))
         Assert.Contains("""DC""", G("NDDDistrict"))
@@ -83,7 +71,7 @@ Public Class Issue10Tests
         Assert.Equal("""Call 10""", G("NDDLibraryContact"))
         Assert.Equal("false", G("Groupsumcir"))
         Assert.Equal("""Alert 10""", G("RDRequestAlert"))
-        Assert.Equal("[{""url"":""http://img/slip10""}]", G("NDDPayslipURL"))
+        Assert.Equal("[{""url"":""http://127.0.0.1:8080/images/imageslip""}]", G("NDDPayslipURL"))
     End Sub
 
     <Fact>
@@ -177,6 +165,7 @@ Public Class Issue10Tests
         Assert.Contains("""result"":""False"",""Message"":""" & quota, G("NDDRDQuota/" & U & "/" & b))
         Assert.Contains("ddbasketid must contain only numbers", AddRequest(U, b & ";1"))
         Assert.Contains("ddformat not accept", AddRequest(U, b, "7"))
+        Sql("insert into lib_circulation(cirid,itemid,userid,duedate) values(100901,100201,100102,'25000101')")
         Assert.Contains("Delivery request is not allowed for user", AddRequest("100102", b))
         Sql("update lib_nddrequesttype set maxrequest=1 where ddreqtypeid=2", "update lib_nddbasket set ddformat=2 where userid=100101")
         Assert.Contains(quota, AddRequest(U, b))
@@ -257,36 +246,17 @@ Public Class Issue10Tests
         Base()
         Request("100341", 1)
         Sql("delete from lib_picparameter where parameterid=12", "insert into lib_picparameter values(12,'ftp://','127.0.0.1','slip','u','p')")
-        Dim root = IO.Path.Combine(IO.Path.GetTempPath(), "lorvatia10-" & Guid.NewGuid().ToString("N"))
-        IO.Directory.CreateDirectory(IO.Path.Combine(root, "ftp", "imageslip"))
-        Dim l As New Sockets.TcpListener(IPAddress.Loopback, 0)
-        l.Start()
-        Dim port = CType(l.LocalEndpoint, IPEndPoint).Port
-        l.Stop()
-        Settings("FileDir", IO.Path.Combine(root, "files"), "ImageDir", "imageslip", "FtpImageUrl", "ftp://127.0.0.1:" & port & "/", "FtpUsr", "lorvatia", "FtpPwd", "lorvatia")
-        Using ftp = Process.Start(New ProcessStartInfo("/usr/bin/python3", "-m pyftpdlib -i 127.0.0.1 -p " & port & " -u lorvatia -P lorvatia -w -d " & IO.Path.Combine(root, "ftp")) With {.UseShellExecute = False, .RedirectStandardError = True})
-            Try
-                For i = 1 To 50
-                    Try
-                        Using c As New Sockets.TcpClient("127.0.0.1", port)
-                        End Using
-                        Exit For
-                    Catch ex As Sockets.SocketException
-                        Threading.Thread.Sleep(100)
-                    End Try
-                Next
-                Const Png As String = "iVBORw0KGgoAAAANSUhEUgAAAAEAAAABCAYAAAAfFcSJAAAADUlEQVR42mNk+M9QDwADhgGAWjR9awAAAABJRU5ErkJggg=="
-                Assert.Equal(HttpStatusCode.OK, Send("POST", "api/NDDPaySlipUpload/100341", New With {.Imagename = "s100341.png", .ImageData = Png}, tok).StatusCode)
-                Assert.True(IO.File.Exists(IO.Path.Combine(root, "ftp", "imageslip", "s100341.png")) And IO.File.Exists(IO.Path.Combine(root, "files", "imageslip", "s100341.png")))
-                Assert.Equal("1:s100341.png", Scalar("select paymentstatus || ':' || paymentevidencepath from lib_nddrequest where requestid=100341"))
-                Assert.Equal(HttpStatusCode.BadRequest, Send("POST", "api/NDDPaySlipUpload/100341", New With {.Imagename = "x.png"}, tok).StatusCode)
-                Assert.Equal(HttpStatusCode.InternalServerError, Send("POST", "api/NDDPaySlipUpload/100341", New With {.Imagename = "x.png", .ImageData = "bm90IGFuIGltYWdl"}, tok).StatusCode)
-                Sql("delete from lib_picparameter where parameterid=12")
-                Assert.Equal(HttpStatusCode.InternalServerError, Send("POST", "api/NDDPaySlipUpload/100341", New With {.Imagename = "y.png", .ImageData = Png}, tok).StatusCode)
-            Finally
-                ftp.Kill()
-                IO.Directory.Delete(root, True)
-            End Try
+        Const Png As String = "iVBORw0KGgoAAAANSUhEUgAAAAEAAAABCAYAAAAfFcSJAAAADUlEQVR42mNk+M9QDwADhgGAWjR9awAAAABJRU5ErkJggg=="
+        Dim name = "s" & Guid.NewGuid().ToString("N") & ".png"
+        Assert.Equal(HttpStatusCode.OK, Send("POST", "api/NDDPaySlipUpload/100341", New With {.Imagename = name, .ImageData = Png}, tok).StatusCode)
+        Assert.True(IO.File.Exists("/tmp/lorvatia-test/files/imageslip/" & name))
+        Using wc As New WebClient With {.Credentials = New NetworkCredential("lorvatia", "lorvatia")}
+            Assert.NotEmpty(wc.DownloadData("ftp://127.0.0.1:2121/imageslip/" & name))
         End Using
+        Assert.Equal("1:" & name, Scalar("select paymentstatus || ':' || paymentevidencepath from lib_nddrequest where requestid=100341"))
+        Assert.Equal(HttpStatusCode.BadRequest, Send("POST", "api/NDDPaySlipUpload/100341", New With {.Imagename = "x.png"}, tok).StatusCode)
+        Assert.Equal(HttpStatusCode.InternalServerError, Send("POST", "api/NDDPaySlipUpload/100341", New With {.Imagename = "x.png", .ImageData = "bm90IGFuIGltYWdl"}, tok).StatusCode)
+        Sql("delete from lib_picparameter where parameterid=12")
+        Assert.Equal(HttpStatusCode.InternalServerError, Send("POST", "api/NDDPaySlipUpload/100341", New With {.Imagename = "y.png", .ImageData = Png}, tok).StatusCode)
     End Sub
 End Class
