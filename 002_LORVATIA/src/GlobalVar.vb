@@ -167,8 +167,17 @@ Public Module GlobalVar
         Throw New NotImplementedException("issue 10")
     End Function
 
+    ''' <summary>
+    ''' Reads the database server's clock into dateserver and sets Todate (yyyyMMdd in the Buddhist era,
+    ''' as the point slots are written), Totime (HH:mm:ss, as pointtime) and dayofweek (Sunday = 0).
+    ''' </summary>
     Public Function TimeServer() As DateTime
-        Throw New NotImplementedException("issue 11")
+        Dim servertime As String = GetServerDateTime("yyyyMMdd hh24miss", True)
+        dateserver = DateTime.ParseExact(servertime, "yyyyMMdd HHmmss", Globalization.CultureInfo.InvariantCulture)
+        Todate = (dateserver.Year + 543).ToString & dateserver.ToString("MMdd", Globalization.CultureInfo.InvariantCulture)
+        Totime = dateserver.ToString("HH:mm:ss", Globalization.CultureInfo.InvariantCulture)
+        dayofweek = CInt(dateserver.DayOfWeek).ToString
+        Return dateserver
     End Function
 
 End Module

@@ -405,7 +405,7 @@ SaveResult:
             ' GetFileName keeps only the last path segment of the given name, so the file lands in
             ' the chosen folder.
             Dim imagename As String = Path.GetFileName(payslip.Imagename)
-            myImage.Save(filepath + "\" + imagename)
+            myImage.Save((filepath + "\" + imagename).Replace("\", Path.DirectorySeparatorChar))
 
             Dim request As WebClient = New WebClient
             request.UseDefaultCredentials = False
