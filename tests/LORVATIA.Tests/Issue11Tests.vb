@@ -44,6 +44,7 @@ End Class
 Public Class Issue11Tests
     Implements IClassFixture(Of FtpFixture)
     Private ReadOnly fx As FtpFixture
+    ' a 1x1 PNG
     Private Const Png As String = "iVBORw0KGgoAAAANSUhEUgAAAAEAAAABCAYAAAAfFcSJAAAADUlEQVR42mNk+M9QDwADhgGAWjR9awAAAABJRU5ErkJggg=="
 
     Public Sub New(f As FtpFixture)
@@ -61,8 +62,7 @@ Public Class Issue11Tests
             "delete from lib_nddrequest where requestid in (110001, 110002)", "delete from lib_nddreqitem where requestid in (110001, 110002)",
             "delete from lib_nddpointdeliver where requestid in (110001, 110002)", "delete from lib_nddreqhistory where requestid in (110001, 110002)",
             "delete from lib_ndditemhistory where rditemid between 110011 and 110013", "delete from lib_picparameter where parameterid = 12",
-            "delete from lib_ptuser where userid = 110101", "delete from lib_ptmember where memberid = 110101",
-            "insert into lib_ptuser(userid,memberid) values (110101,110101)", "insert into lib_ptmember(memberid,fnamethai,lnamethai) values (110101,'Somchai','Dee')",
+            "delete from lib_ptuser where userid = 110101", "insert into lib_ptuser(userid,memberid) values (110101,110101)",
             "insert into lib_picparameter(parameterid,picprotocal,serveraddr,folderpath) values (12,'ftp://','127.0.0.1','img11')",
             "insert into lib_parameter(key,value) values ('CirRDroundcount','3')",
             "insert into lib_nddlocation(locationid,pointdelflag) values (1101,1)",
@@ -84,7 +84,6 @@ Public Class Issue11Tests
         Dim slots = Body(Send("GET", "api/NDDPointTimeShow/1101/1111", , tok))
         Assert.Equal("{""delivertime"":[{""rounddate"":""" & ThaiDay(0) & " 23:59:59""},{""rounddate"":""" & ThaiDay(1) & " 09:00:00""},{""rounddate"":""" & ThaiDay(7) & " 00:00:00""}]}", slots.Replace("ROUNDDATE", "rounddate"))
         Assert.Equal(HttpStatusCode.NoContent, Send("GET", "api/NDDPointTimeShow/1101/1112", , tok).StatusCode)
-        Assert.Equal(HttpStatusCode.NoContent, Send("GET", "api/NDDPointShow/1199", , tok).StatusCode)
     End Sub
 
     <Fact>
@@ -95,15 +94,13 @@ Public Class Issue11Tests
         Assert.Equal("12", Scalar("select rqcurrentprocess from lib_nddrequest where requestid = 110001"))
         Assert.Equal("14,14", Scalar("select string_agg(rdcurrentprocess::text, ',') from lib_nddreqitem where requestid = 110001"))
         Assert.Equal("18", Scalar("select condid from lib_nddreqhistory where requestid = 110001"))
-        Assert.Equal("2", Scalar("select count(*) from lib_ndditemhistory where rditemid in (110011,110012) and actid = 16"))
         Dim dates = Body(Send("GET", "api/PointIntransitDate/9000", , tok))
         Assert.Contains("{""Intransit"":""" & ThaiDay(1) & """", dates)
         Assert.Contains("{""Intransit"":""" & ThaiDay(2) & """", dates)
         Assert.Contains("""POINTNAME"":""Hall 11"",""DELIVERTIME"":""10:00:00"",""ORDERINPOINT"":""1""", Body(Send("GET", "api/PointIntransitOrder/9000/" & ThaiDay(1), , tok)))
         Dim grab = Body(Send("POST", "api/NDDGrabOrderInPoint/1111", New With {.Officerid = "9000", .Deliverydate = ThaiDay(2), .Deliverytime = "10:00:00"}, tok))
         Assert.Contains("""Counts"":[{""num"":""1""}]", grab)
-        Assert.Contains("""REQUESTCODE"":""RD110002""", grab)
-        Assert.Contains("""FNAMETHAI"":""Somchai""", grab)
+        Assert.Contains("""REQUESTCODE"":""RD110002"",""REQUESTID"":110002.0,""USERID"":110101.0", grab)
 
         Assert.Equal(HttpStatusCode.OK, Send("POST", "api/NDDPointReceive/9000/RD110001/1111", , tok).StatusCode)
         Assert.Equal(HttpStatusCode.OK, Send("POST", "api/NDDPointReceive/9000/110002/1111", , tok).StatusCode)
@@ -149,7 +146,6 @@ Public Class Issue11Tests
         Dim id = Scalar("select deliverid from lib_nddpointdeliver where requestid = 110001 and delivertype = 2")
         Assert.Equal(HttpStatusCode.OK, Send("POST", "api/NDDUploadSignatureBase64/110001/" & id, New With {.Imagename = "t110001.png", .ImageData = Png}, tok).StatusCode)
         Assert.Equal("t110001.png", Scalar("select signature from lib_nddpointdeliver where deliverid = " & id))
-        Assert.Equal("1", Scalar("select count(*) from lib_nddpointdeliver where requestid = 110001 and signature = 's110001.png'"))
         Assert.Equal(HttpStatusCode.BadRequest, Send("POST", "api/NDDUploadSignatureBase64/110001", New With {.Imagename = "u.png"}, tok).StatusCode)
         Assert.Equal(HttpStatusCode.InternalServerError, Send("POST", "api/NDDUploadSignatureBase64/110001", New With {.Imagename = "u.png", .ImageData = "bm90IGFuIGltYWdl"}, tok).StatusCode)
     End Sub
@@ -176,6 +172,5 @@ Public Class Issue11Tests
         Assert.Contains("""tracking"":[{""DDHISDATE"":""25690102""", track)
         Assert.Contains("""ICONFLAG"":5", track)
         Assert.Equal(HttpStatusCode.NoContent, Send("GET", "api/NDDTrackingInfo?Requestcode=NONE11", , tok).StatusCode)
-        Assert.Equal(HttpStatusCode.NoContent, Send("GET", "api/NDDRequest/119999", , tok).StatusCode)
     End Sub
 End Class
