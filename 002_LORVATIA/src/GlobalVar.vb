@@ -188,8 +188,17 @@ Public Module GlobalVar
         Return d.ToString("d", Globalization.CultureInfo.CurrentCulture)
     End Function
 
+    ''' <summary>
+    ''' Reads the database server's clock into dateserver and sets Todate (yyyyMMdd in the Buddhist era,
+    ''' as the point slots are written), Totime (HH:mm:ss, as pointtime) and dayofweek (Sunday = 0).
+    ''' </summary>
     Public Function TimeServer() As DateTime
-        Throw New NotImplementedException("issue 11")
+        Dim servertime As String = GetServerDateTime("yyyyMMdd hh24miss", True)
+        dateserver = DateTime.ParseExact(servertime, "yyyyMMdd HHmmss", Globalization.CultureInfo.InvariantCulture)
+        Todate = (dateserver.Year + 543).ToString & dateserver.ToString("MMdd", Globalization.CultureInfo.InvariantCulture)
+        Totime = dateserver.ToString("HH:mm:ss", Globalization.CultureInfo.InvariantCulture)
+        dayofweek = CInt(dateserver.DayOfWeek).ToString
+        Return dateserver
     End Function
 
 End Module

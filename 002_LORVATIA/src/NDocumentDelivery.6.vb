@@ -405,9 +405,7 @@ SaveResult:
             ' GetFileName keeps only the last path segment of the given name, so the file lands in
             ' the chosen folder.
             Dim imagename As String = Path.GetFileName(payslip.Imagename)
-            Using fs As New FileStream(filepath + "\" + imagename, FileMode.Create)
-                myImage.Save(fs, myImage.RawFormat)
-            End Using
+            myImage.Save((filepath + "\" + imagename).Replace("\", Path.DirectorySeparatorChar))
 
             Dim request As WebClient = New WebClient
             request.UseDefaultCredentials = False
