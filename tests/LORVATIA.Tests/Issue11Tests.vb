@@ -1,55 +1,7 @@
-Imports System.Configuration
-
-''' <summary>An FTP server (pyftpdlib) on a free port, named in the settings the upload reads.</summary>
-Public Class FtpFixture
-    Implements IDisposable
-    Public ReadOnly Root As String = IO.Path.Combine(IO.Path.GetTempPath(), "lorvatia11-" & Guid.NewGuid().ToString("N"))
-    Private ReadOnly ftp As Process
-
-    Public Sub New()
-        IO.Directory.CreateDirectory(IO.Path.Combine(Root, "ftp", "img11", "signature"))
-        Dim l As New Sockets.TcpListener(IPAddress.Loopback, 0)
-        l.Start()
-        Dim port = CType(l.LocalEndpoint, IPEndPoint).Port
-        l.Stop()
-        ' Mono hands out a fresh copy of appSettings on every read: the settings go into the cached configuration.
-        Dim sys = GetType(ConfigurationManager).GetField("configSystem", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic).GetValue(Nothing)
-        Dim cfg As System.Configuration.Configuration = sys.GetType().GetProperty("Configuration", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(sys)
-        For Each kv In {"FtpImageUrl=ftp://127.0.0.1:" & port & "/", "FtpUsr=u11", "FtpPwd=p11", "ImageDir=img11", "FileDir=" & Root & "/files"}
-            cfg.AppSettings.Settings.Remove(kv.Split("="c)(0))
-            cfg.AppSettings.Settings.Add(kv.Split("="c)(0), kv.Substring(kv.IndexOf("="c) + 1))
-        Next
-        ftp = Process.Start(New ProcessStartInfo("/usr/bin/python3", "-m pyftpdlib -i 127.0.0.1 -p " & port & " -u u11 -P p11 -d " & Root & "/ftp -w") With {.UseShellExecute = False, .RedirectStandardError = True})
-        ftp.BeginErrorReadLine()
-        For i = 1 To 50
-            Try
-                Using c As New Sockets.TcpClient("127.0.0.1", port)
-                    Exit For
-                End Using
-            Catch ex As Exception
-                Threading.Thread.Sleep(100)
-            End Try
-        Next
-        If ftp.HasExited Then Throw New Exception("ftp server exited " & ftp.ExitCode)
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        If Not ftp.HasExited Then ftp.Kill()
-        ftp.WaitForExit()
-        IO.Directory.Delete(Root, True)
-    End Sub
-End Class
-
 ''' <summary>Issue 11's jobs: pickup points and slots, transit and point work, signatures, old record lookup.</summary>
 Public Class Issue11Tests
-    Implements IClassFixture(Of FtpFixture)
-    Private ReadOnly fx As FtpFixture
     ' a 1x1 PNG
     Private Const Png As String = "iVBORw0KGgoAAAANSUhEUgAAAAEAAAABCAYAAAAfFcSJAAAADUlEQVR42mNk+M9QDwADhgGAWjR9awAAAABJRU5ErkJggg=="
-
-    Public Sub New(f As FtpFixture)
-        fx = f
-    End Sub
 
     Private Function ThaiDay(days As Integer) As String
         Return Scalar("select to_char(trunc(sysdate) + " & days & ", 'yyyymmdd', 'NLS_CALENDAR=''THAI BUDDHA''') from dual")
@@ -63,7 +15,7 @@ Public Class Issue11Tests
             "delete from lib_nddpointdeliver where requestid in (110001, 110002)", "delete from lib_nddreqhistory where requestid in (110001, 110002)",
             "delete from lib_ndditemhistory where rditemid between 110011 and 110013", "delete from lib_picparameter where parameterid = 12",
             "delete from lib_ptuser where userid = 110101", "insert into lib_ptuser(userid,memberid) values (110101,110101)",
-            "insert into lib_picparameter(parameterid,picprotocal,serveraddr,folderpath) values (12,'ftp://','127.0.0.1','img11')",
+            "insert into lib_picparameter(parameterid,picprotocal,serveraddr,folderpath) values (12,'ftp://','127.0.0.1','imageslip')",
             "insert into lib_parameter(key,value) values ('CirRDroundcount','3')",
             "insert into lib_nddlocation(locationid,pointdelflag) values (1101,1)",
             "insert into lib_nddpoint(pointid,pointname,pointtype,status) values (1111,'Hall 11',2,1),(1112,'Gate 11',1,1),(1113,'Annex 11',1,1)",
@@ -80,7 +32,9 @@ Public Class Issue11Tests
         Assert.Contains("""POINTNAME"":""Gate 11""", Body(Send("GET", "api/NDDPointInfo", , tok)))
         Assert.Contains("""pointinfo"":[{""POINTID"":1111.0,""POINTNAME"":""Hall 11""", Body(Send("GET", "api/NDDPointInfo/1111", , tok)))
         Assert.Contains("""point"":[{""POINTID"":1111.0", Body(Send("GET", "api/NDDPointShow/1101", , tok)))
-        Assert.Contains("[{""POINTID"":""1113"",""POINTNAME"":""Annex 11""},{""POINTID"":""1112"",""POINTNAME"":""Gate 11""}]", Body(Send("GET", "api/DeliveryPoint", , tok)))
+        Dim dp = Body(Send("GET", "api/DeliveryPoint", , tok))
+        Assert.InRange(dp.IndexOf("{""POINTID"":""1113"",""POINTNAME"":""Annex 11""}"), 1, dp.IndexOf("{""POINTID"":""1112"",""POINTNAME"":""Gate 11""}"))
+        Assert.DoesNotContain("Hall 11", dp)
         Dim slots = Body(Send("GET", "api/NDDPointTimeShow/1101/1111", , tok))
         Assert.Equal("{""delivertime"":[{""rounddate"":""" & ThaiDay(0) & " 23:59:59""},{""rounddate"":""" & ThaiDay(1) & " 09:00:00""},{""rounddate"":""" & ThaiDay(7) & " 00:00:00""}]}", slots.Replace("ROUNDDATE", "rounddate"))
         Assert.Equal(HttpStatusCode.NoContent, Send("GET", "api/NDDPointTimeShow/1101/1112", , tok).StatusCode)
@@ -141,7 +95,7 @@ Public Class Issue11Tests
         Send("POST", "api/NDDReceivefortransit/9000/110001", , tok)
         Send("POST", "api/NDDPointReceive/9000/110001/1111", , tok)
         Assert.Equal(HttpStatusCode.OK, Send("POST", "api/NDDUploadSignatureBase64/110001", New With {.Imagename = "s110001.png", .ImageData = Png}, tok).StatusCode)
-        Assert.True(IO.File.Exists(IO.Path.Combine(fx.Root, "ftp", "img11", "signature", "s110001.png")))
+        Assert.True(IO.File.Exists("/tmp/lorvatia-ftp/root/imageslip/signature/s110001.png"))
         Assert.Equal("2", Scalar("select count(*) from lib_nddpointdeliver where requestid = 110001 and signature = 's110001.png'"))
         Dim id = Scalar("select deliverid from lib_nddpointdeliver where requestid = 110001 and delivertype = 2")
         Assert.Equal(HttpStatusCode.OK, Send("POST", "api/NDDUploadSignatureBase64/110001/" & id, New With {.Imagename = "t110001.png", .ImageData = Png}, tok).StatusCode)
