@@ -456,7 +456,7 @@ Public Class Circulation
             End If
         End If
 
-        Dim today As DateTime = DateTime.ParseExact(GetServerDateTime("yyyyMMdd", True), "yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture)
+        Dim today As DateTime = DateTime.ParseExact(GetServerDateTime("yyyyMMdd", False), "yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture)
         Dim _h As New Holiday(item.locationID)
         Dim due As DateTime = _h.CirCheckHoliday(today.AddDays(cirday_))
         ' Stored like the other circulation dates: yyyyMMdd in the Buddhist era.

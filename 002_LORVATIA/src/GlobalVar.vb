@@ -42,12 +42,12 @@ Public Module GlobalVar
 
     ''' <summary>
     ''' Server date/time from the database in an Oracle format, e.g. "yyyyMMdd hh24miss".
-    ''' christianEra False formats it in the Thai Buddhist calendar.
+    ''' thaiCalendar True formats it in the Thai Buddhist calendar, as the stored dates are.
     ''' </summary>
-    Public Function GetServerDateTime(ByVal format As String, Optional ByVal christianEra As Boolean = True) As String
+    Public Function GetServerDateTime(ByVal format As String, Optional ByVal thaiCalendar As Boolean = True) As String
         Dim _db As New db
         Dim sql As String
-        If christianEra Then
+        If Not thaiCalendar Then
             sql = "select to_char(sysdate, :fmt) from dual"
         Else
             sql = "select to_char(sysdate, :fmt, 'NLS_CALENDAR=''THAI BUDDHA''') from dual"
@@ -193,7 +193,7 @@ Public Module GlobalVar
     ''' as the point slots are written), Totime (HH:mm:ss, as pointtime) and dayofweek (Sunday = 0).
     ''' </summary>
     Public Function TimeServer() As DateTime
-        Dim servertime As String = GetServerDateTime("yyyyMMdd hh24miss", True)
+        Dim servertime As String = GetServerDateTime("yyyyMMdd hh24miss", False)
         dateserver = DateTime.ParseExact(servertime, "yyyyMMdd HHmmss", Globalization.CultureInfo.InvariantCulture)
         Todate = (dateserver.Year + 543).ToString & dateserver.ToString("MMdd", Globalization.CultureInfo.InvariantCulture)
         Totime = dateserver.ToString("HH:mm:ss", Globalization.CultureInfo.InvariantCulture)

@@ -62,7 +62,7 @@ Public Class BaseJobsTests
         Sql("delete from lib_itembringout where barcode='BR-1'")
         Dim res = Send("POST", "api/BringoutItem", New With {.barcode = "BR-1", .gatename = "north"}, tok)
         Assert.Contains("""result"":""true""", Body(res))
-        Assert.Equal("north", Scalar("select gate from lib_itembringout where barcode='BR-1' and itembringoutdate=to_char(sysdate,'yyyyMMdd')"))
+        Assert.Equal("north", Scalar("select gate from lib_itembringout where barcode='BR-1' and itembringoutdate=to_char(sysdate,'yyyyMMdd','NLS_CALENDAR=''THAI BUDDHA''')"))
     End Sub
 
     <Fact>
