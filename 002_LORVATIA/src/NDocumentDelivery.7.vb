@@ -366,9 +366,7 @@ L1:
                         WHERE
                             status = '1'
                             AND officerid = :officerid
-                            AND delivertype = 1
-                        ORDER BY
-                            deliverdate"
+                            AND delivertype = 1"
             dtr = db.GetString(strSQL, New SQLParam(":officerid", officerid, OracleDbType.Varchar2, 100))
         Catch ex As Exception
             Errmsg_ = ex.Message

@@ -51,6 +51,7 @@ Public Class Issue11Tests
         Dim dates = Body(Send("GET", "api/PointIntransitDate/9000", , tok))
         Assert.Contains("{""Intransit"":""" & ThaiDay(1) & """", dates)
         Assert.Contains("{""Intransit"":""" & ThaiDay(2) & """", dates)
+        Assert.Contains("""IntransitOrder"":""2""", dates)
         Assert.Contains("""POINTNAME"":""Hall 11"",""DELIVERTIME"":""10:00:00"",""ORDERINPOINT"":""1""", Body(Send("GET", "api/PointIntransitOrder/9000/" & ThaiDay(1), , tok)))
         Dim grab = Body(Send("POST", "api/NDDGrabOrderInPoint/1111", New With {.Officerid = "9000", .Deliverydate = ThaiDay(2), .Deliverytime = "10:00:00"}, tok))
         Assert.Contains("""Counts"":[{""num"":""1""}]", grab)
