@@ -32,18 +32,13 @@ Public Class Circulation
     ''' The patron's own profile, in the fields that UpdatePatronData changes.
     ''' </summary>
     Public Function PatronDetail(ByVal userid As String) As DataTable
-        Dim _db As New db
         Dim imageserver As String = FindImageServer(7)
         Dim strSQL As String = ""
         strSQL = "select u.userid, u.username, m.fnamethai as fname, m.lnamethai as lname, m.mobile, m.email, u.privacyflag, "
         strSQL &= " case when m.picpath is null then '" & imageserver & "' || 'default.jpg' else '" & imageserver & "' || m.picpath end as picpath"
         strSQL &= " from lib_ptuser u left join lib_ptmember m on u.memberid = m.memberid"
         strSQL &= " where u.userid = :userid"
-        Dim dt As DataTable = _db.GetDatatable(strSQL, New SQLParam(":userid", userid, OracleDbType.Varchar2, 100))
-        If dt Is Nothing Then
-            _log.Log("PatronDetail: " & _db.ErrorMsg)
-            dt = New DataTable
-        End If
+        Dim dt As DataTable = GetUserTable(strSQL, userid)
         dt.TableName = "patron"
         Return dt
     End Function
@@ -52,7 +47,6 @@ Public Class Circulation
     ''' The patron's membership: names, patron type, home location, status and expiry date.
     ''' </summary>
     Public Function GetMemberData(ByVal userid As String) As DataTable
-        Dim _db As New db
         Dim imageserver As String = FindImageServer(7)
         Dim strSQL As String = ""
         strSQL = "select u.userid, m.fnamethai, m.lnamethai, m.fnameeng, m.lnameeng, u.pttypeid, t.pttypename, u.locationid, l.locationnamethai, "
@@ -61,11 +55,7 @@ Public Class Circulation
         strSQL &= " left join lib_pttype t on u.pttypeid = t.pttypeid"
         strSQL &= " left join lib_location l on u.locationid = l.locationid"
         strSQL &= " where u.userid = :userid"
-        Dim dt As DataTable = _db.GetDatatable(strSQL, New SQLParam(":userid", userid, OracleDbType.Varchar2, 100))
-        If dt Is Nothing Then
-            _log.Log("GetMemberData: " & _db.ErrorMsg)
-            dt = New DataTable
-        End If
+        Dim dt As DataTable = GetUserTable(strSQL, userid)
         dt.TableName = "member"
         Return dt
     End Function
@@ -74,7 +64,6 @@ Public Class Circulation
     ''' What others may see of a patron: name, patron type and picture.
     ''' </summary>
     Public Function getPublicPatronData(ByVal userid As String) As DataTable
-        Dim _db As New db
         Dim imageserver As String = FindImageServer(7)
         Dim strSQL As String = ""
         strSQL = "select u.userid, m.fnamethai, m.lnamethai, m.fnameeng, m.lnameeng, t.pttypename, "
@@ -82,11 +71,7 @@ Public Class Circulation
         strSQL &= " from lib_ptuser u left join lib_ptmember m on u.memberid = m.memberid"
         strSQL &= " left join lib_pttype t on u.pttypeid = t.pttypeid"
         strSQL &= " where u.userid = :userid"
-        Dim dt As DataTable = _db.GetDatatable(strSQL, New SQLParam(":userid", userid, OracleDbType.Varchar2, 100))
-        If dt Is Nothing Then
-            _log.Log("getPublicPatronData: " & _db.ErrorMsg)
-            dt = New DataTable
-        End If
+        Dim dt As DataTable = GetUserTable(strSQL, userid)
         dt.TableName = "patron"
         Return dt
     End Function
@@ -522,12 +507,7 @@ Public Class Circulation
         strSQL &= " left join lib_bibinfo b on i.bibid = b.bibid"
         strSQL &= " where r.userid = :userid and r.requestflag in (0,1)"
         strSQL &= " order by r.requestdate, r.requesttime, r.requestid"
-        Dim db As New db
-        Dim dt As DataTable = db.GetDatatable(strSQL, New SQLParam(":userid", userid, OracleDbType.Varchar2, 100))
-        If dt Is Nothing Then
-            _log.Log("GetItemHold: " & db.ErrorMsg)
-            dt = New DataTable
-        End If
+        Dim dt As DataTable = GetUserTable(strSQL, userid)
         dt.TableName = "Holds"
         Return dt
     End Function

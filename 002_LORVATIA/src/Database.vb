@@ -20,17 +20,43 @@ Public Class db
         Return ConfigurationManager.ConnectionStrings("LORVATIA").ConnectionString
     End Function
 
+    ''' <summary>A command on conn with the values bound in order.</summary>
+    Friend Shared Function Command(sql As String, conn As OracleConnection, params() As SQLParam) As OracleCommand
+        Dim cmd As New OracleCommand(sql, conn)
+        If params IsNot Nothing Then
+            For Each p In params
+                cmd.Parameters.Add(New OracleParameter(p.ParameterName, p.DbType, p.Size) With {.Value = p.Value})
+            Next
+        End If
+        Return cmd
+    End Function
+
+    Friend Shared Function Rows(cmd As OracleCommand) As DataTable
+        Dim dt As New DataTable
+        Using da As New OracleDataAdapter(cmd)
+            da.Fill(dt)
+        End Using
+        Return dt
+    End Function
+
+    ' 0 when there is no row or a NULL.
+    Friend Shared Function Count(cmd As OracleCommand) As Integer
+        Dim v = cmd.ExecuteScalar()
+        If v Is Nothing OrElse IsDBNull(v) Then Return 0
+        Return CInt(v)
+    End Function
+
+    Friend Shared Function NonQuery(cmd As OracleCommand) As Boolean
+        cmd.ExecuteNonQuery()
+        Return True
+    End Function
+
     Private Function Run(Of T)(sql As String, params() As SQLParam, work As Func(Of OracleCommand, T), failed As T) As T
         errMsg_ = ""
         Try
             Using conn As New OracleConnection(ConnectionString())
                 conn.Open()
-                Using cmd As New OracleCommand(sql, conn)
-                    If params IsNot Nothing Then
-                        For Each p In params
-                            cmd.Parameters.Add(p.ToOracleParameter())
-                        Next
-                    End If
+                Using cmd = Command(sql, conn, params)
                     Return work(cmd)
                 End Using
             End Using
@@ -41,13 +67,7 @@ Public Class db
     End Function
 
     Public Function GetDatatable(sql As String, ParamArray params() As SQLParam) As DataTable
-        Return Run(sql, params, Function(cmd)
-                                    Dim dt As New DataTable
-                                    Using da As New OracleDataAdapter(cmd)
-                                        da.Fill(dt)
-                                    End Using
-                                    Return dt
-                                End Function, Nothing)
+        Return Run(sql, params, AddressOf Rows, Nothing)
     End Function
 
     Public Function GetDatatableWithName(sql As String, tableName As String) As DataTable
@@ -77,11 +97,7 @@ Public Class db
 
     ''' <summary>The first column of the first row as a number (a count); 0 when there is no row or an error.</summary>
     Public Function ExecuteScalar(sql As String, ParamArray params() As SQLParam) As Integer
-        Return Run(sql, params, Function(cmd)
-                                    Dim v = cmd.ExecuteScalar()
-                                    If v Is Nothing OrElse IsDBNull(v) Then Return 0
-                                    Return CInt(v)
-                                End Function, 0)
+        Return Run(sql, params, AddressOf Count, 0)
     End Function
 
     Public Function GetInteger(sql As String, ParamArray params() As SQLParam) As Integer
@@ -90,10 +106,7 @@ Public Class db
 
     ''' <summary>Runs a statement in its own transaction; True when it succeeded.</summary>
     Public Function Execute(sql As String, ParamArray params() As SQLParam) As Boolean
-        Return Run(sql, params, Function(cmd)
-                                    cmd.ExecuteNonQuery()
-                                    Return True
-                                End Function, False)
+        Return Run(sql, params, AddressOf NonQuery, False)
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -113,31 +126,17 @@ Public Class SQLParam
         DbType = type
         Me.Size = size
     End Sub
-
-    Friend Function ToOracleParameter() As OracleParameter
-        Return New OracleParameter(ParameterName, DbType, Size) With {.Value = Value}
-    End Function
 End Class
 
 Namespace Database
 
     ''' <summary>A bind value for DbConnection, bound by position like SQLParam.</summary>
     Public Class SQLParams
-        Public ParameterName As String
-        Public Value As Object
-        Public DbType As OracleDbType
-        Public Size As Integer
+        Inherits SQLParam
 
         Public Sub New(ByVal name As String, ByVal value As Object, ByVal type As OracleDbType, ByVal size As Integer)
-            ParameterName = name
-            Me.Value = value
-            DbType = type
-            Me.Size = size
+            MyBase.New(name, value, type, size)
         End Sub
-
-        Friend Function ToOracleParameter() As OracleParameter
-            Return New OracleParameter(ParameterName, DbType, Size) With {.Value = Value}
-        End Function
     End Class
 
     ''' <summary>
@@ -179,12 +178,7 @@ Namespace Database
                     own.Open()
                     conn = own
                 End If
-                Using cmd As New OracleCommand(sql, conn)
-                    If params IsNot Nothing Then
-                        For Each p In params
-                            cmd.Parameters.Add(p.ToOracleParameter())
-                        Next
-                    End If
+                Using cmd = db.Command(sql, conn, params)
                     Return work(cmd)
                 End Using
             Catch ex As Exception
@@ -195,31 +189,12 @@ Namespace Database
             End Try
         End Function
 
-        Private Shared Function Rows(cmd As OracleCommand) As DataTable
-            Dim dt As New DataTable
-            Using da As New OracleDataAdapter(cmd)
-                da.Fill(dt)
-            End Using
-            Return dt
-        End Function
-
         ' Nothing when there is no row, "" for a NULL.
         Private Shared Function Result(cmd As OracleCommand) As String
             Dim v = cmd.ExecuteScalar()
             If v Is Nothing Then Return Nothing
             If IsDBNull(v) Then Return ""
             Return v.ToString
-        End Function
-
-        Private Shared Function Count(cmd As OracleCommand) As Integer
-            Dim v = cmd.ExecuteScalar()
-            If v Is Nothing OrElse IsDBNull(v) Then Return 0
-            Return CInt(v)
-        End Function
-
-        Private Shared Function NonQuery(cmd As OracleCommand) As Boolean
-            cmd.ExecuteNonQuery()
-            Return True
         End Function
 
         Public Sub TransactionStart()
@@ -254,11 +229,11 @@ Namespace Database
         End Sub
 
         Public Function TransExecute(sql As String, ParamArray params() As SQLParams) As Boolean
-            Return Run(sql, params, True, AddressOf NonQuery, False)
+            Return Run(sql, params, True, AddressOf db.NonQuery, False)
         End Function
 
         Public Function TransGetRows(sql As String, ParamArray params() As SQLParams) As DataTable
-            Return Run(sql, params, True, AddressOf Rows, Nothing)
+            Return Run(sql, params, True, AddressOf db.Rows, Nothing)
         End Function
 
         Public Function TransGetResult(sql As String, ParamArray params() As SQLParams) As String
@@ -290,7 +265,7 @@ Namespace Database
         End Function
 
         Public Function GetRows(sql As String, ParamArray params() As SQLParams) As DataTable
-            Return Run(sql, params, False, AddressOf Rows, Nothing)
+            Return Run(sql, params, False, AddressOf db.Rows, Nothing)
         End Function
 
         Public Function GetResult(sql As String, ParamArray params() As SQLParams) As String
@@ -298,11 +273,11 @@ Namespace Database
         End Function
 
         Public Function Execute(sql As String, ParamArray params() As SQLParams) As Boolean
-            Return Run(sql, params, False, AddressOf NonQuery, False)
+            Return Run(sql, params, False, AddressOf db.NonQuery, False)
         End Function
 
         Public Function ExecuteScalar(sql As String, ParamArray params() As SQLParams) As Integer
-            Return Run(sql, params, False, AddressOf Count, 0)
+            Return Run(sql, params, False, AddressOf db.Count, 0)
         End Function
 
         Public Sub CloseConn(Optional ByVal unused As Object = Nothing)
