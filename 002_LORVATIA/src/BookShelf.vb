@@ -39,7 +39,7 @@ Public Class BookShelf
     ''' </summary>
     Public Function insertPinItem(ByVal userid As String, ByVal barcode As String) As String
         Dim db As New db
-        Dim itemid As String = db.GetString("select to_char(itemid) from lib_item where barcode = :barcode", New SQLParam(":barcode", barcode, OracleDbType.Varchar2, 100))
+        Dim itemid As String = GetItemID(barcode)
         If itemid = "" Then Return "Item not found"
 
         strSQL = "select count(*) from lib_pinitem where userid = :userid and itemid = :itemid"

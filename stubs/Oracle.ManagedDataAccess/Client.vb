@@ -164,15 +164,7 @@ Namespace Client
                                For i = 0 To r.FieldCount - 1
                                    Dim name = r.GetName(i).ToUpperInvariant()
                                    Dim col = table.Columns(name)
-                                   If col Is Nothing Then
-                                       Dim n = name
-                                       Dim k = 1
-                                       Do While table.Columns.Contains(n)
-                                           n = name & k
-                                           k += 1
-                                       Loop
-                                       col = table.Columns.Add(n, OracleFieldType(r.GetFieldType(i), schema(i).NumericPrecision, schema(i).NumericScale))
-                                   End If
+                                   If col Is Nothing Then col = table.Columns.Add(name, OracleFieldType(r.GetFieldType(i), schema(i).NumericPrecision, schema(i).NumericScale))
                                    cols.Add(col)
                                Next
                                Dim count = 0
