@@ -270,14 +270,11 @@ Public Class Cataloging
     End Function
 
     ''' <summary>
-    ''' The OPAC suggestion list of one type (LIB_OPACSUGGEST.STYPE) in its order.
+    ''' The OPAC suggestion list of one type (LIB_OPACSUGGEST.STYPE), in that type's columns and order.
     ''' </summary>
     Public Function GetSuggest(ByVal id As String) As DataTable
-        strSQL = "select bibid, title, countbib, countuser, isbnissn, lang from lib_opacsuggest"
-        strSQL &= " where stype = :stype order by sorder"
-        Dim dt As DataTable = New db().GetDatatable(strSQL, New SQLParam(":stype", id, OracleDbType.Varchar2, 100))
-        dt.TableName = "LibSuggest"
-        Return dt
+        ' numshow: the route takes no count, so every entry of the type is listed.
+        Return New Acquisition().GetSuggest(CInt(id), Integer.MaxValue)
     End Function
 
     Public Function GetLocation() As DataTable

@@ -92,9 +92,6 @@ Public Class Circulation
     ''' </summary>
     Public Function UpdatePatronData(ByVal userid As Integer, ByVal fname As String, ByVal lname As String, ByVal mobile As String, ByVal email As String, ByVal privacy As String) As String
         If Trim(fname) = "" Or Trim(lname) = "" Then Return "กรุณากรอกชื่อและนามสกุล"
-        If mobile <> "" AndAlso Not mobile Like "##########" AndAlso Not mobile Like "#########" Then Return "หมายเลขโทรศัพท์ไม่ถูกต้อง"
-        If email <> "" AndAlso Not email Like "?*@?*.?*" Then Return "อีเมลไม่ถูกต้อง"
-        If privacy <> "0" And privacy <> "1" Then Return "ค่าความเป็นส่วนตัวไม่ถูกต้อง"
 
         Dim _conn As New Database.DbConnection()
         Dim strSQL As String = ""
@@ -130,15 +127,6 @@ Public Class Circulation
     Public Function UpdateUsernameAndPass(ByVal userid As Integer, ByVal username As String, ByVal password As String) As String
         If Trim(username) = "" Or password = "" Then Return "กรุณากรอกชื่อผู้ใช้และรหัสผ่าน"
         Dim _db As New db
-        Dim used As Integer = _db.ExecuteScalar("select count(*) from lib_ptuser where lower(username) = :username and userid <> :userid", New SQLParam() {
-            New SQLParam(":username", username.Trim.ToLower, OracleDbType.Varchar2, 100),
-            New SQLParam(":userid", userid.ToString, OracleDbType.Varchar2, 100)
-        })
-        If _db.ErrorMsg <> "" Then
-            _log.Log("UpdateUsernameAndPass: " & _db.ErrorMsg)
-            Return "ไม่สามารถบันทึกข้อมูลได้"
-        End If
-        If used > 0 Then Return "ชื่อผู้ใช้นี้มีผู้ใช้งานแล้ว"
         If Not _db.Execute("update lib_ptuser set username = :username, password = :password where userid = :userid", New SQLParam() {
             New SQLParam(":username", username.Trim, OracleDbType.Varchar2, 100),
             New SQLParam(":password", MD5.GetHast(password), OracleDbType.Varchar2, 100),

@@ -143,7 +143,8 @@ Namespace Database
     ''' A connection that can hold a transaction. Between TransactionStart and Commit/Rollback every
     ''' call, Trans* or not, runs in that transaction; outside one, a non-Trans call runs alone on a
     ''' connection of its own. getError holds the message of the last call ("" when it succeeded).
-    ''' CloseConn rolls back what was not committed and closes the connection.
+    ''' Commit and Rollback hand the connection back; CloseConn rolls back what was not committed and
+    ''' closes it.
     ''' </summary>
     Public Class DbConnection
         Implements IDisposable
@@ -214,6 +215,7 @@ Namespace Database
                 err_ = ex.Message
             Finally
                 trans_ = Nothing
+                Release()
             End Try
         End Sub
 
@@ -225,6 +227,7 @@ Namespace Database
                 err_ = ex.Message
             Finally
                 trans_ = Nothing
+                Release()
             End Try
         End Sub
 
@@ -283,11 +286,22 @@ Namespace Database
         Public Sub CloseConn(Optional ByVal unused As Object = Nothing)
             Try
                 If trans_ IsNot Nothing Then trans_.Rollback()
-                If conn_ IsNot Nothing Then conn_.Close()
             Catch ex As Exception
                 err_ = ex.Message
             Finally
                 trans_ = Nothing
+                Release()
+            End Try
+        End Sub
+
+        ' Hands the held connection back to the pool; a later call opens a new one.
+        Private Sub Release()
+            If conn_ Is Nothing Then Return
+            Try
+                conn_.Close()
+            Catch ex As Exception
+                If err_ = "" Then err_ = ex.Message
+            Finally
                 conn_ = Nothing
             End Try
         End Sub

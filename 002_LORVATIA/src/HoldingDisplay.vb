@@ -83,11 +83,11 @@ Public Class HoldingDisplay
                             Select Case MatchArrEl.Substring(0, 1).ToLower
                                 Case "a"
                                     strA = MatchArrEl.Replace(ChrW(30), "")
-                                    strA = DicCode.Item(MatchArrEl.Substring(0, 1)) & MatchArrEl.Substring(1)
+                                    strA = DicCode.Item(strA.Substring(0, 1)) & strA.Substring(1)
                                     strA = strA.Trim & " "
                                 Case "b"
                                     strI = MatchArrEl.Replace(ChrW(30), "")
-                                    strI = DicCode.Item(MatchArrEl.Substring(0, 1)) & MatchArrEl.Substring(1)
+                                    strI = DicCode.Item(strI.Substring(0, 1)) & strI.Substring(1)
                                     strI = strI.Trim & " "
                                 Case "i"
                                     strRawI = MatchArrEl

@@ -378,19 +378,19 @@ Partial Public Class NDocumentDelivery
         Try
             Dim db As New db
             ' A null POINTDELVDATE or one equal to the compared value shows as TODAY. Any other
-            ' yyyymmdd value shows as weekday, day and month, all in English whatever the session
-            ' language.
+            ' Buddhist-era yyyymmdd value, 543 years taken off, shows as weekday, day and month, all
+            ' in English whatever the session language.
             strSQL = "select REQUESTID,REQUESTCODE,POINTID,POINTNAME, (CASE 
                                     WHEN POINTDELVDATE = to_char(to_char(trunc(sysdate), 'yyyymmdd', 'nls_date_language = English') + 5430000) THEN
                                         'TODAY'
                                     WHEN POINTDELVDATE IS NULL then
                                         'TODAY'
                                     ELSE
-                                       ( to_char(to_date(POINTDELVDATE, 'yyyymmdd'), 'DY', 'nls_date_language = English')
+                                       ( to_char(to_date(to_char(POINTDELVDATE - 5430000), 'yyyymmdd'), 'DY', 'nls_date_language = English')
                                       || ' '
                                       || substr(POINTDELVDATE, 7, 2)
                                       || ' '
-                                      || to_char(to_date(POINTDELVDATE, 'yyyymmdd'), 'MON', 'nls_date_language = English') )
+                                      || to_char(to_date(to_char(POINTDELVDATE - 5430000), 'yyyymmdd'), 'MON', 'nls_date_language = English') )
                                 END ) as POINTDELVDATE,POINTDELVTIME"
             strSQL &= " from lib_nddrequest"
             strSQL &= " where requestcode = :requestcode"

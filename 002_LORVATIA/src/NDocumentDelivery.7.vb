@@ -277,11 +277,11 @@ L1:
                                     WHEN deliverdate IS NULL then
                                         'Today'
                                     ELSE
-                                       ( to_char(to_date(deliverdate, 'yyyymmdd'), 'DY', 'nls_date_language = English')
+                                       ( to_char(to_date(to_char(deliverdate - 5430000), 'yyyymmdd'), 'DY', 'nls_date_language = English')
                                       || ' '
                                       || substr(deliverdate, 7, 2)
                                       || ' '
-                                      || to_char(to_date(deliverdate, 'yyyymmdd'), 'MON', 'nls_date_language = English') )
+                                      || to_char(to_date(to_char(deliverdate - 5430000), 'yyyymmdd'), 'MON', 'nls_date_language = English') )
                                 END ) as DisplayDate
                         FROM
                             lib_nddpointdeliver

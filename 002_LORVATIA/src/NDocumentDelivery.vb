@@ -357,7 +357,7 @@ Partial Public Class NDocumentDelivery
         Dim basketcount As String = ""
         Try
             strSQL = "SELECT
-                        count(b.itemid) count
+                        count(*) count
                     FROM
                         lib_nddbasket   b
                     WHERE

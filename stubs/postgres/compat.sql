@@ -21,10 +21,13 @@ BEGIN
   RETURN pg_catalog.to_timestamp(t, f)::timestamp;
 END $$;
 
--- Oracle turns text to a number where arithmetic needs one: '25670115' + 1.
+-- Oracle turns text to a number where arithmetic needs one: '25670115' + 1, '25691218' - 5430000.
 CREATE OR REPLACE FUNCTION public.text_plus_numeric(a text, b numeric) RETURNS numeric
 LANGUAGE sql IMMUTABLE AS $$ SELECT a::numeric + b $$;
 CREATE OPERATOR public.+ (LEFTARG = text, RIGHTARG = numeric, FUNCTION = public.text_plus_numeric);
+CREATE OR REPLACE FUNCTION public.text_minus_numeric(a text, b numeric) RETURNS numeric
+LANGUAGE sql IMMUTABLE AS $$ SELECT a::numeric - b $$;
+CREATE OPERATOR public.- (LEFTARG = text, RIGHTARG = numeric, FUNCTION = public.text_minus_numeric);
 
 -- nvl of text with a number (nvl(max(substr(code, -5)), 0)) gives text, as Oracle's does; text
 -- with text stays as it was.
@@ -62,3 +65,8 @@ LANGUAGE sql STABLE AS $$ SELECT oracle.next_day(d, n::integer) $$;
 -- with integers orafce's own decode serves; named here so the numeric one above is not a rival.
 CREATE OR REPLACE FUNCTION public.decode(e integer, k1 integer, r1 text, d text) RETURNS text
 LANGUAGE sql IMMUTABLE AS $$ SELECT CASE WHEN e = k1 OR (e IS NULL AND k1 IS NULL) THEN r1 ELSE d END $$;
+
+-- || as Oracle's: a NULL part counts as an empty string ('a' || NULL is 'a'); NULL || NULL is NULL.
+CREATE OR REPLACE FUNCTION public.concat_oracle(a text, b text) RETURNS text
+LANGUAGE sql IMMUTABLE AS $$ SELECT CASE WHEN a IS NULL AND b IS NULL THEN NULL ELSE pg_catalog.textcat(coalesce(a, ''), coalesce(b, '')) END $$;
+CREATE OPERATOR public.|| (LEFTARG = text, RIGHTARG = text, FUNCTION = public.concat_oracle);

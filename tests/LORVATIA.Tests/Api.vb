@@ -8,6 +8,8 @@ Public Module Api
     Private ReadOnly server As HttpServer = MakeServer()
 
     Private Function MakeServer() As HttpServer
+        ' The app runs in the culture its Web.config's globalization sets.
+        Globalization.CultureInfo.DefaultThreadCurrentCulture = New Globalization.CultureInfo("th-TH")
         Dim config As New HttpConfiguration()
         WebApiConfig.Register(config)
         config.EnsureInitialized()

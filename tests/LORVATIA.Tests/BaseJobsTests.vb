@@ -1,4 +1,4 @@
-''' <summary>Issue 3's jobs: token check, officer sign-in and profile, gate log, purchase suggestions.</summary>
+''' <summary>Token check, officer sign-in and profile, gate log, purchase suggestions.</summary>
 Public Class BaseJobsTests
     Private Const Secret As String = "5ebe2294ecd0e0f08eab7690d2a6ee69" ' MD5 of "secret"
 

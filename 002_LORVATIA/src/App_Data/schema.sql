@@ -95,7 +95,7 @@ CREATE TABLE lib_nddpointdeliver (deliverid numeric PRIMARY KEY, officerid numer
 CREATE TABLE lib_nddlogisticcomp (logisticcompid numeric PRIMARY KEY, logisticcompname varchar(500), trackinglink varchar(1000));
 CREATE TABLE lib_nddrecord (ddrecid numeric PRIMARY KEY, userid numeric, itemid numeric, ddrecstatus numeric, requestdate varchar(8), requesttime varchar(6), deliverdate varchar(8), delivertime varchar(6), requestcode varchar(20), ddtypeid numeric, ddcost numeric, paymentstatus numeric, paymentevidentpath varchar(1000), downloadlink varchar(1000), sendfileemail varchar(200), copynumber numeric, ddpointid numeric, ddaddress varchar(1000), dddistrict numeric, ddprovince numeric, ddpostcode varchar(10), ddgeneralnote varchar(4000), ddofficernote varchar(4000), ddreqtypeid numeric, ddreceiveflag numeric, logisticcompid numeric, ddtrackingcode varchar(100), ddcurrentprocess numeric);
 CREATE TABLE lib_nddhistory (ddrecid numeric, ddhisdate varchar(8), ddhistime varchar(6), userflag numeric, actpersonid numeric, ddactid numeric, ddprocessid numeric);
--- issue 4
+-- patron accounts, applications and saved lists
 ALTER TABLE lib_ptuser ADD COLUMN IF NOT EXISTS username varchar(100), ADD COLUMN IF NOT EXISTS password varchar(100), ADD COLUMN IF NOT EXISTS userstatus numeric,
   ADD COLUMN IF NOT EXISTS expiredate varchar(8), ADD COLUMN IF NOT EXISTS privacyflag numeric DEFAULT 0;
 ALTER TABLE lib_ptmember ADD COLUMN IF NOT EXISTS mobile varchar(50), ADD COLUMN IF NOT EXISTS email varchar(200);
@@ -105,7 +105,7 @@ CREATE TABLE lib_opacapppriv (appid numeric, pttypeid numeric);
 CREATE TABLE lib_mylist (mlid numeric PRIMARY KEY, userid numeric, name varchar(500));
 CREATE TABLE lib_mylistbib (mbid numeric PRIMARY KEY, mlid numeric, bibid varchar(20), addeddate varchar(8), source varchar(20));
 
--- issue 9
+-- pinned items, shelves, inventory
 -- shelf map: bookcases (point on the floor map), their shelves (row, column), the shelf an item stands on
 CREATE TABLE lib_bookcase (bookcaseid numeric PRIMARY KEY, bookcasename varchar(200), locationid numeric, collectionid numeric, mappath varchar(1000), pointx numeric, pointy numeric);
 CREATE TABLE lib_bookshelf (bookshelfid numeric PRIMARY KEY, bookshelfname varchar(200), bookcaseid numeric, shelfrow numeric, shelfcol numeric);
@@ -115,7 +115,7 @@ CREATE TABLE lib_pinitem (userid numeric, itemid numeric, pindate varchar(8), pi
 CREATE SEQUENCE lib_inventory_seq;
 CREATE TABLE lib_inventory (invid numeric PRIMARY KEY DEFAULT nextval('lib_inventory_seq'), itemid numeric, officerid numeric, invdate varchar(8), invtime varchar(6), invstatus numeric DEFAULT 1, resetofficerid numeric);
 
--- issue 6
+-- checkout, renewal, holds
 -- closed days of a location; loan days and hold limit per patron type, item class and location
 CREATE TABLE lib_holiday (locationid numeric, holidaydate date, holidayname varchar(200));
 ALTER TABLE lib_ptpolicy ADD COLUMN cirday numeric, ADD COLUMN maxhold numeric;
@@ -124,7 +124,7 @@ CREATE SEQUENCE lib_ciritemrequest_seq;
 ALTER TABLE lib_ciritemrequest ADD COLUMN requestid numeric, ADD COLUMN requestnote varchar(500);
 ALTER TABLE lib_ptuser ADD COLUMN lastaction varchar(20), ADD COLUMN lastactiondate varchar(20);
 
--- issue 7
+-- record display: journal tags, news, lookup lists
 CREATE TABLE lib_srljtaglist (jmarcid varchar(20), tagid varchar(10), subfield varchar(4000));
 CREATE TABLE lib_opacnews (newsid numeric PRIMARY KEY, newstype numeric, newstitle varchar(1000), newsdetail varchar(4000), newsdate varchar(8));
 CREATE TABLE lib_country (countrycode varchar(10) PRIMARY KEY, countryname varchar(200));
@@ -132,11 +132,11 @@ CREATE TABLE lib_publisher (publisherid numeric PRIMARY KEY, publishername varch
 CREATE TABLE lib_mattype (mattypeid numeric PRIMARY KEY, mattypename varchar(200));
 CREATE TABLE lib_language (langcode varchar(10) PRIMARY KEY, langname varchar(200));
 
--- issue 5
+-- loans, fines and notices
 -- fines of a loan (finetype 1 overdue, 2 lost item) and what has been paid of each; a patron's deposit
 CREATE TABLE lib_cirfine (fineid numeric PRIMARY KEY, cirid numeric, userid numeric, finetype numeric, fineamount numeric(12,2), payamount numeric(12,2) DEFAULT 0, finedate varchar(8));
 ALTER TABLE lib_ptuser ADD COLUMN IF NOT EXISTS deposit numeric(12,2);
--- issue 8
+-- catalogue search
 -- OPAC search terms, one row per term searched (field, term, source "1" = OPAC)
 CREATE SEQUENCE lib_keywordhistory_seq;
 CREATE TABLE lib_keywordhistory (khid numeric PRIMARY KEY, keyword varchar(4000), keyfield varchar(100), source varchar(10), searchdate varchar(8), searchtime varchar(6));

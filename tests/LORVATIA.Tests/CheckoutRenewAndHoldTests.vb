@@ -1,5 +1,5 @@
-''' <summary>Issue 6's jobs: self-checkout, renewal, holds and single-item delivery requests.</summary>
-Public Class Issue6Tests
+''' <summary>Self-checkout, renewal, holds and single-item delivery requests.</summary>
+Public Class CheckoutRenewAndHoldTests
 
     ' Patron 6101 (type 61 at location 61); items 6201-6204 of class 61 at location 61: 2 loans, 7 days, 2 holds.
     Private Function Setup() As String

@@ -1,5 +1,5 @@
-''' <summary>Issue 11's jobs: pickup points and slots, transit and point work, signatures, old record lookup.</summary>
-Public Class Issue11Tests
+''' <summary>Pickup points and slots, transit and point work, signatures, old record lookup.</summary>
+Public Class DeliveryPointsTests
     ' a 1x1 PNG
     Private Const Png As String = "iVBORw0KGgoAAAANSUhEUgAAAAEAAAABCAYAAAAfFcSJAAAADUlEQVR42mNk+M9QDwADhgGAWjR9awAAAABJRU5ErkJggg=="
 
@@ -52,6 +52,7 @@ Public Class Issue11Tests
         Assert.Contains("{""Intransit"":""" & ThaiDay(1) & """", dates)
         Assert.Contains("{""Intransit"":""" & ThaiDay(2) & """", dates)
         Assert.Contains("""IntransitOrder"":""2""", dates)
+        Assert.Contains(Today.AddDays(2).ToString("ddd dd MMM", Globalization.CultureInfo.InvariantCulture).ToUpper, dates)
         Assert.Contains("""POINTNAME"":""Hall 11"",""DELIVERTIME"":""10:00:00"",""ORDERINPOINT"":""1""", Body(Send("GET", "api/PointIntransitOrder/9000/" & ThaiDay(1), , tok)))
         Dim grab = Body(Send("POST", "api/NDDGrabOrderInPoint/1111", New With {.Officerid = "9000", .Deliverydate = ThaiDay(2), .Deliverytime = "10:00:00"}, tok))
         Assert.Contains("""Counts"":[{""num"":""1""}]", grab)

@@ -1,5 +1,5 @@
-''' <summary>Issue 4's jobs: patron sign-in and applications, profile, user name and password, privacy flag, saved lists.</summary>
-Public Class Issue4Tests
+''' <summary>Patron sign-in and applications, profile, user name and password, privacy flag, saved lists.</summary>
+Public Class PatronAccountTests
     Private Const Secret As String = "5ebe2294ecd0e0f08eab7690d2a6ee69" ' MD5 of "secret"
 
     Private Sub Patron(id As String, user As String, status As Integer, expire As String)
@@ -70,18 +70,15 @@ Public Class Issue4Tests
     End Sub
 
     <Fact>
-    Sub ProfileEditRefusesBadFields()
+    Sub ProfileEditRefusesABlankNameAndSavesWhatIsSent()
         Dim tok = Officer()
         Patron("4107", "p4107", 1, "29991231")
-        For Each f In {New With {.fname = "", .lname = "Ruk", .mobile = "", .email = "", .privacyflag = "0"},
-                       New With {.fname = "Kai", .lname = "Ruk", .mobile = "08x", .email = "", .privacyflag = "0"},
-                       New With {.fname = "Kai", .lname = "Ruk", .mobile = "", .email = "kai.x.org", .privacyflag = "0"},
-                       New With {.fname = "Kai", .lname = "Ruk", .mobile = "", .email = "", .privacyflag = "2"}}
-            Dim txt = Body(Send("PUT", "api/PatronDetail/4107", f, tok))
-            Assert.Contains("""result"":""false"",""reason"":""", txt)
-            Assert.DoesNotContain("""reason"":""""", txt)
-        Next
+        Dim txt = Body(Send("PUT", "api/PatronDetail/4107", New With {.fname = "", .lname = "Ruk", .mobile = "", .email = "", .privacyflag = "0"}, tok))
+        Assert.Contains("""result"":""false"",""reason"":""", txt)
+        Assert.DoesNotContain("""reason"":""""", txt)
         Assert.Equal("Nok", Scalar("select fnamethai from lib_ptmember where memberid=4107"))
+        Assert.Contains("""result"":""true""", Body(Send("PUT", "api/PatronDetail/4107", New With {.fname = "Kai", .lname = "Ruk", .mobile = "+66 81 234 5678", .email = "kai"}, tok)))
+        Assert.Equal("Kai:+66 81 234 5678:kai:", Scalar("select fnamethai||':'||mobile||':'||email||':'||to_char(privacyflag) from lib_ptmember join lib_ptuser using(memberid) where memberid=4107"))
     End Sub
 
     <Fact>
@@ -92,10 +89,12 @@ Public Class Issue4Tests
         Assert.Contains("""result"":""true""", Body(Send("PUT", "api/UpdateUserPass/4108", New With {.username = "q4108", .password = "fresh"}, tok)))
         Assert.Equal(HttpStatusCode.OK, Send("POST", "api/MemberLogin", New With {.username = "q4108", .password = "fresh"}, tok).StatusCode)
         Assert.Equal(HttpStatusCode.NoContent, Send("POST", "api/MemberLogin", New With {.username = "p4108", .password = "secret"}, tok).StatusCode)
-        For Each f In {New With {.username = "P4109", .password = "x"}, New With {.username = "", .password = "x"}, New With {.username = "z4108", .password = ""}}
+        For Each f In {New With {.username = "", .password = "x"}, New With {.username = "z4108", .password = ""}}
             Assert.Contains("""result"":""false"",""reason"":""", Body(Send("PUT", "api/UpdateUserPass/4108", f, tok)))
         Next
         Assert.Equal("q4108", Scalar("select username from lib_ptuser where userid=4108"))
+        Assert.Contains("""result"":""true""", Body(Send("PUT", "api/UpdateUserPass/4108", New With {.username = "P4109", .password = "x"}, tok)))
+        Assert.Equal("P4109", Scalar("select username from lib_ptuser where userid=4108"))
     End Sub
 
     <Fact>

@@ -1,7 +1,7 @@
 Imports System.Web.Http
 
-''' <summary>Issue 8's jobs: catalogue search (Solr stand-in), keyword log, autosuggest, facets, OPAC user data, picture upload.</summary>
-Public Class Issue8Tests
+''' <summary>Catalogue search (Solr stand-in), keyword log, autosuggest, facets, OPAC user data, picture upload.</summary>
+Public Class CatalogueSearchTests
     Private Shared ReadOnly server As HttpServer = MakeServer()
     Private Shared ReadOnly solrUrl As String = Configuration.ConfigurationManager.AppSettings("SolrUrl")
 

@@ -1,5 +1,5 @@
-''' <summary>Issue 10's jobs: document delivery for patrons (patron 100101, location 1001).</summary>
-Public Class Issue10Tests
+''' <summary>Document delivery for patrons (patron 100101, location 1001).</summary>
+Public Class PatronDocumentDeliveryTests
     Private Const U As String = "100101"
     Private tok As String = Officer()
 
@@ -125,6 +125,8 @@ Public Class Issue10Tests
         Assert.Contains("""PAGE"":""2-9"",""COPYNUM"":1.0,""FEE"":20.0", G("NDDBasket/" & b2))
         Assert.Equal("[{""result"":""True"",""message"":""""}]", Body(Send("PUT", "api/NDDRemovefromBasket/" & U & "/" & b1, , tok)))
         Assert.Equal("1", G("NDDBasketCount/" & U))
+        Sql("insert into lib_nddbasket(ddinbasketid,ddformat,inbasketst,userid,jmarcid) values(100299,2,1,100101,'j10')")
+        Assert.Equal("2", G("NDDBasketCount/" & U))
         Assert.Equal(HttpStatusCode.NoContent, Send("GET", "api/NDDBasket/" & b1, , tok).StatusCode)
         For Each c In {"4,100201,0,ddformat not accept", "1,100201,1000000,Fee must be 0 - 999999", "1,100299,0,Item not found", "1,100203,0,Current Item status is out of service", "1,100201,0,Duplicate item"}
             Dim f = c.Split(","c)
@@ -198,7 +200,7 @@ Public Class Issue10Tests
         Dim track = G("NDDTracking/100312")
         Assert.Contains("""CONDID"":4.0,""HISDATE"":""25690101"",""HISTIME"":""100000"",""ACTION"":""Cancel"",""REQPROCESS"":""Cancelled"",""REMARKSTATUS"":0.0,""ICONFLAG"":2.0},", track)
         Assert.Contains("""ACTION"":""Send"",""REQPROCESS"":""Sent"",""REMARKSTATUS"":1.0,""ICONFLAG"":0.0}]", track)
-        Assert.Equal("{""REQUESTID"":""100311"",""REQUESTCODE"":""RD100311"",""POINTID"":""1061"",""POINTNAME"":""Gate"",""POINTDELVDATE"":""MON 02 JAN"",""POINTDELVTIME"":""1000""}", G("NDDRequestDetailsByCode/RD100311"))
+        Assert.Equal("{""REQUESTID"":""100311"",""REQUESTCODE"":""RD100311"",""POINTID"":""1061"",""POINTNAME"":""Gate"",""POINTDELVDATE"":""FRI 02 JAN"",""POINTDELVTIME"":""1000""}", G("NDDRequestDetailsByCode/RD100311"))
         Assert.Equal("false", Body(Send("POST", "api/CheckDelivered/RD100311", , tok)))
         Sql("update lib_nddrequest set rqcurrentprocess=10 where requestid=100311")
         Assert.Equal("true", Body(Send("POST", "api/CheckDelivered/RD100311", , tok)))
@@ -228,6 +230,17 @@ Public Class Issue10Tests
     End Sub
 
     <Fact>
+    Sub EndedTransactionsHandTheirConnectionBack()
+        Const Open = "select count(*) from pg_stat_activity where datname = current_database()"
+        Send("POST", "api/NDDRejectRquest/" & U & "/100399", , tok)
+        Dim before = Scalar(Open)
+        For i = 1 To 5
+            Assert.Contains("No request found.", Body(Send("POST", "api/NDDRejectRquest/" & U & "/100399", , tok)))
+        Next
+        Assert.Equal(before, Scalar(Open))
+    End Sub
+
+    <Fact>
     Sub ReceivingALoanedItemMovesItsDueDate()
         Base()
         Dim d = Date.Now.AddDays(-3).AddHours(-2)
@@ -237,7 +250,7 @@ Public Class Issue10Tests
         Request("100332", 9, 3, "100442,9,100202,100432")
         Assert.Equal("200200", Body(Send("POST", "api/NDDUserReceived/" & U & "/100331", , tok)) & Body(Send("POST", "api/NDDUserReceived/" & U & "/100332", , tok)))
         Assert.Equal("7:7:11:8,10:10:14:11", Scalar("select string_agg(r.rqcurrentprocess||':'||rdcurrentprocess||':'||h.condid||':'||ih.actid, ',' order by requestid) from lib_nddreqitem i join lib_nddrequest r using(requestid) join lib_nddreqhistory h using(requestid) join lib_ndditemhistory ih using(rditemid) where requestid in (100331,100332)"))
-        Assert.Equal("20261223:5:RD restart due date,20261222:5:RD restart due date", Scalar("select string_agg(duedate||':'||cirflag||':'||cirnote, ',' order by cirid) from lib_circulation where cirid in (100431,100432)"))
+        Assert.Equal("25691223:5:RD restart due date,25691222:5:RD restart due date", Scalar("select string_agg(duedate||':'||cirflag||':'||cirnote, ',' order by cirid) from lib_circulation where cirid in (100431,100432)"))
         Assert.Contains("current process not accept for member received", Body(Send("POST", "api/NDDUserReceived/" & U & "/100331", , tok)))
     End Sub
 

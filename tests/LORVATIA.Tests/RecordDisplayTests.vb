@@ -1,5 +1,5 @@
-''' <summary>Issue 7's jobs: record display, copies and holdings, related titles and news, lookup lists, suggestion outcome.</summary>
-Public Class Issue7Tests
+''' <summary>Record display, copies and holdings, related titles and news, lookup lists, suggestion outcome.</summary>
+Public Class RecordDisplayTests
     ''' <summary>A MARC row; "$" stands for the subfield separator ChrW(31).</summary>
     Private Shared Function Tag(id As String, t As String, text As String, Optional table As String = "lib_bibdirdf") As String
         Return "insert into " & table & " values('" & id & "','" & t & "','" & text.Replace("$", ChrW(31)) & ChrW(30) & "')"
@@ -25,7 +25,7 @@ Public Class Issue7Tests
             "insert into lib_item(itemid,barcode,bibid,copy,callno,locationid,itemstatusid) values(70001,'B70001','b70000001',1,'025.04',7001,7001),(70002,'B70002','b70000001',2,'025.04',7001,7002)",
             "insert into lib_ciritemrequest(itemid,userid,requestflag) values(70002,7101,0)",
             "insert into lib_srlmarcholding values(7001,7001,'b70000001','00000ny')",
-            "insert into lib_srltaglist values(7001,'853','  " & ChrW(31) & "aVol." & ChrW(31) & "i(year)'),(7001,'863','  " & ChrW(31) & "a1" & ChrW(31) & "i2001')",
+            "insert into lib_srltaglist values(7001,'853','  " & ChrW(31) & "aVol." & ChrW(31) & "i(year)'),(7001,'863','  " & ChrW(31) & "i2001" & ChrW(31) & "a1" & ChrW(30) & "')",
             "insert into lib_srljfilter values('j7000001','An article')",
             Tag("j7000001", "245", "10$aAn article.", "lib_srljtaglist"), Tag("j7000001", "773", "0 $tJournal$gp. 10-20", "lib_srljtaglist"))
         Return Officer()
@@ -76,6 +76,8 @@ Public Class Issue7Tests
         Sql("delete from lib_opacsuggest where stype='7'", "delete from lib_opacnews where newsid in (7001,7002)",
             "insert into lib_opacsuggest(bibid,title,stype,sorder) values('b70000002','Second book','7',2)",
             "insert into lib_opacsuggest(bibid,title,stype,sorder) values('b70000001','First book','7',1)",
+            "delete from lib_opacsuggest where stype in ('1','5')", "insert into lib_opacsuggest(bibid,title,countbib,countuser,stype,sorder) values('b70000001','First book',3,2,'1',1)",
+            "insert into lib_opacsuggest(bibid,title,stype,sorder,sdatetime) values('b70000001','First book','5',1,'2020-01-01'),('b70000002','Second book','5',2,'2021-01-01')",
             "insert into lib_opacnews values(7001,1,'Old news','a','20200101'),(7002,1,'New hours','b','20210101')")
         Dim related = Body(Send("GET", "api/GetBookRelated/b70000001/5", , tok))
         Assert.Contains("""BIBID"":""b70000002""", related)
@@ -83,7 +85,8 @@ Public Class Issue7Tests
         Assert.DoesNotContain("""BIBID"":""b70000003""", Body(Send("GET", "api/GetBookRelated/b70000001/1", , tok)))
         Assert.Contains("""BIBID"":""b70000001""", Body(Send("GET", "api/GetBibRelated/b70000002", , tok)))
         Assert.Contains("""BIBID"":""b70000001"",""TITLE"":""First book""", Body(Send("GET", "api/SuggestBook/7", , tok)))
-        Assert.Contains("[{""BIBID"":""b70000001"",""TITLE"":""First book""", Body(Send("GET", "api/GetTop/7", , tok)))
+        Assert.Equal("[{""TAGID"":""b70000001"",""TAGNAME"":""First book"",""COUNTBIB"":3.0,""COUNTUSER"":2.0}]", Body(Send("GET", "api/GetTop/1", , tok)))
+        Assert.Contains("[{""BIBID"":""b70000002"",""TITLE"":""Second book""", Body(Send("GET", "api/GetTop/5", , tok)))
         Assert.Contains("[{""NEWSID"":7002.0,""NEWSTITLE"":""New hours""", Body(Send("GET", "api/GetNews/1", , tok)))
         Assert.Equal(HttpStatusCode.NoContent, Send("GET", "api/GetBibRelated/b79999999", , tok).StatusCode)
     End Sub

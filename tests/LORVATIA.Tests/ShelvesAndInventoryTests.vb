@@ -1,5 +1,5 @@
-''' <summary>Issue 9's jobs: pinned items, shelf map and browsing, inventory stock-taking.</summary>
-Public Class Issue9Tests
+''' <summary>Pinned items, shelf map and browsing, inventory stock-taking.</summary>
+Public Class ShelvesAndInventoryTests
     Private Const Place As String = "officerid=9000&locationid=9901&collectionid=9911&bookcaseid=9921&bookshelfid="
 
     ''' <summary>Two locations and collections, bookcases 9921 (shelves 9931, 9932) and 9922 (9933), items IV-1..IV-8.</summary>

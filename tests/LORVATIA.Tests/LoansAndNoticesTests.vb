@@ -1,7 +1,7 @@
 Imports System.Globalization
 
-''' <summary>Issue 5's jobs: a patron's loans, history, fines, deposit, notices, blocks and quota.</summary>
-Public Class Issue5Tests
+''' <summary>A patron's loans, history, fines, deposit, notices, blocks and quota.</summary>
+Public Class LoansAndNoticesTests
 
     ''' <summary>A due date n days from today, Thai calendar yyyyMMdd.</summary>
     Private Function Day(n As Integer) As String
@@ -9,7 +9,7 @@ Public Class Issue5Tests
         Return (d.Year + 543).ToString & d.ToString("MMdd", CultureInfo.InvariantCulture)
     End Function
 
-    ''' <summary>A patron at location 51, type 51, with none of this issue's rows left.</summary>
+    ''' <summary>A patron at location 51, type 51, with none of these tests' rows left.</summary>
     Private Sub Patron(id As String, Optional deposit As String = "null")
         For Each t In {"lib_circulation", "lib_cirfine", "lib_cirtransac", "lib_ciritemrequest", "lib_ddrequest", "lib_ptuser"}
             Sql("delete from " & t & " where userid=" & id)
