@@ -138,13 +138,7 @@ Public Class CirPatron
         End If
         strSQL = "select q.*, q.maxcirnum - q.borrownum as remain from (" & strSQL & ") q"
 
-        Dim db As New db
-        Dim dt As DataTable = db.GetDatatable(strSQL, param.ToArray)
-        If IsNothing(dt) Then
-            _log.Log("getCheckoutQuota: " & db.ErrorMsg)
-            dt = New DataTable
-        End If
-        Return dt
+        Return GetRowsOrEmpty("getCheckoutQuota", strSQL, param.ToArray)
     End Function
 
     ''' <summary>

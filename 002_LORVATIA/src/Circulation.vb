@@ -77,12 +77,7 @@ Public Class Circulation
     End Function
 
     Public Function GetPatronType() As DataTable
-        Dim _db As New db
-        Dim dt As DataTable = _db.GetDatatable("select pttypeid, pttypename from lib_pttype order by pttypeid")
-        If dt Is Nothing Then
-            _log.Log("GetPatronType: " & _db.ErrorMsg)
-            dt = New DataTable
-        End If
+        Dim dt As DataTable = GetRowsOrEmpty("GetPatronType", "select pttypeid, pttypename from lib_pttype order by pttypeid")
         dt.TableName = "pttype"
         Return dt
     End Function
@@ -308,13 +303,7 @@ Public Class Circulation
 
     ' Runs a select that takes only the userid; an error is logged and gives an empty table.
     Private Function GetUserTable(ByVal strSQL As String, ByVal userid As String) As DataTable
-        Dim db As New db
-        Dim dt As DataTable = db.GetDatatable(strSQL, New SQLParam(":userid", userid, OracleDbType.Varchar2, 100))
-        If IsNothing(dt) Then
-            _log.Log("Circulation: " & db.ErrorMsg)
-            dt = New DataTable
-        End If
-        Return dt
+        Return GetRowsOrEmpty("Circulation", strSQL, New SQLParam(":userid", userid, OracleDbType.Varchar2, 100))
     End Function
 
     ''' <summary>

@@ -209,20 +209,20 @@ Namespace Database
 
         Public Sub TransactionCommit()
             err_ = ""
-            Try
-                If trans_ IsNot Nothing Then trans_.Commit()
-            Catch ex As Exception
-                err_ = ex.Message
-            Finally
-                trans_ = Nothing
-                Release()
-            End Try
+            EndTransaction(True)
         End Sub
 
         Public Sub TransactionRollback()
             err_ = ""
+            EndTransaction(False)
+        End Sub
+
+        ' Commits or rolls back the open transaction, then hands the connection back.
+        Private Sub EndTransaction(commit As Boolean)
             Try
-                If trans_ IsNot Nothing Then trans_.Rollback()
+                If trans_ IsNot Nothing Then
+                    If commit Then trans_.Commit() Else trans_.Rollback()
+                End If
             Catch ex As Exception
                 err_ = ex.Message
             Finally
@@ -284,14 +284,7 @@ Namespace Database
         End Function
 
         Public Sub CloseConn(Optional ByVal unused As Object = Nothing)
-            Try
-                If trans_ IsNot Nothing Then trans_.Rollback()
-            Catch ex As Exception
-                err_ = ex.Message
-            Finally
-                trans_ = Nothing
-                Release()
-            End Try
+            EndTransaction(False)
         End Sub
 
         ' Hands the held connection back to the pool; a later call opens a new one.

@@ -11,13 +11,7 @@ Public Class Fine
         strSQL &= " left join lib_item i on c.itemid = i.itemid left join lib_bibinfo b on i.bibid = b.bibid "
         strSQL &= " left join lib_cirpaymenttype t on f.cpid = t.cpid "
         strSQL &= " where f.userid = :userid order by f.transacdate desc, f.transactime desc, f.invoiceid"
-        Dim db As New db
-        Dim dt As DataTable = db.GetDatatable(strSQL, New SQLParam(":userid", userid, OracleDbType.Varchar2, 100))
-        If IsNothing(dt) Then
-            _log.Log("GetPayHistory: " & db.ErrorMsg)
-            dt = New DataTable
-        End If
-        Return dt
+        Return GetRowsOrEmpty("GetPayHistory", strSQL, New SQLParam(":userid", userid, OracleDbType.Varchar2, 100))
     End Function
 
 End Class

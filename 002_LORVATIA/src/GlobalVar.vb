@@ -64,6 +64,19 @@ Public Module GlobalVar
         Return GetServerDateTime("hh24miss", True)
     End Function
 
+    ''' <summary>
+    ''' The rows of a select; an error is logged under label and gives an empty table.
+    ''' </summary>
+    Public Function GetRowsOrEmpty(ByVal label As String, ByVal sql As String, ParamArray params() As SQLParam) As DataTable
+        Dim _db As New db
+        Dim dt As DataTable = _db.GetDatatable(sql, params)
+        If dt Is Nothing Then
+            _log.Log(label & ": " & _db.ErrorMsg)
+            dt = New DataTable
+        End If
+        Return dt
+    End Function
+
     Public Function getParameter(ByVal key As String) As String
         Dim _db As New db
         Dim result As String = _db.GetString("select value from lib_parameter where key = :key", New SQLParam() {New SQLParam(":key", key, OracleDbType.Varchar2, 100)})
@@ -101,12 +114,7 @@ Public Module GlobalVar
     ''' The applications of the officer program, as rows of LIB_OFFICERAPP.
     ''' </summary>
     Public Function GetOfficerApplication() As DataTable
-        Dim _db As New db
-        Dim dt As DataTable = _db.GetDatatable("select appid, appname from lib_officerapp order by appid")
-        If dt Is Nothing Then
-            _log.Log("GetOfficerApplication: " & _db.ErrorMsg)
-            dt = New DataTable
-        End If
+        Dim dt As DataTable = GetRowsOrEmpty("GetOfficerApplication", "select appid, appname from lib_officerapp order by appid")
         dt.TableName = "application"
         Return dt
     End Function
@@ -115,12 +123,7 @@ Public Module GlobalVar
     ''' The applications of the member (OPAC) program, as rows of LIB_OPACAPP.
     ''' </summary>
     Public Function GetApplication() As DataTable
-        Dim _db As New db
-        Dim dt As DataTable = _db.GetDatatable("select appid, appname from lib_opacapp order by appid")
-        If dt Is Nothing Then
-            _log.Log("GetApplication: " & _db.ErrorMsg)
-            dt = New DataTable
-        End If
+        Dim dt As DataTable = GetRowsOrEmpty("GetApplication", "select appid, appname from lib_opacapp order by appid")
         dt.TableName = "application"
         Return dt
     End Function
@@ -163,13 +166,8 @@ Public Module GlobalVar
     ''' The news of one type (LIB_OPACNEWS), newest first.
     ''' </summary>
     Public Function GetNews(ByVal newsType As Integer) As DataTable
-        Dim _db As New db
-        Dim dt As DataTable = _db.GetDatatable("select newsid, newstitle, newsdetail, newsdate from lib_opacnews where newstype = :newstype order by newsdate desc, newsid desc",
+        Dim dt As DataTable = GetRowsOrEmpty("GetNews", "select newsid, newstitle, newsdetail, newsdate from lib_opacnews where newstype = :newstype order by newsdate desc, newsid desc",
                                                New SQLParam() {New SQLParam(":newstype", newsType.ToString, OracleDbType.Varchar2, 100)})
-        If dt Is Nothing Then
-            _log.Log("GetNews: " & _db.ErrorMsg)
-            dt = New DataTable
-        End If
         dt.TableName = "News"
         Return dt
     End Function

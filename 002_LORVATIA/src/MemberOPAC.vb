@@ -5,40 +5,29 @@ Public Class MemberOPAC
     ''' Thai calendar, as the caller compares them as text); no row when there is none.
     ''' </summary>
     Public Function CheckMember(ByVal userid As String) As DataTable
-        Dim _db As New db
         Dim strSQL As String = ""
         strSQL = "select u.userid, u.username, m.fnamethai, m.lnamethai, m.fnameeng, m.lnameeng, u.pttypeid, t.pttypename, u.locationid, "
         strSQL &= " u.userstatus, u.expiredate, to_char(sysdate, 'yyyymmdd', 'NLS_CALENDAR=''THAI BUDDHA''') as currentdate"
         strSQL &= " from lib_ptuser u left join lib_ptmember m on u.memberid = m.memberid"
         strSQL &= " left join lib_pttype t on u.pttypeid = t.pttypeid"
         strSQL &= " where u.userid = :userid"
-        Dim dt As DataTable = _db.GetDatatable(strSQL, New SQLParam(":userid", userid, OracleDbType.Varchar2, 100))
-        If dt Is Nothing Then
-            _log.Log("CheckMember: " & _db.ErrorMsg)
-            dt = New DataTable
-        End If
-        Return dt
+        Return GetRowsOrEmpty("CheckMember", strSQL, New SQLParam(":userid", userid, OracleDbType.Varchar2, 100))
     End Function
 
     ''' <summary>
     ''' The patron whose user name (any case) and password match; no row when they do not.
     ''' </summary>
     Public Function CheckMember(ByVal username As String, ByVal password As String) As DataTable
-        Dim _db As New db
         Dim strSQL As String = ""
         strSQL = "select u.userid, u.username, m.fnamethai, m.lnamethai, m.fnameeng, m.lnameeng, u.pttypeid, t.pttypename, u.locationid, "
         strSQL &= " u.userstatus, u.expiredate"
         strSQL &= " from lib_ptuser u left join lib_ptmember m on u.memberid = m.memberid"
         strSQL &= " left join lib_pttype t on u.pttypeid = t.pttypeid"
         strSQL &= " where lower(u.username) = :username and u.password = :password"
-        Dim dt As DataTable = _db.GetDatatable(strSQL, New SQLParam() {
+        Dim dt As DataTable = GetRowsOrEmpty("CheckMember", strSQL, New SQLParam() {
             New SQLParam(":username", LCase(username), OracleDbType.Varchar2, 100),
             New SQLParam(":password", MD5.GetHast(If(password, "")), OracleDbType.Varchar2, 100)
         })
-        If dt Is Nothing Then
-            _log.Log("CheckMember: " & _db.ErrorMsg)
-            dt = New DataTable
-        End If
         dt.TableName = "Member"
         Return dt
     End Function
