@@ -19,7 +19,7 @@ Public Class Acquisition
     End Function
 
     ''' <summary>
-    ''' Returns an empty string on success and the exception message on failure, unlike
+    ''' Returns an empty string on success and the db error text on failure, unlike
     ''' InsertSuggestion, which returns "true".
     ''' </summary>
     Public Function InsertEDBSuggestion(title As String, description As String, vdid As String, link As String, userid As String, reason As String) As String
@@ -43,7 +43,7 @@ Public Class Acquisition
             strSQL &= ",0,'ไม่ซ้ำ')"
 
 
-            db.Execute(strSQL)
+            If Not db.Execute(strSQL) Then RetStr = db.ErrorMsg
 
         Catch ex As Exception
             RetStr = ex.Message
@@ -77,8 +77,7 @@ Public Class Acquisition
             strSQL &= ",'" & SqlText(price) & "'"
             strSQL &= ",'" & SqlText(amount) & "'"
             strSQL &= ",'" & nowdate & "'"
-            ' nowTime goes in unquoted, so it must be digits only.
-            strSQL &= "," & nowTime
+            strSQL &= ",'" & nowTime & "'"
             strSQL &= ",0,'ไม่ซ้ำ'"
             ' New suggestions start at SGSTATUS '1'. The member views below read 0 as Reject and 2
             ' as Wait.

@@ -28,17 +28,13 @@ Public Class HoldingDisplay
         End Try
 
         Dim holdingList As List(Of HoldingDataDisplay) = New List(Of HoldingDataDisplay)
-        ' Rows.Count - 1 > 0 needs at least two rows, so a holding with a single row returns an
-        ' empty list.
-        If ds.Tables("HoldingDisplay").Rows.Count - 1 > 0 Then
+        If ds IsNot Nothing AndAlso ds.Tables("HoldingDisplay").Rows.Count > 0 Then
 
             Dim rowIndex As Integer = 0
 
             Dim DicCode As New Dic
 
             Dim strA, strI, strJ, strK, strL, strM As String
-            ' The order value is not reset inside the loop, so a row without subfield a reuses the
-            ' number from the previous row.
             Dim order As String = ""
             ' Rows are ordered by TAGID, so a present 853 row comes first. Its subfields become
             ' the caption dictionary that later rows look up by subfield code.
@@ -67,6 +63,7 @@ Public Class HoldingDisplay
                 strK = ""
                 strL = ""
                 strM = ""
+                order = ""
                 Select Case ds.Tables("HoldingDisplay").Rows(rowIndex).Item(0).ToString
                     Case "863", "864", "865", "866"
 
@@ -257,7 +254,7 @@ Public Class HoldingDisplay
                 ' Two-digit codes are replaced before single digits, so "12" is not read as "1"
                 ' plus "2". "0" is removed last, so "01" becomes the name for 1. Season codes 21
                 ' to 24 become English words in both languages.
-                strMonth = Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Month, "21", "Spring"), "22", "Summer"), "23", "Autumn"), "24", "Winter"), "12", "ธันวาคม"), "11", "พฤศจิกายน"), "10", "ตุลาคม"), "9", "กันยายน"), "8", "สิงหาคม"), "7", "กรกฎาคม"), "6", "มิถุนายน"), "5", "พฤษภาคม"), "4", "เมษายน"), "3", "มีนาคม"), "2", "กุมภาพันธ์"), "1", "มกราคม"), "0", "")
+                strMonth = strMonth & Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Month, "21", "Spring"), "22", "Summer"), "23", "Autumn"), "24", "Winter"), "12", "ธันวาคม"), "11", "พฤศจิกายน"), "10", "ตุลาคม"), "9", "กันยายน"), "8", "สิงหาคม"), "7", "กรกฎาคม"), "6", "มิถุนายน"), "5", "พฤษภาคม"), "4", "เมษายน"), "3", "มีนาคม"), "2", "กุมภาพันธ์"), "1", "มกราคม"), "0", "")
             End Try
         Else
             Try
@@ -277,7 +274,7 @@ Public Class HoldingDisplay
                     End If
                 End While
             Catch ex As Exception
-                strMonth = Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Month, "21", "Spring"), "22", "Summer"), "23", "Autumn"), "24", "Winter"), "12", "Dec."), "11", "Nov."), "10", "Oct."), "9", "Sep."), "8", "Aug."), "7", "Jul."), "6", "Jun."), "5", "May."), "4", "Apr."), "3", "Mar."), "2", "Feb."), "1", "Jan."), "0", "")
+                strMonth = strMonth & Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Month, "21", "Spring"), "22", "Summer"), "23", "Autumn"), "24", "Winter"), "12", "Dec."), "11", "Nov."), "10", "Oct."), "9", "Sep."), "8", "Aug."), "7", "Jul."), "6", "Jun."), "5", "May."), "4", "Apr."), "3", "Mar."), "2", "Feb."), "1", "Jan."), "0", "")
             End Try
         End If
         Return strMonth

@@ -65,7 +65,7 @@ Public Class PatronInfo
             ' "error" is returned only when Execute throws.
             Return "error"
         End Try
-        Return ""
+        Return db.ErrorMsg
     End Function
 
     ''' <summary>

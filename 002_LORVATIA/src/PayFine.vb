@@ -43,9 +43,8 @@ and f.userid = :userid "
                 ' Header fields come from the first row only.
                 result.invoiceid = dt.Rows(0)("invoiceid").ToString
                 result.invoice = dt.Rows(0)("invoice").ToString
-                ' Each row's amount is rounded to a whole number before summing, e.g. 12.5 and
-                ' 13.5 give 12 + 14 = 26. A null amount throws here and falls into the catch.
-                result.total = CStr(dt.AsEnumerable().Sum(Function(r) CInt(r.Field(Of Double)("realpaymoney").ToString)))
+                ' The sum of the rows' amounts. A null amount throws here and falls into the catch.
+                result.total = CStr(dt.AsEnumerable().Sum(Function(r) CDec(r("realpaymoney"))))
                 result.paydate = dt.Rows(0)("transacdate").ToString
                 result.paytime = dt.Rows(0)("transactime").ToString
                 result.paymenttype = dt.Rows(0)("paymenttype").ToString
@@ -58,6 +57,7 @@ and f.userid = :userid "
                 result.booklist = lbook
             End If
         Catch ex As Exception
+            _log.Log("getInvoice: " & ex.Message)
         End Try
 
         ' Nothing when no rows match or any step throws.

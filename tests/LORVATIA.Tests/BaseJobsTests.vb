@@ -79,9 +79,11 @@ Public Class BaseJobsTests
         Dim listed = Body(Send("GET", "api/AcqSuggestion/9201", , tok))
         Assert.Contains("""num"":""2""", listed)
         Assert.Contains("Second title", listed)
+        Assert.Equal("6", Scalar("select min(length(sgtime)) from lib_acqsuggestion where suggestuserid='9201'"))
         Assert.Equal(HttpStatusCode.NoContent, Send("GET", "api/AcqSuggestion/9202", , tok).StatusCode)
         Assert.Equal(HttpStatusCode.OK, Send("POST", "api/AcqSuggestionEDB/9201", New With {.title = "Journal DB", .author = "About it", .vdid = "0", .prices = "", .reason = "research"}, tok).StatusCode)
         Assert.Equal("Journal DB|About it|0|research", Scalar("select esgtitle||'|'||esgdescription||'|'||esgvdid||'|'||esgreason from lib_acqedbsuggest where suggestuserid='9201'"))
+        Assert.Equal(HttpStatusCode.NotImplemented, Send("POST", "api/AcqSuggestionEDB/9201", New With {.title = "Too long", .author = New String("x"c, 4001), .vdid = "0", .prices = "", .reason = "r"}, tok).StatusCode)
     End Sub
 End Class
 

@@ -89,6 +89,8 @@ Public Class LoansAndNoticesTests
         Assert.Contains("""num"":""2""", paid)
         Assert.True(paid.IndexOf("MN/HIJKL") < paid.IndexOf("FG/ABCDE"))
         Assert.Contains("Cash", paid)
+        Sql("insert into lib_cirtransac(invoiceid,cirid,userid,cpid,transacdate,transactime,realpaymoney) values('HIJKLMN',51042,5104,51,'" & Day(-2) & "','090000',2.5)")
+        Assert.Equal("12.5", New Invoice().getInvoice("5104", "HIJKLMN").total)
         For Each u In {"GetRFine", "GetLostItem", "GetFinePaymentHistory"} : Assert.Equal("204", [Get]("api/" & u & "/5199", tok)) : Next
     End Sub
 

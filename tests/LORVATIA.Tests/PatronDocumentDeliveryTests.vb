@@ -101,6 +101,7 @@ Public Class PatronDocumentDeliveryTests
         Sql("delete from lib_nddcontact where userid=100101", "delete from lib_nddpoint where pointid in (1061,1062)", "insert into lib_nddpoint(pointid,pointname,pointtype,mappath,status) values(1061,'Gate',1,'m',1),(1062,'Old',1,'',0)")
         Assert.Equal(HttpStatusCode.NoContent, Send("GET", "api/NDDMemberAddress/" & U, , tok).StatusCode)
         Assert.Equal(HttpStatusCode.Created, Send("POST", "api/NDDMemberAddress/" & U, New With {.address = "1 Road", .provinceid = "1001", .districtid = "10011", .postcode = "10100", .tel = "0801", .email = "a@x"}, tok).StatusCode)
+        Assert.Equal(HttpStatusCode.InternalServerError, Send("POST", "api/NDDMemberAddress/" & U, New With {.address = "2 Road", .provinceid = "1001", .districtid = "10011", .postcode = "10100 10100", .tel = "0801", .email = "a@x"}, tok).StatusCode)
         Assert.Equal("[{""USERID"":""100101"",""ADDRESS"":""1 Road"",""PROVINCEID"":""1001"",""PROVINCENAME"":""PA"",""DISTRICTID"":""10011"",""DISTRICTNAME"":""DA"",""POSTCODE"":""10100"",""TEL"":""0801"",""EMAIL"":""a@x""}]", G("NDDMemberAddress/" & U))
         Assert.Equal(HttpStatusCode.Created, Send("POST", "api/NDDMemberEmail/" & U, New With {.email = "b@x"}, tok).StatusCode)
         Assert.Equal("[{""USERID"":""100101"",""EMAIL"":""b@x""}]", G("NDDMemberEmail/" & U))

@@ -65,6 +65,8 @@ Public Class RecordDisplayTests
         Assert.Equal("[{""avaliable"":""1""}]", Body(Send("GET", "api/GetItemOnShelf/b70000001", , tok)))
         Assert.Contains("""Location"":""ML - Main"",""HoldingData"":[{""No"":""1"",""Subfield"":""Vol.1  2001""", Body(Send("GET", "api/GetHolding/b70000001", , tok)))
         Assert.Equal("{""ML - Main"":[""Vol.1  2001""]}", Body(Send("GET", "api/GetNewHolding/b70000001", , tok)))
+        Sql("delete from lib_srltaglist where holdingid=7001 and tagid='853'")
+        Assert.Equal("{""ML - Main"":[""1  2001""]}", Body(Send("GET", "api/GetNewHolding/b70000001", , tok)))
         Assert.Equal("""10""", Body(Send("GET", "api/GetBookNewMatType/b70000001", , tok)))
         Assert.Contains("""BARCODE"":""B70002"",""BIBID"":""b70000001"",""ITEMSTATUSID"":7002.0,""ITEMSTATUSNAME"":""Checked out"",""LOCATIONNAME"":""Main""", Body(Send("GET", "api/GetItemStatus/B70002", , tok)))
         Assert.Equal("""Main""", Body(Send("GET", "api/GetLocationName/7001", , tok)))

@@ -120,6 +120,8 @@ Namespace Controllers
             Else
                 If solr_.InsertRecentSearch(userId, body.keyword, 10) Then
                     result = StatusCode(HttpStatusCode.Created)
+                Else
+                    result = StatusCode(HttpStatusCode.InternalServerError)
                 End If
             End If
             Return result
@@ -194,7 +196,7 @@ Namespace Controllers
             Dim solr_ = New SolrnetSearch
             If userId = 0 Then
                 result = ResponseMessage(Request.CreateErrorResponse(HttpStatusCode.BadRequest, "Invalid input"))
-            ElseIf body.listTag Is Nothing OrElse body.listTag.Length = 0 Then
+            ElseIf body Is Nothing OrElse body.listTag Is Nothing OrElse body.listTag.Length = 0 Then
                 result = ResponseMessage(Request.CreateErrorResponse(HttpStatusCode.BadRequest, "Invalid input"))
             ElseIf Not solr_.ContainUser(userId) Then
                 result = ResponseMessage(Request.CreateErrorResponse(HttpStatusCode.BadRequest, "Input not found"))
@@ -217,7 +219,7 @@ Namespace Controllers
             Dim solr_ = New SolrnetSearch
             If userId = 0 Then
                 result = ResponseMessage(Request.CreateErrorResponse(HttpStatusCode.BadRequest, "Invalid input"))
-            ElseIf body.listTag Is Nothing OrElse body.listTag.Length = 0 Then
+            ElseIf body Is Nothing OrElse body.listTag Is Nothing OrElse body.listTag.Length = 0 Then
                 result = ResponseMessage(Request.CreateErrorResponse(HttpStatusCode.BadRequest, "Invalid input"))
             Else
                 If Not solr_.ContainUser(userId) Then
@@ -314,6 +316,7 @@ Namespace Controllers
                         Try
                             postedFile.SaveAs(path)
                         Catch ex As Exception
+                            Return ResponseMessage(Request.CreateErrorResponse(HttpStatusCode.InternalServerError, "Upload failed"))
                         End Try
                         Dim opacFunc As New OpacFunction
                         If opacFunc.UploadPicToFTP(path.ToString(), userId.ToString, 7) Then
