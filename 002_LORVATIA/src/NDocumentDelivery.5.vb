@@ -85,6 +85,7 @@ Partial Public Class NDocumentDelivery
         Dim inTrans As Boolean = False
         Dim db As New Database.DbConnection
         Try
+            Errmsg_ = ""
             db.TransactionStart()
             strSQL = "select userid from lib_nddrequest where requestid = :requestid and rqcurrentprocess=5"
             Dim uId = db.GetResult(strSQL, New Database.SQLParams() {New Database.SQLParams(":requestid", id, OracleDB.OracleDbType.Varchar2, 100)})
@@ -151,8 +152,6 @@ Partial Public Class NDocumentDelivery
             End If
 
 EndTransaction:
-            ' Errmsg_ is shared by every member and nothing here sets it back to "". Any message
-            ' already in it from an earlier call leads to a rollback.
             If Errmsg_ = "" Then
                 db.TransactionCommit()
                 inTrans = True
@@ -161,6 +160,7 @@ EndTransaction:
                 inTrans = False
             End If
         Catch ex As Exception
+            Errmsg_ = ex.Message
         Finally
             ' This runs on every path, including exceptions and early GoTo exits.
             db.CloseConn(Nothing)
@@ -173,6 +173,7 @@ EndTransaction:
         Dim inTrans As Boolean = False
         Dim db As New Database.DbConnection
         Try
+            Errmsg_ = ""
             db.TransactionStart()
             strSQL = "select userid from lib_nddrequest where requestid = :requestid and rqcurrentprocess=5"
             Dim uId = db.GetResult(strSQL, New Database.SQLParams() {New Database.SQLParams(":requestid", id, OracleDB.OracleDbType.Varchar2, 100)})
@@ -263,6 +264,7 @@ EndTransaction:
                 inTrans = False
             End If
         Catch ex As Exception
+            Errmsg_ = ex.Message
         Finally
             db.CloseConn(Nothing)
         End Try

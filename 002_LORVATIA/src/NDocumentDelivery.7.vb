@@ -22,6 +22,7 @@ Partial Public Class NDocumentDelivery
 
 
         Try
+            Errmsg_ = ""
             strSQL = "select * from lib_nddrequest where requestid = :requestid "
             Dim dtitem As DataTable = DbConn.TransGetRows(strSQL,
                                                           New SQLParams(":requestid", requestid, OracleDbType.Varchar2, 100))
@@ -146,9 +147,11 @@ L1:
                 DbConn.TransactionCommit()
             Else
                 DbConn.TransactionRollback()
+                Return False
             End If
         Catch ex As Exception
             Errmsg_ = ex.Message
+            DbConn.CloseConn(Nothing)
             Return False
         End Try
 
@@ -179,10 +182,10 @@ L1:
             strSQL &= "  case when (d.deliverdate is null and d.delivertime is null) then -1 "
             ' deliverdate and delivertime are parsed in the Thai Buddhist calendar, and the
             ' current time is rendered the same way, so both timestamps share the Buddhist-era
-            ' year before subtracting. EXTRACT(MINUTE) returns only the minute field of the
-            ' resulting interval.
-            strSQL &= " else extract( minute FROM TO_TIMESTAMP( d.deliverdate    || ' ' || d.delivertime,'YYYYMMDD HH24:MI:SS', 'NLS_CALENDAR=''THAI BUDDHA''') "
-            strSQL &= " - TO_TIMESTAMP(TO_CHAR(systimestamp,'YYYY-MM-DD HH24:MI:SS', 'NLS_CALENDAR=''THAI BUDDHA'''),'YYYY-MM-DD HH24:MI:SS', 'NLS_CALENDAR=''THAI BUDDHA''') ) end as diffval "
+            ' year before subtracting. diffval is the whole interval in minutes.
+            Dim diff As String = " TO_TIMESTAMP( d.deliverdate    || ' ' || d.delivertime,'YYYYMMDD HH24:MI:SS', 'NLS_CALENDAR=''THAI BUDDHA''') "
+            diff &= " - TO_TIMESTAMP(TO_CHAR(systimestamp,'YYYY-MM-DD HH24:MI:SS', 'NLS_CALENDAR=''THAI BUDDHA'''),'YYYY-MM-DD HH24:MI:SS', 'NLS_CALENDAR=''THAI BUDDHA''') "
+            strSQL &= " else extract( day FROM" & diff & ") * 1440 + extract( hour FROM" & diff & ") * 60 + extract( minute FROM" & diff & ") end as diffval "
             strSQL &= " from lib_nddpointdeliver d"
             strSQL &= " left join lib_nddrequest r on d.requestid = r.requestid "
             strSQL &= " left join lib_ptuser u on d.userid = u.userid "
@@ -249,6 +252,10 @@ L1:
 
             Dim db As New db
             db.Execute(strSQL, lstOfSQLParameters.ToArray)
+            If db.ErrorMsg <> "" Then
+                Errmsg_ = db.ErrorMsg
+                Return False
+            End If
         Catch ex As Exception
             Errmsg_ = ex.Message
             Return False
@@ -457,6 +464,7 @@ L1:
         DbConn.TransactionStart()
 
         Try
+            Errmsg_ = ""
             strSQL = "select * from lib_nddrequest where requestid = :requestid "
             Dim dtreq As DataTable = DbConn.TransGetRows(strSQL,
                                                           New SQLParams(":requestid", requestid, OracleDbType.Varchar2, 100))

@@ -54,8 +54,10 @@ Public Class DeliveryPointsTests
         Assert.Contains("""IntransitOrder"":""2""", dates)
         Assert.Contains(Today.AddDays(2).ToString("ddd dd MMM", Globalization.CultureInfo.InvariantCulture).ToUpper, dates)
         Assert.Contains("""POINTNAME"":""Hall 11"",""DELIVERTIME"":""10:00:00"",""ORDERINPOINT"":""1""", Body(Send("GET", "api/PointIntransitOrder/9000/" & ThaiDay(1), , tok)))
+        Sql("delete from lib_parameter where key = 'CirRDGrabNotice'", "insert into lib_parameter(key,value) values ('CirRDGrabNotice','60')")
         Dim grab = Body(Send("POST", "api/NDDGrabOrderInPoint/1111", New With {.Officerid = "9000", .Deliverydate = ThaiDay(2), .Deliverytime = "10:00:00"}, tok))
         Assert.Contains("""Counts"":[{""num"":""1""}]", grab)
+        Assert.Contains("""NOTICEFLAG"":0", grab)
         Assert.Contains("""REQUESTCODE"":""RD110002"",""REQUESTID"":110002.0,""USERID"":110101.0", grab)
 
         Assert.Equal(HttpStatusCode.OK, Send("POST", "api/NDDPointReceive/9000/RD110001/1111", , tok).StatusCode)
@@ -81,6 +83,12 @@ Public Class DeliveryPointsTests
         Assert.Contains("transit point mismatch", Body(Send("POST", "api/NDDPointReceive/9000/110001/1112", , tok)))
         Assert.Equal("6,6", Scalar("select string_agg(rdcurrentprocess::text, ',') from lib_nddreqitem where requestid = 110001"))
         Assert.Equal("0", Scalar("select count(*) from lib_nddpointdeliver where requestid = 110001"))
+        ' at process 6 with no item in state 6: refused, and its transaction not left open
+        Sql("update lib_nddreqitem set rdcurrentprocess = 14 where requestid = 110001")
+        Dim idle = "select count(*) from pg_stat_activity where datname = current_database() and state = 'idle in transaction'"
+        Dim before = Scalar(idle)
+        Assert.Equal(HttpStatusCode.InternalServerError, Send("POST", "api/NDDReceivefortransit/9000/110001", , tok).StatusCode)
+        Assert.Equal(before, Scalar(idle))
     End Sub
 
     <Fact>
