@@ -26,7 +26,7 @@ Public Class DDRequest
         End Try
 
 
-        If objdt.Rows.Count <= 0 Then
+        If objdt Is Nothing OrElse objdt.Rows.Count <= 0 Then
             '  ไม่พบข้อมูล DD Location
             bRet = False
         Else
@@ -88,11 +88,12 @@ Public Class DDRequest
 
         Catch ex As Exception
             bRet = False
+            Errtext = ex.Message
         End Try
 EndSub:
 
         ' Commit or rollback is decided only by Errtext, the error read from the connection after
-        ' each statement.
+        ' each statement or the message of an exception.
         If (Errtext = "") Then
             conn.TransactionCommit()
             bRet = True

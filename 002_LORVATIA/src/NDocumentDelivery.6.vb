@@ -71,14 +71,16 @@ Partial Public Class NDocumentDelivery
                 If Not db.getError = "" Then Errmsg_ = db.getError : If Not Errmsg_ = "" Then GoTo SaveResult
             Next
             ' transid holds the value set for the last item in the loop, so with mixed items the
-            ' last one decides the request's status. If no item matched, transid stays 0, both
-            ' statuses stay 0, and 0 is written to the request and its history.
+            ' last one decides the request's status. If no item matched, transid stays 0 and the
+            ' confirmation is refused.
             If transid = 11 Then '12 on 14 'Return process
                 transcurrentstatus = 14
                 transtatus = 10
             ElseIf transid = 8 Then '9 on 11 'receive process
                 transcurrentstatus = 11
                 transtatus = 7
+            Else
+                Errmsg_ = "item process not accept for member received" : GoTo SaveResult
             End If
 
             '------------------------------------------------
@@ -124,8 +126,7 @@ Partial Public Class NDocumentDelivery
 
                             If Not IsNothing(dtdiffdate) AndAlso dtdiffdate.Rows.Count > 0 Then
                                 Dim newduedate As DateTime
-                                ' Any other ddtypeid leaves newduedate at its default DateTime
-                                ' value, which is still passed to the holiday check and written.
+                                ' Any other ddtypeid leaves the due date as it is.
                                 Select Case dtddtypeid.Rows(0)("ddtypeid").ToString
                                     Case "3" 'ไป-กลับในวัน(เย็น) จัดเป็นข้ามวัน
                                         Dim dttemp As String = Globalvar.to_ShortDate(dtdiffdate.Rows(0)("duedate").ToString)
@@ -138,6 +139,8 @@ Partial Public Class NDocumentDelivery
                                         Dim dttemp As String = Globalvar.to_ShortDate(dtdiffdate.Rows(0)("duedate").ToString)
                                         newduedate = CType(dttemp, DateTime).AddDays(dtdiffdate.Rows(0)("datediff").ToString)
 
+                                    Case Else
+                                        Continue For
                                 End Select
 
                                 Dim transcir As New Holiday(dtddtypeid.Rows(0)("locationid").ToString)
@@ -148,6 +151,7 @@ Partial Public Class NDocumentDelivery
                                 db.TransExecute(strSQL, {New Database.SQLParams(":newduedate", newduedate.ToString("yyyyMMdd", System.Globalization.CultureInfo.CurrentCulture), OracleDbType.Varchar2, 100),
                                                    New Database.SQLParams(":cirid", dr("cirid").ToString, OracleDbType.Varchar2, 100)
                                                   })
+                                If Not db.getError = "" Then Errmsg_ = db.getError : If Not Errmsg_ = "" Then GoTo SaveResult
                             End If
 
                         End If
@@ -406,6 +410,8 @@ SaveResult:
             ' the chosen folder.
             Dim imagename As String = Path.GetFileName(payslip.Imagename)
             myImage.Save((filepath + "\" + imagename).Replace("\", Path.DirectorySeparatorChar))
+            myImage.Dispose()
+            stream.Dispose()
 
             Dim request As WebClient = New WebClient
             request.UseDefaultCredentials = False
@@ -417,6 +423,7 @@ SaveResult:
             ' Any imagetype other than 1 saves locally under imageSignature, but only 2 adds
             ' /signature to the remote path.
             Dim responsebyte As Byte() = request.UploadFile(urlpath & "/" & imagepath & If(imagetype = 2, "/signature", "") & "/" & imagename, filepath + "\" + imagename)
+            request.Dispose()
             Dim responsestr As String = System.Text.Encoding.ASCII.GetString(responsebyte)
 
         Catch ex As Exception

@@ -166,11 +166,14 @@ Partial Public Class NDocumentDelivery
                     Dim rqcurrentprocess, condid As Integer
 
                     ' The request moves to process 11 and its history gets condid 17 once any item
-                    ' was received in the loop.
-                    If actid = 14 Then
+                    ' was received in the loop; with none, the receipt is refused.
+                    If actid = "14" Then
                         'จบขั้นตอน
                         condid = 17
                         rqcurrentprocess = 11
+                    Else
+                        Errmsg_ = "item process not accept for received"
+                        GoTo iferror
                     End If
 
                     '3 change status lib_nddpointdeliver
@@ -248,6 +251,7 @@ iferror:
                 DB.TransactionRollback()
             End If
         Catch ex As Exception
+            DB.TransactionRollback()
             Me.Errmsg_ = ex.Message
             Return False
         End Try

@@ -81,6 +81,11 @@ Public Class DeliveryPointsTests
         Assert.Contains("transit point mismatch", Body(Send("POST", "api/NDDPointReceive/9000/110001/1112", , tok)))
         Assert.Equal("6,6", Scalar("select string_agg(rdcurrentprocess::text, ',') from lib_nddreqitem where requestid = 110001"))
         Assert.Equal("0", Scalar("select count(*) from lib_nddpointdeliver where requestid = 110001"))
+        Sql("update lib_nddreqitem set rdcurrentprocess = 7 where requestid = 110001")
+        Dim open = Scalar("select count(*) from pg_stat_activity where datname = current_database()")
+        Assert.Equal(HttpStatusCode.InternalServerError, Send("POST", "api/NDDPointReceive/9000/110001/1111", , tok).StatusCode)
+        Assert.Equal(open, Scalar("select count(*) from pg_stat_activity where datname = current_database()"))
+        Assert.Equal("6", Scalar("select rqcurrentprocess from lib_nddrequest where requestid = 110001"))
     End Sub
 
     <Fact>

@@ -245,13 +245,19 @@ Public Class PatronDocumentDeliveryTests
         Base()
         Dim d = Date.Now.AddDays(-3).AddHours(-2)
         Dim th = New Globalization.ThaiBuddhistCalendar().GetYear(d).ToString & d.ToString("MMdd HH:mm:ss")
-        Sql("delete from lib_circulation where cirid in (100431,100432)", "insert into lib_circulation(cirid,itemid,userid,checkoutdate,duedate) values(100431,100201,100101,'" & th & "','25691220'),(100432,100202,100101,'" & th & "','25691220')")
+        Sql("delete from lib_circulation where cirid in (100431,100432,100433)", "insert into lib_circulation(cirid,itemid,userid,checkoutdate,duedate) values(100431,100201,100101,'" & th & "','25691220'),(100432,100202,100101,'" & th & "','25691220'),(100433,100203,100101,'" & th & "','25691220')")
         Request("100331", 6, 2, "100441,6,100201,100431")
         Request("100332", 9, 3, "100442,9,100202,100432")
         Assert.Equal("200200", Body(Send("POST", "api/NDDUserReceived/" & U & "/100331", , tok)) & Body(Send("POST", "api/NDDUserReceived/" & U & "/100332", , tok)))
         Assert.Equal("7:7:11:8,10:10:14:11", Scalar("select string_agg(r.rqcurrentprocess||':'||rdcurrentprocess||':'||h.condid||':'||ih.actid, ',' order by requestid) from lib_nddreqitem i join lib_nddrequest r using(requestid) join lib_nddreqhistory h using(requestid) join lib_ndditemhistory ih using(rditemid) where requestid in (100331,100332)"))
         Assert.Equal("25691223:5:RD restart due date,25691222:5:RD restart due date", Scalar("select string_agg(duedate||':'||cirflag||':'||cirnote, ',' order by cirid) from lib_circulation where cirid in (100431,100432)"))
         Assert.Contains("current process not accept for member received", Body(Send("POST", "api/NDDUserReceived/" & U & "/100331", , tok)))
+        Request("100333", 6, 1, "100443,6,100203,100433")
+        Request("100334", 11, 2, "100444,7,null,null")
+        Assert.Equal("200", Body(Send("POST", "api/NDDUserReceived/" & U & "/100333", , tok)))
+        Assert.Equal("25691220", Scalar("select duedate from lib_circulation where cirid=100433"))
+        Assert.Contains("item process not accept for member received", Body(Send("POST", "api/NDDUserReceived/" & U & "/100334", , tok)))
+        Assert.Equal("11", Scalar("select rqcurrentprocess from lib_nddrequest where requestid=100334"))
     End Sub
 
     <Fact>

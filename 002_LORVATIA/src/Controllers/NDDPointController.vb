@@ -127,18 +127,19 @@ Public Class NDDPointController
     Public Function UploadFile() As String
         Dim postedFile As HttpPostedFile
         postedFile = If(HttpContext.Current.Request.Files.Count > 0, HttpContext.Current.Request.Files(0), Nothing)
-        If postedFile IsNot Nothing AndAlso postedFile.ContentLength > 0 Then
+        Dim fileName As String = Nothing
+        If postedFile IsNot Nothing AndAlso postedFile.ContentLength > 0 AndAlso {".jpg", ".jpeg", ".png"}.Contains(IO.Path.GetExtension(postedFile.FileName).ToLower) Then
 
-            Dim fileName As String = IO.Path.GetFileName(postedFile.FileName)
+            fileName = Guid.NewGuid.ToString("N") & IO.Path.GetExtension(postedFile.FileName).ToLower
 
             Dim filePath As String = System.Configuration.ConfigurationManager.AppSettings.Item("FileDir") & "\imageslip\" & fileName
             postedFile.SaveAs(filePath)
 
         End If
-        If postedFile Is Nothing Then
+        If fileName Is Nothing Then
             Return Nothing
         Else
-            Return "/" & "imageslip" & "/" & IO.Path.GetFileName(postedFile.FileName)
+            Return "/" & "imageslip" & "/" & fileName
         End If
 
     End Function
@@ -364,7 +365,7 @@ Public Class NDDPointController
                 dsResult.Tables.Add(dtResult.Copy)
             End If
         Catch ex As Exception
-            Return StatusCode(HttpStatusCode.NoContent)
+            Return StatusCode(HttpStatusCode.InternalServerError)
         End Try
         Return Ok(dsResult)
     End Function
@@ -383,7 +384,7 @@ Public Class NDDPointController
                 dsResult.Tables.Add(dtResult.Copy)
             End If
         Catch ex As Exception
-            Return StatusCode(HttpStatusCode.NoContent)
+            Return StatusCode(HttpStatusCode.InternalServerError)
         End Try
         Return Ok(dsResult)
     End Function
