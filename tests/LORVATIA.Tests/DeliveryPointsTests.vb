@@ -89,6 +89,11 @@ Public Class DeliveryPointsTests
         Dim before = Scalar(idle)
         Assert.Equal(HttpStatusCode.InternalServerError, Send("POST", "api/NDDReceivefortransit/9000/110001", , tok).StatusCode)
         Assert.Equal(before, Scalar(idle))
+        Sql("update lib_nddreqitem set rdcurrentprocess = 7 where requestid = 110001")
+        Dim open = Scalar("select count(*) from pg_stat_activity where datname = current_database()")
+        Assert.Equal(HttpStatusCode.InternalServerError, Send("POST", "api/NDDPointReceive/9000/110001/1111", , tok).StatusCode)
+        Assert.Equal(open, Scalar("select count(*) from pg_stat_activity where datname = current_database()"))
+        Assert.Equal("6", Scalar("select rqcurrentprocess from lib_nddrequest where requestid = 110001"))
     End Sub
 
     <Fact>
