@@ -23,7 +23,7 @@ Partial Public Class NDocumentDelivery
             Return False
         End If
 
-        If Not IsNumeric(bsk.FEE) OrElse bsk.FEE > 999999 Then
+        If Not IsNumeric(bsk.FEE) OrElse bsk.FEE > 999999 OrElse bsk.FEE < 0 Then
             Errmsg_ = "Fee must be 0 - 999999"
             Return False
         End If
@@ -92,6 +92,8 @@ Partial Public Class NDocumentDelivery
 
                 Dim db As New DbConnection
                 db.TransactionStart()
+                ' One insert at a time, so that no two read the same max + 1.
+                db.TransExecute("lock table lib_nddbasket in exclusive mode")
                 strSQL = " insert into lib_nddbasket ( DDINBASKETID,DDFORMAT,PAGE,COPYNUM,FEE,INBASKETST,USERID,LOCATIONID,ITEMID,JMARCID,MATTYPEID)"
                 strSQL &= " values( (select nvl(max(DDINBASKETID),0)+1 from lib_nddbasket),:DDFORMAT, :Page, :COPYNUM, :FEE, 1,:userid,:LOCATIONID,:ITEMID,:JMARCID,:MATTYPEID)"
                 strSQL &= " returning DDINBASKETID into :uddinbasketid "
@@ -107,7 +109,7 @@ Partial Public Class NDocumentDelivery
                                                     New SQLParams(":MATTYPEID", bsk.MATTYPEID, OracleDbType.Varchar2, 100)},
                                                    New SQLParams() {
                                                     New SQLParams(":uddinbasketid", bsk.DDINBASKETID, OracleDbType.Varchar2, 100)})
-                bsk.DDINBASKETID = reDdict(":uddinbasketid")
+                reDdict.TryGetValue(":uddinbasketid", bsk.DDINBASKETID)
                 If db.getError <> "" Then
                     db.TransactionRollback()
                     Errmsg_ = db.getError
@@ -119,6 +121,7 @@ Partial Public Class NDocumentDelivery
                 db.CloseConn()
 
             Catch ex As Exception
+                Errmsg_ = ex.Message
             End Try
         Catch ex As Exception
             Errmsg_ = ex.Message
@@ -167,9 +170,9 @@ Partial Public Class NDocumentDelivery
             End If
             If bsk.JMARCID <> "" Then
                 strSQL &= " ,JMARCID=:JMARCID"
-                strSQL &= " ,LOCATIONID=:LOCATIONID"
+                If bsk.ITEMID = "" Then strSQL &= " ,LOCATIONID=:LOCATIONID"
                 param.Add(New SQLParams(":JMARCID", bsk.JMARCID, OracleDbType.Varchar2, 100))
-                param.Add(New SQLParams(":LOCATIONID", bsk.LOCATIONID, OracleDbType.Varchar2, 100))
+                If bsk.ITEMID = "" Then param.Add(New SQLParams(":LOCATIONID", bsk.LOCATIONID, OracleDbType.Varchar2, 100))
             End If
             If bsk.MATTYPEID <> "" Then
                 strSQL &= " ,MATTYPEID=:MATTYPEID"
@@ -355,7 +358,7 @@ Partial Public Class NDocumentDelivery
                                 Next
                             End If
                         Else
-                            If blncharpage Then
+                            If blncharpage AndAlso Not IsNumeric(spliComma(0)) Then
 
                                 Dim spint1 As Integer = RomanToInt(spliComma(0))
                                 Dim spint2 As Integer = RomanToInt(spliComma(1))
@@ -415,7 +418,7 @@ Partial Public Class NDocumentDelivery
             Next
             CheckPageformat = True
         Catch ex As Exception
-
+            Errmsg_ = ex.Message
         End Try
         countpage = charArr.Count + numArr.Count
     End Function

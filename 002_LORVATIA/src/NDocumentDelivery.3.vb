@@ -61,7 +61,8 @@ and userid = :userid "
         Dim _db As New db
         Dim dt = _db.GetDatatable(sql, basketParams.ToArray())
 
-        ' Number of real-item basket rows per item class, added to the patron's existing load below.
+        ' Number of real-item basket rows per item class; those of a policy's classes are added to
+        ' the patron's existing load below.
         Dim datagrp = From r In dt.AsEnumerable() Where r("DDFORMAT").ToString = "1"
                       Group By itemclassid = r("itemclassid").ToString Into Group
                       Select itemclassid, countval = Group.Count()
@@ -101,7 +102,7 @@ and userid = :userid "
                                                      New SQLParam("pttypeid", dt.Rows(0).Item("pttypeid").ToString, OracleDbType.Varchar2, 100))
 
                     For Each itm In datagrp
-                        Dim itmPoly = dtl.AsEnumerable.Where(Function(a) itm.itemclassid.Contains(a("itemclassid")))
+                        Dim itmPoly = dtl.AsEnumerable.Where(Function(a) Split(a("itemclassid").ToString, ", ").Contains(itm.itemclassid))
 
                         sql = String.Format(" select count(*) from lib_circulation c left join lib_item i on c.itemid = i.itemid 
  where c.returndate is null and c.userid = :userid
@@ -122,7 +123,7 @@ and t.itemclassid in ({0})", itmPoly(0)("itemclassid").ToString)
 
                         ' Open loans, pending requests and basket items must not exceed the quota.
                         ' For example, quota 5 with 2 + 1 + 3 gives 6 and is rejected.
-                        If CInt(itmPoly(0)("maxcirnum").ToString) < cnt + req + itm.countval Then
+                        If CInt(itmPoly(0)("maxcirnum").ToString) < cnt + req + datagrp.Where(Function(g) Split(itmPoly(0)("itemclassid").ToString, ", ").Contains(g.itemclassid)).Sum(Function(g) g.countval) Then
                             res = "The request exceed the maximum number of quota."
                             GoTo exitOut
                         End If

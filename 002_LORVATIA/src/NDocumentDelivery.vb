@@ -296,7 +296,7 @@ Partial Public Class NDocumentDelivery
             ' Wednesday's slots.
             Dim tempdate = GlobalVar.dateserver.AddHours(CInt(If(ddtimeelapsed.Trim = "", 0, ddtimeelapsed)))
             Try
-                If DT.Rows.Count > 0 Then
+                If DT.Select("dayofweek is not null").Length > 0 Then
                     ' Stops only once more than rowcount slots are collected, so at least rowcount
                     ' + 1 are returned, and more when the last day scanned has several slots.
                     Do While (d.Rows.Count <= rowcount)
@@ -321,7 +321,7 @@ Partial Public Class NDocumentDelivery
                         tempdate = tempdate.AddDays(1)
                     Loop
                 Else
-                    d.Rows.Add("", "")
+                    d.Rows.Add("")
                 End If
             Catch ex As Exception
 

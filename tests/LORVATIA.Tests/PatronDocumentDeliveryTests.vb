@@ -81,7 +81,15 @@ Public Class PatronDocumentDeliveryTests
             "delete from lib_ndditemclass where itemclassid=1031", "insert into lib_ndditemclass values(1031,1,1,0)", "delete from lib_nddcollection where collectionid=1041", "insert into lib_nddcollection values(1041,1,0,1)")
         Assert.Equal("true|false|5|4|2|0", String.Join("|", G("NDDUserPrivilege/" & U), G("NDDUserPrivilege/100199"), G("NDDUserQuota/" & U), G("NDDUserRemainingQuota/" & U), G("NDDUserPriority/" & U), G("NDDUserPriority/100199")))
         Dim ok = "{""Result"":[{""result"":""True"",""Message"":""""}]}"
-        Assert.Equal(ok, G("NDDRDQuota/" & U & "/" & Basket("1", "100201", "0")))
+        Dim b = Basket("1", "100201", "0")
+        Assert.Equal(ok, G("NDDRDQuota/" & U & "/" & b))
+        ' Group quota: classes 1031 and 1032 share group 1091's limit.
+        Sql("update lib_item set itemclassid=1032 where itemid=100202", "delete from lib_itemclass where itemclassid in (1031,1032)", "delete from lib_itemclassgrp where grpid=1091", "delete from lib_itemclassgrpoccup where grpid=1091",
+            "insert into lib_itemclassgrp values(1091)", "insert into lib_itemclass(itemclassid,grpid) values(1031,1091),(1032,1091)", "insert into lib_itemclassgrpoccup values(1091,2,1001,1091)", "insert into lib_parameter values('grpsumcir','1')")
+        b &= "," & Basket("1", "100202", "0")
+        Assert.Equal(ok, G("NDDRDQuota/" & U & "/" & b))
+        Sql("update lib_itemclassgrpoccup set maxcirnum=1 where grpid=1091")
+        Assert.Equal("{""Result"":[{""result"":""False"",""Message"":""The request exceed the maximum number of quota.""}]}", G("NDDRDQuota/" & U & "/" & b))
         Assert.Equal(ok, G("NDDAllowIfNotPaid/" & U))
         Assert.Equal(ok, G("NDDAllowIfNotReceived/" & U))
         Assert.Equal("[{""realitemflag"":""0"",""copyflag"":""1"",""fileflag"":""1""}]", G("NDDRequestTypeOpen"))
@@ -133,6 +141,8 @@ Public Class PatronDocumentDeliveryTests
             If f(3) = "Duplicate item" Then Basket("1", "100201", "0")
             Assert.Contains("""result"":""False"",""message"":""" & f(3), Basket(f(0), f(1), f(2)))
         Next
+        Dim adds = Enumerable.Range(0, 8).Select(Function(i) Threading.Tasks.Task.Run(Function() Basket("3", "", "1", "jc" & i))).ToArray()
+        Assert.All(adds, Sub(t) Assert.Matches("^\d+$", t.Result))
     End Sub
 
     <Fact>

@@ -352,8 +352,9 @@ Namespace Controllers
             If msg <> "" Then
                 resultdt.Rows.Add("False", msg)
 
+            Else
+                resultdt.Rows.Add("True", "")
             End If
-            resultdt.Rows.Add("True", "")
             Dim ds As New DataSet
             resultdt.TableName = "Result"
 
