@@ -200,7 +200,7 @@ Public Class NDDPointController
             If Not oNDD.UplodadFile(postedFile, 2) Then
                 Return StatusCode(HttpStatusCode.InternalServerError)
             End If
-            oNDD.updateSignature(requestid, postedFile.FileName, "")
+            If Not oNDD.updateSignature(requestid, postedFile.FileName, "") Then Return StatusCode(HttpStatusCode.InternalServerError)
         Catch ex As Exception
             Return StatusCode(HttpStatusCode.InternalServerError)
         End Try
@@ -219,7 +219,7 @@ Public Class NDDPointController
             If Not oNDD.UplodadFile(payslip, 2) Then
                 Return StatusCode(HttpStatusCode.InternalServerError)
             End If
-            oNDD.updateSignature(requestid, payslip.Imagename, "")
+            If Not oNDD.updateSignature(requestid, payslip.Imagename, "") Then Return StatusCode(HttpStatusCode.InternalServerError)
         Catch ex As Exception
             Return StatusCode(HttpStatusCode.InternalServerError)
         End Try
@@ -237,7 +237,7 @@ Public Class NDDPointController
             If Not oNDD.UplodadFile(payslip, 2) Then
                 Return StatusCode(HttpStatusCode.InternalServerError)
             End If
-            oNDD.updateSignature(requestid, payslip.Imagename, deliverid)
+            If Not oNDD.updateSignature(requestid, payslip.Imagename, deliverid) Then Return StatusCode(HttpStatusCode.InternalServerError)
         Catch ex As Exception
             Return StatusCode(HttpStatusCode.InternalServerError)
         End Try
