@@ -12,7 +12,7 @@ Public Class LDAP
     Private entry As SearchResultEntry
     Private attr As String() = {"gidnumber", "uidnumber", "uid", "sn", "mail", "cn", "givenname"}
     'Define property for Write
-    Private _ErrMsg, _DN As String
+    Private _ErrMsg, _DN, _BaseDN As String
     Private _AttrColl As SearchResultAttributeCollection
     'Public Property for Read Data
     Public ReadOnly Property ErrorMessage() As String
@@ -26,6 +26,7 @@ Public Class LDAP
         End Get
         Set(ByVal value As String)
             _DN = value
+            _BaseDN = value
         End Set
     End Property
     Public ReadOnly Property Attributes() As SearchResultAttributeCollection
@@ -40,6 +41,9 @@ Public Class LDAP
     End Sub
     'Validate Password : return true is ok , false is error
     Public Function Login(user As String, pwd As String) As Boolean
+        'Results of an earlier login are not kept; DN is the search base again until a user is found
+        _DN = _BaseDN
+        _AttrColl = Nothing
         'An empty password would be accepted as an unauthenticated bind
         If String.IsNullOrEmpty(pwd) Then
             _ErrMsg = "Password is required"
@@ -57,11 +61,13 @@ Public Class LDAP
             ldapConn.Bind()
         Catch ex As Exception
             _ErrMsg = "Err0-1-1" + ex.Message
+            If ldapConn IsNot Nothing Then ldapConn.Dispose()
+            Return False
         End Try
         'Step 2 : Search User in LDAP to verify .
         Try
             'Search Request
-            req = New SearchRequest(Me.DN, "(&(objectClass=Person)(uid=" & EscapeFilterValue(user) & "))", SearchScope.Subtree, attr)
+            req = New SearchRequest(_BaseDN, "(&(objectClass=Person)(uid=" & EscapeFilterValue(user) & "))", SearchScope.Subtree, attr)
             'Send request
             res = CType(ldapConn.SendRequest(req), SearchResponse)
             'Check Quantity of record that searching

@@ -12,7 +12,7 @@ Public Class AD
     Dim DirSearch_DirectorySearch As DirectorySearcher = New DirectorySearcher
     Dim str_RootPath As String
     Dim sr_SearchResult As SearchResult
-    Dim _aut_Authentication As AuthenticationTypes = Nothing
+    Dim _aut_Authentication As AuthenticationTypes = AuthenticationTypes.Secure
 
     
     Dim _bool_ValidUser As Boolean = False
@@ -155,15 +155,28 @@ Public Class AD
     Sub Connection()
         'ติดต่อกับ Sever Active Directory 
         Dim i_variable As Object
+        ' Results of an earlier call are not kept.
+        _bool_ValidUser = False
+        _str_PersonID = ""
+        _str_SubDivision = ""
+        _str_Division = ""
+        _str_UserGroup = ""
+        _str_FirstName = ""
+        _str_LastName = ""
+        _str_DisplayName = ""
+        _str_Description = ""
+        _str_Email = ""
+        'An empty password would be accepted as an unauthenticated bind
+        If String.IsNullOrEmpty(_str_Password) Then Exit Sub
         Try
             str_RootPath = "LDAP://" & _str_IPAddress & ":" & _str_Port
             With DirEntry_DirectoryEntry
                 .AuthenticationType = _aut_Authentication
                 .Path = str_RootPath & "/" & _str_Domain
                 ' This replaces the entry configured just above. Only the entry built here, with
-                ' the user's own credentials, becomes the search root and is bound and closed
-                ' later.
-                DirEntry_DirectoryEntry = New DirectoryEntry(str_RootPath & "/" & _str_Domain, _str_UserName, _str_Password)
+                ' the user's own credentials and the authentication type, becomes the search root
+                ' and is bound and closed later.
+                DirEntry_DirectoryEntry = New DirectoryEntry(str_RootPath & "/" & _str_Domain, _str_UserName, _str_Password, _aut_Authentication)
             End With
             DirSearch_DirectorySearch.SearchRoot = DirEntry_DirectoryEntry
             ' The user name is escaped so its characters cannot change the structure of the search
@@ -179,8 +192,7 @@ Public Class AD
             If Not (i_variable Is Nothing) Then
 
                 ' Attributes are copied only when they hold exactly one value. An absent or
-                ' multi-valued attribute leaves its field as it was, which is "" on a new
-                ' instance.
+                ' multi-valued attribute leaves its field "".
                 If sr_SearchResult.Properties("cn").Count = 1 Then
                     _str_PersonID = IIf(sr_SearchResult.Properties("cn")(0) Is Nothing, "", _
                         sr_SearchResult.Properties("cn")(0).ToString)

@@ -4,8 +4,8 @@ using System.Text;
 using Microsoft.VisualBasic.CompilerServices;
 
 /// <summary>
-/// Holds state between calls: ErrorMessage keeps the last failure, and ResultProperties keeps the
-/// last successful lookup.
+/// Holds state between calls: ErrorMessage keeps the last failure, and ResultProperties holds the
+/// lookup of the last login, null when that login failed.
 /// </summary>
 public class LDAP
 {
@@ -18,7 +18,7 @@ public class LDAP
     private string _ErrMsg;
     private string _DN;
     private ResultPropertyCollection _ResultProperties;
-    private string _AuthType;
+    private string _AuthType = Conversions.ToString((int)AuthenticationTypes.Secure);
     private SearchScope _SearchScope;
     #endregion
 
@@ -85,11 +85,18 @@ public class LDAP
 
     /// <summary>
     /// Returns true only when the bind succeeds and the account is found. On failure ErrorMessage
-    /// is set, while ResultProperties keeps any earlier value.
+    /// is set and ResultProperties is null.
     /// </summary>
     public bool Login(string user, string pwd)
     {
         bool result = false;
+        _ResultProperties = null;
+        // An empty password would be accepted as an unauthenticated bind
+        if (string.IsNullOrEmpty(pwd))
+        {
+            _ErrMsg = "Password is required";
+            return false;
+        }
         try
         {
             // DN is appended as the base path; when it is empty the path ends in a bare slash.

@@ -12,7 +12,7 @@ Public Class LDAP
     'Variables
     Private _ErrMsg As String
     Private _DN As String
-    Private _AuthType As String
+    Private _AuthType As String = AuthenticationTypes.Secure
     Private _SearchScope As SearchScope
     Private _Filter As String = ""
     Private _LoadProprety As String = "SAMAccountName"
@@ -95,12 +95,12 @@ Public Class LDAP
     End Property
     Default Public ReadOnly Property GetProperties(ByVal Propertiesname As String) As String
         Get
-            If _ResultProperties IsNot Nothing Then
+            If _ResultProperties IsNot Nothing AndAlso _ResultProperties.Item(Propertiesname).Count > 0 Then
                 ' Only the first value of the named attribute is returned.
                 Return _ResultProperties.Item(Propertiesname).Item(0).ToString
 
             Else
-                ' Without a successful login there are no results, so an empty string is returned.
+                ' Without a successful login, or without a value of the attribute, an empty string is returned.
                 Return ""
             End If
         End Get
@@ -116,6 +116,12 @@ Public Class LDAP
     ''' <summary>Process Login</summary>
     ''' <returns>Boolean</returns>
     Public Function Login(ByVal user As String, ByVal pwd As String) As Boolean
+        _ResultProperties = Nothing
+        'An empty password would be accepted as an unauthenticated bind
+        If String.IsNullOrEmpty(pwd) Then
+            _ErrMsg = "Password is required"
+            Return False
+        End If
 
         Try
             entry = New DirectoryEntry("LDAP://" & ldapServer & ":" & ldapPort & "/" & _DN, user, pwd)

@@ -15,7 +15,7 @@ Public Class taltedex
     Private _ErrMsg As String
 
     Private _DN As String
-	Private _AuthType As AuthenticationTypes
+	Private _AuthType As AuthenticationTypes = AuthenticationTypes.Secure
 	Private _SearchScope As SearchScope
 	Private _ResultProperties As ResultPropertyCollection
     Private _SAMAccountName As String
@@ -97,6 +97,12 @@ Public Class taltedex
     ''' <param name="user">username</param>
     ''' <param name="pwd">password</param>
     Public Function Login(ByVal user As String, ByVal pwd As String) As Boolean
+        _SAMAccountName = Nothing
+        'An empty password would be accepted as an unauthenticated bind
+        If String.IsNullOrEmpty(pwd) Then
+            _ErrMsg = "Password is required"
+            Return False
+        End If
         Try
             Dim bReturn As Boolean
 
@@ -121,7 +127,9 @@ Public Class taltedex
 
             bReturn = True
 
-            _SAMAccountName = sresult.GetDirectoryEntry().Properties("sAMAccountName").Value
+            Using userEntry As DirectoryEntry = sresult.GetDirectoryEntry()
+                _SAMAccountName = userEntry.Properties("sAMAccountName").Value
+            End Using
 
             Return bReturn
         Catch ex As Exception

@@ -18,6 +18,11 @@ Public Class LoginTests
         Next
         Assert.Equal("alice@example.com", CStr(l.Attributes("mail")(0)))
         Assert.Equal("1001", CStr(l.Attributes("uidnumber")(0)))
+        ' The same instance: the next user is searched under the base again; a failed login keeps no attributes
+        Assert.True(l.Login("dan", "dan-pw"))
+        Assert.Equal("uid=dan,ou=people,dc=example,dc=com", l.DN)
+        Assert.False(l.Login("dan", "wrong"))
+        Assert.Null(l.Attributes)
     End Sub
 
     <Fact>

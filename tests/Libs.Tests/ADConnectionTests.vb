@@ -28,6 +28,13 @@ Public Class ADConnectionTests
         Dim carol = Connect("carol", "carol-pw")
         Assert.False(carol.ValidUser)
         Assert.Equal("Carol White", carol.PersonID)
+        ' Carol, who has no mail, on an instance where bob signed in before
+        Dim ad = Connect("bob", "bob-pw")
+        ad.UserName = "carol"
+        ad.Password = "carol-pw"
+        ad.Connection()
+        Assert.False(ad.ValidUser)
+        Assert.Equal("", ad.Email)
     End Sub
 
     <Fact>

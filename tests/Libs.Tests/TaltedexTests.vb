@@ -15,6 +15,8 @@ Public Class TaltedexTests
         Dim t = NewTaltedex()
         Assert.True(t.Login("bob", "bob-pw"))
         Assert.Equal("bob", t.SAMAccountName)
+        Assert.False(t.Login("bob", "wrong"))
+        Assert.Null(t.SAMAccountName)
     End Sub
 
     <Fact>
@@ -22,6 +24,8 @@ Public Class TaltedexTests
         Dim t = NewTaltedex()
         Assert.False(t.Login("bob", "wrong"))
         Assert.StartsWith("Err0-1-1", t.ErrorMessage)
+        Assert.False(t.Login("bob", ""))
+        Assert.Equal("Password is required", t.ErrorMessage)
     End Sub
 
     <Fact>

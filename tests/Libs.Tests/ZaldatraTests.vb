@@ -17,6 +17,11 @@ Public Class ZaldatraTests
         Dim l = NewLdap("objectClass=user,sAMAccountName=bob")
         Assert.True(l.Login("bob", "bob-pw"))
         Assert.Equal("bob@example.com", l("mail"))
+        Assert.Equal("", l("title"))
+        Assert.False(l.Login("bob", "wrong"))
+        Assert.Equal("", l("mail"))
+        Assert.False(l.Login("bob", ""))
+        Assert.Equal("Password is required", l.ErrorMessage)
     End Sub
 
     <Fact>

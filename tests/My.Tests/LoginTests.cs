@@ -16,6 +16,8 @@ public class LoginTests
         Assert.True(ldap.Login("bob", "bob-pw"));
         Assert.Equal("Bob Jones", ldap.ResultProperties["cn"][0]);
         Assert.Equal("bob", ldap.ResultProperties["SAMAccountName"][0]);
+        Assert.False(ldap.Login("bob", "wrong"));
+        Assert.Null(ldap.ResultProperties);
     }
 
     [Fact]
@@ -24,6 +26,8 @@ public class LoginTests
         var ldap = NewLdap();
         Assert.False(ldap.Login("bob", "wrong"));
         Assert.StartsWith("Err0-1-1", ldap.ErrorMessage);
+        Assert.False(ldap.Login("bob", ""));
+        Assert.Equal("Password is required", ldap.ErrorMessage);
     }
 
     [Fact]
