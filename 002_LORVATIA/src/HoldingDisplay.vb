@@ -107,7 +107,7 @@ Public Class HoldingDisplay
                                 If MatchArrEl.IndexOf("-") > 0 Then
                                     order = MatchArrEl.Substring(1, MatchArrEl.IndexOf("-") - 1).ToString
                                 Else
-                                    order = MatchArrEl.Substring(1).ToString
+                                    order = MatchArrEl.Substring(1).Replace(ChrW(30), "")
                                 End If
                             End If
                         Next
