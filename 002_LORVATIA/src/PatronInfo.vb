@@ -62,9 +62,9 @@ Public Class PatronInfo
                                         New SQLParam(":imobile", nddContact.Tel, OracleDbType.Varchar2, 100)}
             db.Execute(strSQL, param)
         Catch ex As Exception
-            ' "error" is returned only when Execute throws.
             Return "error"
         End Try
+        ' Returns db.ErrorMsg after Execute. "error" is returned only when Execute throws.
         Return db.ErrorMsg
     End Function
 
