@@ -154,7 +154,7 @@ Public Class AD
     ''' </summary>
     Sub Connection()
         'ติดต่อกับ Sever Active Directory 
-        Dim i_variable As Object
+        Dim obj_NativeObject As Object
         ' Results of an earlier call are not kept.
         _bool_ValidUser = False
         _str_PersonID = ""
@@ -187,9 +187,9 @@ Public Class AD
             sr_SearchResult = DirSearch_DirectorySearch.FindOne()
             ' Reading NativeObject binds with the given credentials. A failed bind or a bad
             ' password throws here, and the Catch leaves ValidUser False.
-            i_variable = DirEntry_DirectoryEntry.NativeObject
+            obj_NativeObject = DirEntry_DirectoryEntry.NativeObject
             'ถ้า Variable นี้ไม่ใช่ Null Value (หรือเท่ากับ Nothing) แสดงว่า Connect ติดกับ Server Active Directory นี้ได้นั่นเอง
-            If Not (i_variable Is Nothing) Then
+            If Not (obj_NativeObject Is Nothing) Then
 
                 ' Attributes are copied only when they hold exactly one value. An absent or
                 ' multi-valued attribute leaves its field "".
