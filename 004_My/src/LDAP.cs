@@ -1,7 +1,6 @@
 using System;
 using System.DirectoryServices;
 using System.Text;
-using Microsoft.VisualBasic.CompilerServices;
 
 /// <summary>
 /// Holds state between calls: ErrorMessage keeps the last failure, and ResultProperties holds the
@@ -18,7 +17,7 @@ public class LDAP
     private string _ErrMsg;
     private string _DN;
     private ResultPropertyCollection _ResultProperties;
-    private string _AuthType = Conversions.ToString((int)AuthenticationTypes.Secure);
+    private AuthenticationTypes _AuthType = AuthenticationTypes.Secure;
     private SearchScope _SearchScope;
     #endregion
 
@@ -55,12 +54,11 @@ public class LDAP
     {
         get
         {
-            // The mode is stored as its integer text and converted back on each read.
-            return (AuthenticationTypes)Conversions.ToInteger(_AuthType);
+            return _AuthType;
         }
         set
         {
-            _AuthType = Conversions.ToString((int)value);
+            _AuthType = value;
         }
     }
 
@@ -100,12 +98,12 @@ public class LDAP
         try
         {
             // DN is appended as the base path; when it is empty the path ends in a bare slash.
-            entry = new DirectoryEntry("LDAP://" + ldapServer + ":" + Conversions.ToString(ldapPort) + "/" + _DN, user, pwd);
-            entry.AuthenticationType = (AuthenticationTypes)Conversions.ToInteger(_AuthType);
+            entry = new DirectoryEntry("LDAP://" + ldapServer + ":" + ldapPort + "/" + _DN, user, pwd);
+            entry.AuthenticationType = _AuthType;
             searcher = new DirectorySearcher(entry);
             // Reading NativeObject forces the bind, so bad credentials throw here and are caught
             // below.
-            object resultPropCollection = entry.NativeObject;
+            object nativeObject = entry.NativeObject;
             // The user name is escaped so its characters cannot change the filter structure.
             searcher.Filter = "(&(objectClass=user)(SAMAccountName=" + EscapeFilterValue(user) + "))";
             // Search Scope : Base, OneLevel, Subtree

@@ -10,11 +10,9 @@ namespace My {
         
         private static MySettings defaultInstance = ((MySettings)(global::System.Configuration.ApplicationSettingsBase.Synchronized(new MySettings())));
         
-        #region 一?的建構函式?
         [global::System.Diagnostics.DebuggerNonUserCodeAttribute()]
         public MySettings() {
         }
-        #endregion 一?的建構函式?
         
         public static MySettings Default {
             get {
