@@ -12,10 +12,10 @@ Public Class LDAP
     'Variables
     Private _ErrMsg As String
     Private _DN As String
-    Private _AuthType As String = AuthenticationTypes.Secure
+    Private _AuthType As AuthenticationTypes = AuthenticationTypes.Secure
     Private _SearchScope As SearchScope
     Private _Filter As String = ""
-    Private _LoadProprety As String = "SAMAccountName"
+    Private _LoadProperty As String = "SAMAccountName"
 
     Private _ResultProperties As ResultPropertyCollection
 
@@ -59,24 +59,24 @@ Public Class LDAP
             ' Each comma-separated part is wrapped in parentheses and all parts are ANDed, e.g.
             ' "objectClass=user,sAMAccountName=bob" gives
             ' "(&(objectClass=user)(sAMAccountName=bob))". Empty parts are skipped.
-            Dim tmp1 = value.Split(",")
-            Dim tmp2 = "(&"
-            For Each tmp In tmp1
-                If tmp <> "" Then
-                    tmp2 &= "(" & tmp & ")"
+            Dim parts = value.Split(",")
+            Dim filterText = "(&"
+            For Each part In parts
+                If part <> "" Then
+                    filterText &= "(" & part & ")"
                 End If
             Next
-            tmp2 &= ")"
-            _Filter = tmp2
+            filterText &= ")"
+            _Filter = filterText
         End Set
     End Property
-    ''' <summary> Load Proprety</summary>
+    ''' <summary> Load Property</summary>
     Public Property LoadProperty As String
         Get
-            Return _LoadProprety
+            Return _LoadProperty
         End Get
         Set(value As String)
-            _LoadProprety = value
+            _LoadProperty = value
         End Set
     End Property
     ''' <summary>Get Result Properties</summary>
@@ -134,9 +134,9 @@ Public Class LDAP
             searcher.Filter = _Filter
             ' Comma-separated attribute names; empty entries such as from a trailing comma are
             ' skipped.
-            For Each tmp As String In _LoadProprety.Split(",")
-                If tmp <> "" Then
-                    searcher.PropertiesToLoad.Add(tmp)
+            For Each propertyName As String In _LoadProperty.Split(",")
+                If propertyName <> "" Then
+                    searcher.PropertiesToLoad.Add(propertyName)
                 End If
             Next
             ' The search runs only with _Filter, so the filter itself must select the user; the
