@@ -104,8 +104,6 @@ Public Class taltedex
             Return False
         End If
         Try
-            Dim bReturn As Boolean
-
             entry = New DirectoryEntry("LDAP://" + ldapServer + ":" & ldapPort & "/" & _DN, user, pwd, _AuthType)
 
             searcher = New DirectorySearcher(entry)
@@ -125,13 +123,11 @@ Public Class taltedex
                 Return False
             End If
 
-            bReturn = True
-
             Using userEntry As DirectoryEntry = sresult.GetDirectoryEntry()
                 _SAMAccountName = userEntry.Properties("sAMAccountName").Value
             End Using
 
-            Return bReturn
+            Return True
         Catch ex As Exception
             ' Only failures set the message; a successful login leaves any earlier message in
             ' place.
