@@ -16,7 +16,7 @@ Partial Public Class NDocumentDelivery
         Dim dbc As New DbConnection
 
         Dim capable_itemstatusid As New List(Of String) From {"1", "6"}
-        Dim ddFormat As New List(Of Integer) From {"1", "2", "3"}
+        Dim ddFormat As New List(Of Integer) From {1, 2, 3}
 
         If IsNothing(bsk.DDFORMAT) OrElse Not ddFormat.Contains(bsk.DDFORMAT) Then
             Errmsg_ = "ddformat not accept"
@@ -97,7 +97,7 @@ Partial Public Class NDocumentDelivery
                 strSQL = " insert into lib_nddbasket ( DDINBASKETID,DDFORMAT,PAGE,COPYNUM,FEE,INBASKETST,USERID,LOCATIONID,ITEMID,JMARCID,MATTYPEID)"
                 strSQL &= " values( (select nvl(max(DDINBASKETID),0)+1 from lib_nddbasket),:DDFORMAT, :Page, :COPYNUM, :FEE, 1,:userid,:LOCATIONID,:ITEMID,:JMARCID,:MATTYPEID)"
                 strSQL &= " returning DDINBASKETID into :uddinbasketid "
-                Dim reDdict = db.TransExecuteReturn(strSQL, New SQLParams() {
+                Dim retVal = db.TransExecuteReturn(strSQL, New SQLParams() {
                                                     New SQLParams(":DDFORMAT", bsk.DDFORMAT, OracleDbType.Varchar2, 100),
                                                     New SQLParams(":Page", bsk.PAGE, OracleDbType.Varchar2, 100),
                                                     New SQLParams(":COPYNUM", bsk.COPYNUM, OracleDbType.Varchar2, 100),
@@ -109,7 +109,7 @@ Partial Public Class NDocumentDelivery
                                                     New SQLParams(":MATTYPEID", bsk.MATTYPEID, OracleDbType.Varchar2, 100)},
                                                    New SQLParams() {
                                                     New SQLParams(":uddinbasketid", bsk.DDINBASKETID, OracleDbType.Varchar2, 100)})
-                reDdict.TryGetValue(":uddinbasketid", bsk.DDINBASKETID)
+                retVal.TryGetValue(":uddinbasketid", bsk.DDINBASKETID)
                 If db.getError <> "" Then
                     db.TransactionRollback()
                     Errmsg_ = db.getError
@@ -255,7 +255,7 @@ Partial Public Class NDocumentDelivery
 
                 Dim dt_count = New DataTable("Counts")
                 dt_count.Columns.Add("num")
-                dt_count.Rows.Add((dt.Rows.Count).ToString)
+                dt_count.Rows.Add(dt.Rows.Count.ToString)
                 ds_.Tables.Add(dt_count)
 
                 ds_.Tables.Add(rad_dt)
@@ -303,10 +303,10 @@ Partial Public Class NDocumentDelivery
         page = page.ToUpper
         Dim blncharpage As Boolean
         Try
-            Dim spliDash As String() = Replace(page, " ", "").Split(",")
-            For Each d In spliDash
-                Dim spliComma As String() = d.Split("-")
-                For Each c In spliComma
+            Dim spliComma As String() = Replace(page, " ", "").Split(",")
+            For Each d In spliComma
+                Dim spliDash As String() = d.Split("-")
+                For Each c In spliDash
                     blncharpage = False
                     If Not IsNumeric(c) Then
                         For Each g In c
@@ -326,12 +326,12 @@ Partial Public Class NDocumentDelivery
                         End If
                     End If
                 Next
-                Select Case spliComma.Length
+                Select Case spliDash.Length
                     Case 2
-                        If IsNumeric(spliComma(0)) AndAlso IsNumeric(spliComma(1)) Then
+                        If IsNumeric(spliDash(0)) AndAlso IsNumeric(spliDash(1)) Then
 
-                            Dim int1 As Integer = CInt(spliComma(0))
-                            Dim int2 As Integer = CInt(spliComma(1))
+                            Dim int1 As Integer = CInt(spliDash(0))
+                            Dim int2 As Integer = CInt(spliDash(1))
 
                             If int1 > int2 Then
                                 Errmsg_ = "Wrong format"
@@ -358,10 +358,10 @@ Partial Public Class NDocumentDelivery
                                 Next
                             End If
                         Else
-                            If blncharpage AndAlso Not IsNumeric(spliComma(0)) Then
+                            If blncharpage AndAlso Not IsNumeric(spliDash(0)) Then
 
-                                Dim spint1 As Integer = RomanToInt(spliComma(0))
-                                Dim spint2 As Integer = RomanToInt(spliComma(1))
+                                Dim spint1 As Integer = RomanToInt(spliDash(0))
+                                Dim spint2 As Integer = RomanToInt(spliDash(1))
 
                                 If spint1 = spint2 Then
                                     countpage += 1
@@ -391,22 +391,22 @@ Partial Public Class NDocumentDelivery
                             End If
                         End If
                     Case 1
-                        If Not spliComma(0) = "" Then
+                        If Not spliDash(0) = "" Then
                             countpage += 1
                             If blncharpage Then
-                                If Not charArr.Contains(RomanToInt(spliComma(0))) Then
-                                    charArr.Add(RomanToInt(spliComma(0)))
+                                If Not charArr.Contains(RomanToInt(spliDash(0))) Then
+                                    charArr.Add(RomanToInt(spliDash(0)))
                                 End If
 
                             Else
 
-                                If CInt(spliComma(0)) = 0 Then
+                                If CInt(spliDash(0)) = 0 Then
                                     Errmsg_ = "Page no. can not be zero."
                                     CheckPageformat = False
                                     Exit Try
                                 End If
-                                If Not numArr.Contains(spliComma(0)) Then
-                                    numArr.Add(spliComma(0))
+                                If Not numArr.Contains(spliDash(0)) Then
+                                    numArr.Add(spliDash(0))
                                 End If
                             End If
                         End If

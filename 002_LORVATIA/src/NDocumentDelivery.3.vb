@@ -138,7 +138,7 @@ and t.itemclassid in ({0})", itmPoly(0)("itemclassid").ToString)
 nextstep:
             strSQL = "select maxrequest from lib_nddrequesttype where ddreqtypeid =:nddtype"
 
-            Dim maxdata = New db().GetString(strSQL, New SQLParam("locationid", curformat, OracleDbType.Varchar2, 100))
+            Dim maxdata = New db().GetString(strSQL, New SQLParam(":nddtype", curformat, OracleDbType.Varchar2, 100))
             Dim itmlist = dt.AsEnumerable().Where(Function(r) r.Field(Of Short)("ddformat") = curformat)
             ' An empty maximum means the type has no limit.
             If maxdata <> "" Then

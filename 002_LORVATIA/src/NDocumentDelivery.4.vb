@@ -33,8 +33,7 @@ Partial Public Class NDocumentDelivery
             Return Errmsg_
         End If
 
-        ' The string literals become the integers 1, 2 and 3 by implicit conversion.
-        Dim validDDType As New List(Of Integer) From {"1", "2", "3"}
+        Dim validDDType As New List(Of Integer) From {1, 2, 3}
 
         If IsNothing(reqdata.DDTYPEID) OrElse Not validDDType.Contains(reqdata.DDTYPEID) Then
             Errmsg_ = "ddformat not accept"
@@ -49,8 +48,6 @@ Partial Public Class NDocumentDelivery
         End If
 
         Dim listReqID As New List(Of String)
-
-        Dim ListDDInBaskID As String() = ddbasketid.Split(",")
 
         Dim DDReq As DataTable
         Dim DBConn As New Database.DbConnection
@@ -190,9 +187,9 @@ Partial Public Class NDocumentDelivery
                     Errmsg_ = DBConn.getError
                     If Errmsg_ <> "" Then Exit Do
 
-                    Dim ListDDInBaskID2() = Split(R("DDINBASKETIDLST").ToString(), ",")
+                    Dim ListDDInBaskID() = Split(R("DDINBASKETIDLST").ToString(), ",")
 
-                    For Each ddib As String In ListDDInBaskID2
+                    For Each ddib As String In ListDDInBaskID
                         Dim fee As Double = 0.0
                         Dim itemid As String = ""
                         strSQL = "select itemid, fee from lib_nddbasket where ddinbasketid = :ddinbasketid and inbasketst = 1"

@@ -306,7 +306,7 @@ EndTransaction:
         dt.Columns.Add("fileflag")
         Dim dtcheck As New Data.DataTable
         Try
-            Dim homedel As String = "0"
+            Dim copydel As String = "0"
             Dim filedel As String = "0"
             strSQL = " select * from lib_nddrequesttype where ddreqtypeid = 2 and statusid = 1 "
             Dim db As New Database.DbConnection
@@ -318,7 +318,7 @@ EndTransaction:
             ' closed ("0").
             If Not IsNothing(dtcheck) Then
                 If dtcheck.Rows.Count > 0 Then
-                    homedel = "1"
+                    copydel = "1"
                 End If
             End If
             strSQL = " select * from lib_nddrequesttype where ddreqtypeid = 3 and statusid = 1 "
@@ -334,7 +334,7 @@ EndTransaction:
             ' The values go in by position into realitemflag, copyflag and fileflag. So
             ' realitemflag is always "0", copyflag carries the ddreqtypeid 2 result and fileflag
             ' carries the ddreqtypeid 3 result.
-            dt.Rows.Add(New Object() {"0", homedel, filedel})
+            dt.Rows.Add(New Object() {"0", copydel, filedel})
             db.CloseConn(Nothing)
 
         Catch ex As Exception

@@ -309,8 +309,7 @@ SaveResult:
             ' Returns "" when no parameter row exists or on error. Otherwise it returns
             ' protocol+server/folder/ with a trailing slash.
             strSQL = "select picprotocal,serveraddr, folderpath from lib_picparameter where parameterid=12 "
-            Dim dt As New DataTable
-            dt = db.GetDatatable(strSQL)
+            Dim dt As DataTable = db.GetDatatable(strSQL)
             If dt.Rows.Count > 0 Then
                 result = String.Format("{0}{1}/{2}/", dt.Rows(0)("picprotocal").ToString, dt.Rows(0)("serveraddr").ToString, dt.Rows(0)("folderpath").ToString)
             End If
@@ -385,7 +384,7 @@ SaveResult:
         End If
     End Function
 
-    Friend Function UplodadFile(payslip As PaySlipImageData, Optional imagetype As Integer = 1) As Boolean
+    Friend Function UploadFile(payslip As PaySlipImageData, Optional imagetype As Integer = ImagetypeUpload.PaySlip) As Boolean
         Try
             Dim imagedir As DataTable = MobilePicParameter()
             ' The parameter row is only checked for existence. The upload credentials and URL come
@@ -397,7 +396,7 @@ SaveResult:
             ' fails here before anything is written.
             Dim myImage = System.Drawing.Image.FromStream(stream)
             Dim filepath As String = System.Configuration.ConfigurationManager.AppSettings("FileDir")
-            If imagetype = 1 Then
+            If imagetype = ImagetypeUpload.PaySlip Then
                 filepath += "\imageslip\"
             Else
                 filepath += "\imageSignature\"
@@ -422,7 +421,7 @@ SaveResult:
 
             ' Any imagetype other than 1 saves locally under imageSignature, but only 2 adds
             ' /signature to the remote path.
-            Dim responsebyte As Byte() = request.UploadFile(urlpath & "/" & imagepath & If(imagetype = 2, "/signature", "") & "/" & imagename, filepath + "\" + imagename)
+            Dim responsebyte As Byte() = request.UploadFile(urlpath & "/" & imagepath & If(imagetype = ImagetypeUpload.Signature, "/signature", "") & "/" & imagename, filepath + "\" + imagename)
             request.Dispose()
             Dim responsestr As String = System.Text.Encoding.ASCII.GetString(responsebyte)
 
@@ -434,11 +433,11 @@ SaveResult:
         Return True
     End Function
 
-    Friend Function UplodadFile(file As HttpPostedFile, Optional imagetype As Integer = 1) As Boolean
+    Friend Function UploadFile(file As HttpPostedFile, Optional imagetype As Integer = ImagetypeUpload.PaySlip) As Boolean
         Try
             Dim filename As String = Path.GetFileName(file.FileName)
             Dim filepath As String = System.Configuration.ConfigurationManager.AppSettings("FileDir")
-            If imagetype = 1 Then
+            If imagetype = ImagetypeUpload.PaySlip Then
                 filepath += "\imageslip\"
             Else
                 filepath += "\imageSignature\"
@@ -459,7 +458,7 @@ SaveResult:
 
             Dim urlpath As String = System.Configuration.ConfigurationManager.AppSettings("FtpImageUrl")
             Dim imagepath As String = System.Configuration.ConfigurationManager.AppSettings("ImageDir")
-            Dim responsebyte As Byte() = request.UploadFile(urlpath & "/" & imagepath & If(imagetype = 2, "/signature", "") & "/" & filename, filepath)
+            Dim responsebyte As Byte() = request.UploadFile(urlpath & "/" & imagepath & If(imagetype = ImagetypeUpload.Signature, "/signature", "") & "/" & filename, filepath)
             Dim responsestr As String = System.Text.Encoding.ASCII.GetString(responsebyte)
         Catch ex As Exception
             Errmsg_ = ex.Message

@@ -12,8 +12,8 @@ Partial Public Class NDocumentDelivery
     Friend Function GrabReceivefortransit(officerid As String, requestid As String) As Boolean
 
 
+        Dim condid As Integer
         Dim rqcurrentprocess As Integer
-        Dim rdcurrentprocess As Integer
 
         ' grab receive for transit
         Dim DbConn As New Database.DbConnection
@@ -24,19 +24,19 @@ Partial Public Class NDocumentDelivery
         Try
             Errmsg_ = ""
             strSQL = "select * from lib_nddrequest where requestid = :requestid "
-            Dim dtitem As DataTable = DbConn.TransGetRows(strSQL,
+            Dim dtreq As DataTable = DbConn.TransGetRows(strSQL,
                                                           New SQLParams(":requestid", requestid, OracleDbType.Varchar2, 100))
-            If IsNothing(dtitem) OrElse dtitem.Rows.Count = 0 Then
+            If IsNothing(dtreq) OrElse dtreq.Rows.Count = 0 Then
                 Errmsg_ = "current process not accept for received"
                 GoTo L1
             End If
             ' Process 4 gets its own message because the item must be sent in transit before it
             ' can be received. Any other state except 6 is refused.
-            If dtitem.Rows(0)("rqcurrentprocess").ToString() = "4" Then
+            If dtreq.Rows(0)("rqcurrentprocess").ToString() = "4" Then
                 Errmsg_ = "current process not accept for transit, Please transit item before receive"
                 GoTo L1
             End If
-            If dtitem.Rows(0)("rqcurrentprocess").ToString() <> "6" Then
+            If dtreq.Rows(0)("rqcurrentprocess").ToString() <> "6" Then
                 Errmsg_ = "current process not accept for transit, process must be waiting for transit(Point delivery)"
                 GoTo L1
 
@@ -79,7 +79,7 @@ Partial Public Class NDocumentDelivery
                 strSQL = "insert into lib_ndditemhistory (userflag, actid, rditemid, actpersonid)"
                 strSQL &= " values(1, :actid, :rditemid, :userid)"
 
-                DbConn.TransExecute(strSQL, New SQLParams(":actid", actid.ToString, OracleDbType.Varchar2, 100),
+                DbConn.TransExecute(strSQL, New SQLParams(":actid", actid, OracleDbType.Varchar2, 100),
                                              New SQLParams(":rditemid", dritem("rditemid").ToString, OracleDbType.Varchar2, 100),
                                               New SQLParams(":userid", officerid, OracleDbType.Varchar2, 100))
                 If DbConn.getError <> "" Then
@@ -91,8 +91,8 @@ Partial Public Class NDocumentDelivery
             Next
             '' -- update condition
             If CDbl(actid) = 16 Then
-                rqcurrentprocess = 18
-                rdcurrentprocess = 12
+                condid = 18
+                rqcurrentprocess = 12
 
             End If
 
@@ -102,10 +102,10 @@ Partial Public Class NDocumentDelivery
 
             DbConn.TransExecute(strSQL,
                                 New SQLParams(":officerid", officerid, OracleDbType.Varchar2, 100),
-                                              New SQLParams(":userid", dtitem.Rows(0)("userid").ToString, OracleDbType.Varchar2, 100),
-                                              New SQLParams(":pointid", dtitem.Rows(0)("pointid").ToString, OracleDbType.Varchar2, 100),
-                                              New SQLParams(":deliverdate", dtitem.Rows(0)("POINTDELVDATE").ToString, OracleDbType.Varchar2, 100),
-                                              New SQLParams(":delivertime", dtitem.Rows(0)("POINTDELVTIME").ToString, OracleDbType.Varchar2, 100),
+                                              New SQLParams(":userid", dtreq.Rows(0)("userid").ToString, OracleDbType.Varchar2, 100),
+                                              New SQLParams(":pointid", dtreq.Rows(0)("pointid").ToString, OracleDbType.Varchar2, 100),
+                                              New SQLParams(":deliverdate", dtreq.Rows(0)("POINTDELVDATE").ToString, OracleDbType.Varchar2, 100),
+                                              New SQLParams(":delivertime", dtreq.Rows(0)("POINTDELVTIME").ToString, OracleDbType.Varchar2, 100),
                                               New SQLParams(":requestid", requestid, OracleDbType.Varchar2, 100))
             If DbConn.getError <> "" Then
                 Errmsg_ = DbConn.getError
@@ -117,7 +117,7 @@ Partial Public Class NDocumentDelivery
             ' -- 2.1.4	update lib_nddrequest rqcurrentprocess=  :rqcurrentprocess where requestid = :requestid 
             strSQL = " update lib_nddrequest set rqcurrentprocess = :rqcurrentprocess, requeststatus= 1 where requestid = :requestid "
 
-            DbConn.TransExecute(strSQL, New SQLParams(":rqcurrentprocess", rdcurrentprocess.ToString, OracleDbType.Varchar2, 100),
+            DbConn.TransExecute(strSQL, New SQLParams(":rqcurrentprocess", rqcurrentprocess.ToString, OracleDbType.Varchar2, 100),
                                           New SQLParams(":requestid", requestid, OracleDbType.Varchar2, 100))
             If DbConn.getError <> "" Then
                 Errmsg_ = DbConn.getError
@@ -131,7 +131,7 @@ Partial Public Class NDocumentDelivery
 
             DbConn.TransExecute(strSQL, New SQLParams(":requestid", requestid, OracleDbType.Varchar2, 100),
                                             New SQLParams(":userid", officerid, OracleDbType.Varchar2, 100),
-                                            New SQLParams(":condid", rqcurrentprocess.ToString, OracleDbType.Varchar2, 100))
+                                            New SQLParams(":condid", condid.ToString, OracleDbType.Varchar2, 100))
 
             If DbConn.getError <> "" Then
                 Errmsg_ = DbConn.getError
@@ -363,8 +363,7 @@ L1:
     ''' </summary>
     Public Function GetOrderIntransitbyOfficer(officerid As String) As String
         Dim db As New db
-        Dim dt As New DataTable
-        Dim dtr As String = ""
+        Dim orderCount As String = ""
         Try
             strSQL = "SELECT
                             TO_CHAR(COUNT(DELIVERID)) As OrderIntransit
@@ -374,11 +373,11 @@ L1:
                             status = '1'
                             AND officerid = :officerid
                             AND delivertype = 1"
-            dtr = db.GetString(strSQL, New SQLParam(":officerid", officerid, OracleDbType.Varchar2, 100))
+            orderCount = db.GetString(strSQL, New SQLParam(":officerid", officerid, OracleDbType.Varchar2, 100))
         Catch ex As Exception
             Errmsg_ = ex.Message
         End Try
-        Return dtr
+        Return orderCount
     End Function
 
     Public Function getStaffNote(requestid As Integer) As String
@@ -604,7 +603,6 @@ L1:
                         ORDER BY
                             pointname ASC"
 
-            db = New db
             dt = db.GetDatatable(strSQL)
             dt.TableName = "Results"
 

@@ -126,7 +126,7 @@ Partial Public Class NDocumentDelivery
                         'receive requester
                         Select Case dr_item("rdcurrentprocess").ToString
                             Case "6", "14"
-                                actid = 14
+                                actid = "14"
 
                                 ' The process filter is repeated here, so an item whose process
                                 ' changed since the select is left unchanged.
@@ -148,7 +148,7 @@ Partial Public Class NDocumentDelivery
                         strSQL &= " values(1, :actid, :rditemid, :userid)"
 
                         DB.TransExecute(strSQL, New Database.SQLParams() {
-                                        New Database.SQLParams(":actid", actid.ToString, OracleDbType.Varchar2, 100),
+                                        New Database.SQLParams(":actid", actid, OracleDbType.Varchar2, 100),
                                         New Database.SQLParams(":rditemid", dr_item("rditemid").ToString, OracleDbType.Varchar2, 100),
                                         New Database.SQLParams(":userid", officerid, OracleDbType.Varchar2, 100)
                                         })

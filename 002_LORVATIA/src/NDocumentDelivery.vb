@@ -45,7 +45,7 @@ Partial Public Class NDocumentDelivery
             strSQL &= " where n.userid = :userid "
 
             Dim db As New db
-            DT = db.GetDatatable((strSQL), New SQLParam() {New SQLParam(":userid", userid, OracleDbType.Varchar2, 100)})
+            DT = db.GetDatatable(strSQL, New SQLParam() {New SQLParam(":userid", userid, OracleDbType.Varchar2, 100)})
 
         Catch ex As Exception
 
@@ -85,7 +85,7 @@ Partial Public Class NDocumentDelivery
             strSQL &= " where n.ddrecid = :ddrecid"
 
             Dim db As New db
-            DT = db.GetDatatable((strSQL), New SQLParam() {New SQLParam(":ddrecid", ddrecid, OracleDbType.Varchar2, 100)})
+            DT = db.GetDatatable(strSQL, New SQLParam() {New SQLParam(":ddrecid", ddrecid, OracleDbType.Varchar2, 100)})
             Return DT
 
         Catch ex As Exception
@@ -103,7 +103,7 @@ Partial Public Class NDocumentDelivery
             strSQL &= " where requestcode=:requestcode"
 
             Dim db As New db
-            ddrecid = db.GetString((strSQL), New SQLParam() {New SQLParam(":requestcode", requestcode, OracleDbType.Varchar2, 100)})
+            ddrecid = db.GetString(strSQL, New SQLParam() {New SQLParam(":requestcode", requestcode, OracleDbType.Varchar2, 100)})
         Catch ex As Exception
 
         End Try
@@ -144,7 +144,7 @@ Partial Public Class NDocumentDelivery
             strSQL &= " order by ddhisdate desc, ddhistime desc"
 
             Dim db As New db
-            DT = db.GetDatatable((strSQL), New SQLParam() {New SQLParam(":ddrecid", ddrecid, OracleDbType.Varchar2, 100)})
+            DT = db.GetDatatable(strSQL, New SQLParam() {New SQLParam(":ddrecid", ddrecid, OracleDbType.Varchar2, 100)})
             Return DT
 
         Catch ex As Exception
@@ -165,7 +165,7 @@ Partial Public Class NDocumentDelivery
                 strSQL &= " order by provincename"
             End If
             Dim db As New db
-            DT = db.GetDatatable((strSQL), params.ToArray)
+            DT = db.GetDatatable(strSQL, params.ToArray)
 
         Catch ex As Exception
 
@@ -184,7 +184,7 @@ Partial Public Class NDocumentDelivery
                 strSQL &= " order by postcode"
             End If
             Dim db As New db
-            DT = db.GetDatatable((strSQL), params.ToArray)
+            DT = db.GetDatatable(strSQL, params.ToArray)
 
         Catch ex As Exception
 
@@ -208,7 +208,7 @@ Partial Public Class NDocumentDelivery
             End If
             strSQL &= " order by districtname"
             Dim db As New db
-            DT = db.GetDatatable((strSQL), params.ToArray)
+            DT = db.GetDatatable(strSQL, params.ToArray)
 
         Catch ex As Exception
 
@@ -230,7 +230,7 @@ Partial Public Class NDocumentDelivery
             End If
             strSQL &= " order by ddtypeid"
             Dim db As New db
-            DT = db.GetDatatable((strSQL), params.ToArray)
+            DT = db.GetDatatable(strSQL, params.ToArray)
 
         Catch ex As Exception
 
@@ -249,7 +249,7 @@ Partial Public Class NDocumentDelivery
             End If
             strSQL &= " order by ddreqtypeid"
             Dim db As New db
-            DT = db.GetDatatable((strSQL), params.ToArray)
+            DT = db.GetDatatable(strSQL, params.ToArray)
 
         Catch ex As Exception
 
@@ -263,7 +263,7 @@ Partial Public Class NDocumentDelivery
             strSQL = "select ddagreement from lib_nddrequesttype "
             strSQL &= " where ddreqtypeid = :ddreqtypeid"
             Dim db As New db
-            ddagreement = db.GetString((strSQL), New SQLParam() {New SQLParam("ddreqtypeid", ddreqtypeid, OracleDbType.Varchar2, 100)})
+            ddagreement = db.GetString(strSQL, New SQLParam() {New SQLParam("ddreqtypeid", ddreqtypeid, OracleDbType.Varchar2, 100)})
         Catch ex As Exception
 
         End Try
@@ -272,7 +272,7 @@ Partial Public Class NDocumentDelivery
 
     Friend Function getServiceDateTime(ddpointid As Integer, rowcount As Integer) As DataTable
         Dim DT As New DataTable
-        Dim TimeServer = GlobalVar.TimeServer()
+        GlobalVar.TimeServer()
         strSQL = " select p.ddpointid, p.ddpointname,s.*  from lib_nddpoint p "
         strSQL &= " left join lib_nddpointschedule s on (p.ddpointid = s.ddpointid)"
         strSQL &= " where p.ddpointid =:ddpointid"
@@ -331,7 +331,6 @@ Partial Public Class NDocumentDelivery
     End Function
 
     Friend Function getUserQuota(userid As String) As Integer
-        Dim DT As New DataTable
         Dim quota As String = ""
         Try
             strSQL = " select MAXDELIVERY from lib_ddprivilege p "
@@ -353,7 +352,6 @@ Partial Public Class NDocumentDelivery
     End Function
 
     Friend Function getUserbasketCount(userid As String) As Integer
-        Dim DT As New DataTable
         Dim basketcount As String = ""
         Try
             strSQL = "SELECT
@@ -377,7 +375,6 @@ Partial Public Class NDocumentDelivery
     End Function
 
     Friend Function getUserrequestCount(userid As String) As Integer
-        Dim DT As New DataTable
         Dim requestcount As String = ""
         Try
             strSQL = "SELECT
@@ -403,7 +400,6 @@ Partial Public Class NDocumentDelivery
 
     Friend Shared Function getUserPrivilege(userid As String) As Boolean
         Dim privilege As Integer
-        Dim DT As New DataTable
         Try
 
             Dim strQuerySQL As String = " select count(np.patrontypeid) from lib_nddpatrontype np "
@@ -426,7 +422,6 @@ Partial Public Class NDocumentDelivery
     End Function
 
     Friend Function getUserRemainingQuota(userid As String) As Integer
-        Dim DT As New DataTable
         Dim requestcount = ""
         Dim userQuota = getUserQuota(userid)
         ' A patron type with no privilege row, or a failed lookup, gives no remaining quota, and
@@ -449,7 +444,6 @@ Partial Public Class NDocumentDelivery
 
 
     Friend Function getUserPriority(userid As String) As Integer
-        Dim DT As New DataTable
         Dim priority As Integer
         Try
             strSQL = " select ddlevelid from lib_ddprivilege p "
@@ -477,7 +471,7 @@ Partial Public Class NDocumentDelivery
                 strSQL &= " and ddtypeid = :ddtypeid"
             End If
             Dim db As New db
-            DT = db.GetDatatable((strSQL), New SQLParam() {New SQLParam(":ddtypeid", ddtypeid, OracleDbType.Varchar2, 100)})
+            DT = db.GetDatatable(strSQL, New SQLParam() {New SQLParam(":ddtypeid", ddtypeid, OracleDbType.Varchar2, 100)})
 
         Catch ex As Exception
 
@@ -497,7 +491,7 @@ Partial Public Class NDocumentDelivery
             End If
 
             db = New db
-            DT = db.GetDatatable((strSQL), New SQLParam() {New SQLParam(":ddreqtypeid", ddreqtypeid, OracleDbType.Varchar2, 100)})
+            DT = db.GetDatatable(strSQL, New SQLParam() {New SQLParam(":ddreqtypeid", ddreqtypeid, OracleDbType.Varchar2, 100)})
 
             ' This lookup logs its errors, unlike the other queries here, and still returns
             ' whatever table it has.

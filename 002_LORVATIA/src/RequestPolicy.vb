@@ -59,7 +59,7 @@ Public Class RequestPolicy
     Public Function getDDCostRule() As Boolean
         Dim bresult As Boolean = True
 
-        Dim tmp As New DataTable
+        Dim dtCostType As New DataTable
         Try
             ' Only the first active row is used. With no ORDER BY, which one comes first is not
             ' fixed.
@@ -68,17 +68,17 @@ Public Class RequestPolicy
 
             Try
                 Dim db As New db
-                tmp = db.GetDatatable(strSQL)
+                dtCostType = db.GetDatatable(strSQL)
             Catch ex As Exception
-                tmp = Nothing
+                dtCostType = Nothing
             End Try
             ' An empty result makes Rows(0) throw. The outer Catch returns False and the fee
             ' fields keep their defaults.
-            If (tmp Is Nothing) Then Return False
+            If (dtCostType Is Nothing) Then Return False
 
-            feerate = If(tmp.Rows(0)("ddcosttyperate") <> "", tmp.Rows(0)("ddcosttyperate"), "0")
+            feerate = If(dtCostType.Rows(0)("ddcosttyperate") <> "", dtCostType.Rows(0)("ddcosttyperate"), "0")
             ' The numeric id converts straight to FeeType: 0 None, 1 PerItem, 2 PerTime.
-            feetypeid = If(tmp.Rows(0)("ddcosttypeid") <> "", tmp.Rows(0)("ddcosttypeid"), "0")
+            feetypeid = If(dtCostType.Rows(0)("ddcosttypeid") <> "", dtCostType.Rows(0)("ddcosttypeid"), "0")
         Catch ex As Exception
             Return False
         End Try
@@ -93,27 +93,27 @@ Public Class RequestPolicy
         ' well.
         Dim bresult As Boolean = True
 
-        Dim tmp As New DataTable
+        Dim dtPrivilege As New DataTable
         Dim tmpitemclass As New DataTable
         Try
             strSQL = "select * from lib_ddprivilege where pttypeid =:pttypeid"
             Try
                 Dim db As New db
-                tmp = db.GetDatatable(strSQL, New SQLParam(":pttypeid", pttypeid, OracleDbType.Varchar2, 100))
+                dtPrivilege = db.GetDatatable(strSQL, New SQLParam(":pttypeid", pttypeid, OracleDbType.Varchar2, 100))
             Catch ex As Exception
-                tmp = Nothing
+                dtPrivilege = Nothing
             End Try
-            If (tmp Is Nothing) Then Return False
-            If (tmp.Rows.Count <= 0) Then
-                ThrowMessage = String.Format("ไม่อนุญาตให้ขอยืม Document Delivery ")
+            If (dtPrivilege Is Nothing) Then Return False
+            If (dtPrivilege.Rows.Count <= 0) Then
+                ThrowMessage = "ไม่อนุญาตให้ขอยืม Document Delivery "
                 Return False
             End If
 
             'เช็ค maxdelivery ปกติ_______________________
-            If tmp.Rows.Count > 0 Then
+            If dtPrivilege.Rows.Count > 0 Then
                 ' Only the first privilege row is read. ddlevelid becomes Priority.
-                MAXDELIVERY = tmp.Rows(0)("MAXDELIVERY")
-                Priority = tmp.Rows(0)("ddlevelid")
+                MAXDELIVERY = dtPrivilege.Rows(0)("MAXDELIVERY")
+                Priority = dtPrivilege.Rows(0)("ddlevelid")
             End If
         Catch ex As Exception
             Return False
@@ -135,7 +135,7 @@ Public Class RequestPolicy
                     AllowBorrow = True
                 ElseIf tmpitemclass.Rows(0)("DDSTATUS").ToString() = "0" Then ' Can Not Delivery
                     AllowBorrow = False
-                    ThrowMessage = String.Format("ไม่อนุญาตให้ขอยืม Document Delivery ")
+                    ThrowMessage = "ไม่อนุญาตให้ขอยืม Document Delivery "
                 End If
             Else
                 AllowBorrow = False

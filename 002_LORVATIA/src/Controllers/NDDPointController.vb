@@ -88,7 +88,7 @@ Public Class NDDPointController
 
         Try
 
-            If Not onDD.UplodadFile(payslip, 1) Then
+            If Not onDD.UploadFile(payslip, 1) Then
                 Return StatusCode(HttpStatusCode.InternalServerError)
             End If
             onDD.updatePayStatus(requestid, payslip.Imagename)
@@ -111,7 +111,7 @@ Public Class NDDPointController
 
         Try
 
-            If Not onDD.UplodadFile(postedFile, 1) Then
+            If Not onDD.UploadFile(postedFile, 1) Then
                 Return StatusCode(HttpStatusCode.InternalServerError)
             End If
             onDD.updatePayStatus(requestid, postedFile.FileName)
@@ -197,7 +197,7 @@ Public Class NDDPointController
 
         Try
 
-            If Not oNDD.UplodadFile(postedFile, 2) Then
+            If Not oNDD.UploadFile(postedFile, 2) Then
                 Return StatusCode(HttpStatusCode.InternalServerError)
             End If
             If Not oNDD.updateSignature(requestid, postedFile.FileName, "") Then Return StatusCode(HttpStatusCode.InternalServerError)
@@ -216,7 +216,7 @@ Public Class NDDPointController
         End If
 
         Try
-            If Not oNDD.UplodadFile(payslip, 2) Then
+            If Not oNDD.UploadFile(payslip, 2) Then
                 Return StatusCode(HttpStatusCode.InternalServerError)
             End If
             If Not oNDD.updateSignature(requestid, payslip.Imagename, "") Then Return StatusCode(HttpStatusCode.InternalServerError)
@@ -234,7 +234,7 @@ Public Class NDDPointController
         End If
 
         Try
-            If Not oNDD.UplodadFile(payslip, 2) Then
+            If Not oNDD.UploadFile(payslip, 2) Then
                 Return StatusCode(HttpStatusCode.InternalServerError)
             End If
             If Not oNDD.updateSignature(requestid, payslip.Imagename, deliverid) Then Return StatusCode(HttpStatusCode.InternalServerError)
