@@ -85,14 +85,9 @@ Namespace Controllers
             sql = sql & "and substr(a.leader,6,1)<>'d' " 'ไม่เอาลบแล้ว
             sql = sql & "order by a.holdingid"
 
-            Dim G1 As New db
+            Dim db As New db
             Dim dt As New DataTable
-            dt = G1.GetDatatable(sql)
-
-            Dim resulttable As New DataTable
-            resulttable.Columns.Add("holdingid")
-            resulttable.Columns.Add("Location")
-            resulttable.Columns.Add("Data")
+            dt = db.GetDatatable(sql)
 
             Dim resultclass As New List(Of HoldingListDisplay)
 

@@ -11,9 +11,7 @@ Namespace Controllers
         Function GetJMarcPage(jmarcid As String) As IHttpActionResult
             Dim catalog As New Cataloging
             Dim dt As DataTable
-            Dim pageJmarcId As String
-            pageJmarcId = jmarcid
-            dt = catalog.GetJmarcPage(pageJmarcId)
+            dt = catalog.GetJmarcPage(jmarcid)
             If dt.Rows.Count = 0 Then
                 Return StatusCode(HttpStatusCode.NoContent)
             Else

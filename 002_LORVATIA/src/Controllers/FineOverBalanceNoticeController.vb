@@ -8,7 +8,6 @@ Namespace Controllers
         Inherits ApiController
         Function GetValue(ByVal id As Integer) As IHttpActionResult
             Dim c As New Circulation
-            Dim ds As New DataSet
             Dim dt As New DataTable
             dt.Columns.Add("flaguseinsure")
             dt.Columns.Add("amoutover")

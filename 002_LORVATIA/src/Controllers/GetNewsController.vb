@@ -7,7 +7,6 @@ Namespace Controllers
 
 
         Function GetValue() As IHttpActionResult
-            Dim c As New Cataloging
             Dim dt As DataTable
             dt = GlobalVar.GetNews(1)
             If dt.Rows.Count = 0 Then

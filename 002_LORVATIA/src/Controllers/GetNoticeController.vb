@@ -9,12 +9,11 @@ Namespace Controllers
         Inherits ApiController
         Function GetValue(ByVal id As Integer) As IHttpActionResult
             Dim ds As New DataSet
-            Dim dt As New DataTable
-            Dim getNoti As Boolean = True
+            Dim noNotice As Boolean = True
             Dim cp As New CirPatron(id)
-            ds = cp.getNotice(id, getNoti)
+            ds = cp.getNotice(id, noNotice)
 
-            If getNoti = True Then
+            If noNotice = True Then
                 Return StatusCode(HttpStatusCode.NoContent)
             End If
 

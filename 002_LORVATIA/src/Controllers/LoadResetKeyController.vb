@@ -7,9 +7,9 @@ Public Class LoadResetKeyController
     ' GET: api/LoadResetKey
     Public Function GetValue() As IHttpActionResult
         Dim ib As New Inventory
-        Dim lvl As Verify = ib.LoadResetKey()
+        Dim resetKey As Verify = ib.LoadResetKey()
         ' Always returns 200 with the Verify object; there is no 204 branch here.
-        Return Ok(lvl)
+        Return Ok(resetKey)
     End Function
 End Class
 End Namespace

@@ -11,7 +11,7 @@ Namespace Controllers
             Dim ds As New DataSet
             Dim opacMe As New MemberOPAC
             Dim dt As New DataTable
-            Dim validuser As Boolean = True
+            Dim notValid As Boolean = True
             dt = opacMe.CheckMember(id.ToString)
 
             If dt.Rows.Count = 0 Then
@@ -20,12 +20,12 @@ Namespace Controllers
                 If dt.Rows(0).Item("userstatus").ToString = "1" Then
                     'ตรวจเช็คว่าหมดอายุหรือยัง
                     If dt.Rows(0).Item("expiredate").ToString = "" OrElse dt.Rows(0).Item("currentdate").ToString <= dt.Rows(0).Item("expiredate").ToString Then
-                        validuser = False
+                        notValid = False
                     End If
                 End If
 
                 Dim dtApp As DataTable = GetApplication.Copy
-                CheckPriv(dtApp, CStr(dt.Rows(0).Item("pttypeid")), validuser)
+                CheckPriv(dtApp, CStr(dt.Rows(0).Item("pttypeid")), notValid)
                 dt.TableName = "Member"
                 ds.Tables.Add(dt.Copy)
 

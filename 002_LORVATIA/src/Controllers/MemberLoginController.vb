@@ -10,7 +10,6 @@ Public Class MemberLoginController
     Function PostValue(<FromBody()> value As FormDataCollection) As IHttpActionResult
         Dim username As String = value.Get("username")
         Dim password As String = value.Get("password")
-        Dim admins() As String = {username, password}
         Dim dsResult As New DataSet
         Dim dtResult As New DataTable
         Dim oMember As New MemberOPAC

@@ -99,10 +99,8 @@ Namespace Controllers
         <HttpGet> <Route("api/NDDBasketlist/{id}")>
         Public Function GetBasketlist(ByVal id As String) As IHttpActionResult
             Dim NDDController As New NDocumentDelivery
-            Dim dt As New DataSet
-            Dim obj = NDDController.basketList(id, "")
-            dt = obj
-            If IsNothing(obj) Then
+            Dim dt As DataSet = NDDController.basketList(id, "")
+            If IsNothing(dt) Then
                 Return StatusCode(Net.HttpStatusCode.NoContent)
             Else
                 Return Ok(dt)
@@ -112,7 +110,6 @@ Namespace Controllers
         <HttpGet> <Route("api/NDDBasketCount/{id}")>
         Public Function NDDBasketCount(ByVal id As String) As IHttpActionResult
             Dim NDDController As New NDocumentDelivery
-            Dim dt As New DataSet
             Dim rows As Integer = NDDController.getUserbasketCount(id)
             If rows = 0 Then
                 Return StatusCode(Net.HttpStatusCode.NoContent)
@@ -123,7 +120,6 @@ Namespace Controllers
         <HttpGet> <Route("api/NDDRequestHeaderCount/{id}")>
         Public Function NDDRequestHeaderCount(ByVal id As String) As IHttpActionResult
             Dim NDDController As New NDocumentDelivery
-            Dim dt As New DataSet
             Dim rows As Integer = NDDController.getUserrequestCount(id)
             If rows = 0 Then
                 Return StatusCode(Net.HttpStatusCode.NoContent)

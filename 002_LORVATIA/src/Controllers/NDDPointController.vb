@@ -88,7 +88,7 @@ Public Class NDDPointController
 
         Try
 
-            If Not onDD.UploadFile(payslip, 1) Then
+            If Not onDD.UploadFile(payslip, NDocumentDelivery.ImagetypeUpload.PaySlip) Then
                 Return StatusCode(HttpStatusCode.InternalServerError)
             End If
             onDD.updatePayStatus(requestid, payslip.Imagename)
@@ -111,7 +111,7 @@ Public Class NDDPointController
 
         Try
 
-            If Not onDD.UploadFile(postedFile, 1) Then
+            If Not onDD.UploadFile(postedFile, NDocumentDelivery.ImagetypeUpload.PaySlip) Then
                 Return StatusCode(HttpStatusCode.InternalServerError)
             End If
             onDD.updatePayStatus(requestid, postedFile.FileName)
@@ -197,7 +197,7 @@ Public Class NDDPointController
 
         Try
 
-            If Not oNDD.UploadFile(postedFile, 2) Then
+            If Not oNDD.UploadFile(postedFile, NDocumentDelivery.ImagetypeUpload.Signature) Then
                 Return StatusCode(HttpStatusCode.InternalServerError)
             End If
             If Not oNDD.updateSignature(requestid, postedFile.FileName, "") Then Return StatusCode(HttpStatusCode.InternalServerError)
@@ -216,7 +216,7 @@ Public Class NDDPointController
         End If
 
         Try
-            If Not oNDD.UploadFile(payslip, 2) Then
+            If Not oNDD.UploadFile(payslip, NDocumentDelivery.ImagetypeUpload.Signature) Then
                 Return StatusCode(HttpStatusCode.InternalServerError)
             End If
             If Not oNDD.updateSignature(requestid, payslip.Imagename, "") Then Return StatusCode(HttpStatusCode.InternalServerError)
@@ -234,7 +234,7 @@ Public Class NDDPointController
         End If
 
         Try
-            If Not oNDD.UploadFile(payslip, 2) Then
+            If Not oNDD.UploadFile(payslip, NDocumentDelivery.ImagetypeUpload.Signature) Then
                 Return StatusCode(HttpStatusCode.InternalServerError)
             End If
             If Not oNDD.updateSignature(requestid, payslip.Imagename, deliverid) Then Return StatusCode(HttpStatusCode.InternalServerError)
@@ -250,11 +250,10 @@ Public Class NDDPointController
     Function NDDPointIntransitDate(officerid As String) As IHttpActionResult
         Dim oNDD As New NDocumentDelivery
         Dim dtResult As New DataTable
-        Dim dsResult As New DataSet
         Dim intransitorder As String = ""
         Dim intransitdates As New List(Of Intransitlist)
-        dtResult = oNDD.GetGroupDate(officerid.ToString)
-        intransitorder = oNDD.GetOrderIntransitbyOfficer(officerid.ToString)
+        dtResult = oNDD.GetGroupDate(officerid)
+        intransitorder = oNDD.GetOrderIntransitbyOfficer(officerid)
         If dtResult.Rows.Count = 0 Then
             Return StatusCode(HttpStatusCode.NoContent)
         Else
@@ -279,7 +278,7 @@ Public Class NDDPointController
         Dim oNDD As New NDocumentDelivery
         Dim dtResult As New DataTable
         Dim dsResult As New DataSet
-        dtResult = oNDD.GetIntransitlistbyDate(officerid.ToString, deliverdate.ToString)
+        dtResult = oNDD.GetIntransitlistbyDate(officerid, deliverdate)
         If dtResult.Rows.Count = 0 Then
             Return StatusCode(HttpStatusCode.NoContent)
         Else
@@ -394,13 +393,13 @@ Public Class NDDPointController
     <Web.Http.HttpPost>
     <Web.Http.Route("api/NDDPointReceive/{officerid}/{requestid}/{pointid}")>
     Function NDDPointReceive(officerid As String, requestid As String, pointid As String) As IHttpActionResult
-        Dim requestcode = requestid
+        Dim resolvedRequestId = requestid
         Dim orequest As New NDocumentDelivery
         If requestid.IndexOf("RD") <> -1 Then
-            requestcode = orequest.getRequestId(requestid)
+            resolvedRequestId = orequest.getRequestId(requestid)
         End If
         Try
-            orequest.PointReceive(officerid, requestcode, pointid)
+            orequest.PointReceive(officerid, resolvedRequestId, pointid)
             If orequest.ErrorMsg <> "" Then
                 Return ResponseMessage(Request.CreateErrorResponse(HttpStatusCode.InternalServerError, orequest.ErrorMsg))
             End If

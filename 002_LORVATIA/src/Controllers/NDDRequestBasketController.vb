@@ -180,7 +180,6 @@ Namespace Controllers
         <HttpPut> <Route("api/NDDApproveChange/{id}")>
         Public Function NDDApproveChange(ByVal id As String) As IHttpActionResult
             Dim NDDController As New NDocumentDelivery
-            Dim complete As Boolean
             NDDController.MemberApproveChange(id)
             If NDDController.ErrorMsg <> "" Then
                 Return StatusCode(Net.HttpStatusCode.InternalServerError)
@@ -192,7 +191,6 @@ Namespace Controllers
         <HttpPut> <Route("api/NDDRejectChange/{id}")>
         Public Function NDDRejectChange(ByVal id As String) As IHttpActionResult
             Dim NDDController As New NDocumentDelivery
-            Dim complete As Boolean
             NDDController.MemberRejectChange(id)
             If NDDController.ErrorMsg <> "" Then
                 Return StatusCode(Net.HttpStatusCode.InternalServerError)
@@ -280,8 +278,6 @@ Namespace Controllers
         End Function
         <HttpGet> <Route("api/NDDPayslipURL/")>
         Public Function NDDPayslipURL() As IHttpActionResult
-            Dim NDDController As New NDocumentDelivery
-
             Dim dt As New DataTable
             dt.Columns.Add("url")
             Dim url = ConfigurationManager.AppSettings("ImageUrl") & "/" & ConfigurationManager.AppSettings("ImageDir")
@@ -303,13 +299,13 @@ Namespace Controllers
 
         <HttpGet> <Route("api/NDDAllowIfNotPaid/{id}")>
         Public Function NDDAllowIfNotPaid(ByVal id As String) As IHttpActionResult
-            Dim _memberController As New NDocumentDelivery
+            Dim NDDController As New NDocumentDelivery
 
             Dim resultdt As New DataTable
             resultdt.Columns.Add("result")
             resultdt.Columns.Add("Message")
 
-            If _memberController.checkNotPay(id) = False Then
+            If NDDController.checkNotPay(id) = False Then
                 resultdt.Rows.Add("False", "มีค่าบริการค้างชำระ")
             Else
                 resultdt.Rows.Add("True", "")
@@ -323,13 +319,13 @@ Namespace Controllers
 
         <HttpGet> <Route("api/NDDAllowIfNotReceived/{id}")>
         Public Function NDDAllowIfNotReceived(ByVal id As String) As IHttpActionResult
-            Dim _memberController As New NDocumentDelivery
+            Dim NDDController As New NDocumentDelivery
 
             Dim resultdt As New DataTable
             resultdt.Columns.Add("result")
             resultdt.Columns.Add("Message")
 
-            If _memberController.checkContinueRequest(id) = False Then
+            If NDDController.checkContinueRequest(id) = False Then
                 resultdt.Rows.Add("False", "มีรายการค้างรับ โปรดกดรับรายการก่อนดำเนินการ")
             Else
                 resultdt.Rows.Add("True", "")
@@ -343,12 +339,12 @@ Namespace Controllers
 
         <HttpGet> <Route("api/NDDRDQuota/{id}/{ddbasketid}")>
         Public Function NDDRDQuota(ByVal id As String, ddbasketid As String) As IHttpActionResult
-            Dim _memberController As New NDocumentDelivery
+            Dim NDDController As New NDocumentDelivery
 
             Dim resultdt As New DataTable
             resultdt.Columns.Add("result")
             resultdt.Columns.Add("Message")
-            Dim msg = _memberController.CheckMaxRequest(id, ddbasketid)
+            Dim msg = NDDController.CheckMaxRequest(id, ddbasketid)
             If msg <> "" Then
                 resultdt.Rows.Add("False", msg)
 

@@ -18,7 +18,7 @@ Namespace Controllers
             Dim dtOfficer As New DataTable
             Dim ds As New DataSet
             Dim ODB As New Officer
-            dtOfficer = ODB.OfficerData(officerid.ToString)
+            dtOfficer = ODB.OfficerData(officerid)
             If dtOfficer.Rows.Count = 0 Then
                 Return StatusCode(HttpStatusCode.NoContent)
             Else

@@ -17,17 +17,17 @@ Namespace Controllers
         'POST: api/PinItem (userid, barcode)
         Function PostValue(userid As String, barcode As String) As IHttpActionResult
             Dim b As New BookShelf
-            Dim dt As String
-            dt = b.insertPinItem(userid, barcode)
-            Return Ok(dt)
+            Dim result As String
+            result = b.insertPinItem(userid, barcode)
+            Return Ok(result)
         End Function
 
         'DELETE: api/PinItem (userid, barcode)
         Function DeleteValue(userid As String, barcode As String) As IHttpActionResult
             Dim b As New BookShelf
-            Dim dt As String
-            dt = b.removePinItem(userid, barcode)
-            Return Ok(dt)
+            Dim result As String
+            result = b.removePinItem(userid, barcode)
+            Return Ok(result)
         End Function
     End Class
 End Namespace

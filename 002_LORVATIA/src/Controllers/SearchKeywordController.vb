@@ -37,7 +37,6 @@ Namespace Controllers
             Else
                 Dim ret = New returnResult
                 ret.Counts = solr_.GetCountRows.ToString
-                ret.Display = New List(Of SearchResult)
                 ret.Display = solr_.GetResultBooks
                 result = Ok(ret)
             End If
@@ -75,7 +74,6 @@ Namespace Controllers
                 Else
                     Dim ret = New returnResultMobileSearch
                     ret.Counts = solr_.GetCountRows.ToString
-                    ret.Display = New List(Of SearchResult)
                     ret.Display = solr_.GetResultBooks
                     ret.Narrow = solr_.GetResult.Tables("Narrow")
                     result = Ok(ret)
@@ -93,9 +91,7 @@ Namespace Controllers
             Dim result As IHttpActionResult
             Dim Catalog As New Cataloging
             Dim dt As New DataTable
-            Dim ds As New DataSet
             dt = Catalog.GetSuggest(id.ToString())
-            ds.Tables.Add(dt.Copy)
             If dt.Rows.Count = 0 Then
                 result = StatusCode(HttpStatusCode.NoContent)
             Else
@@ -274,7 +270,7 @@ Namespace Controllers
                     result = ResponseMessage(Request.CreateErrorResponse(HttpStatusCode.BadRequest, "Input not found"))
                 Else
                     Dim ret = solr_.UpdateUserInfo(userId, body)
-                    If ret.statusCode <> 200 Then
+                    If ret.statusCode <> HttpStatusCode.OK Then
                         result = ResponseMessage(Request.CreateResponse(ret.statusCode, ret))
                     Else
                         result = Ok(ret)

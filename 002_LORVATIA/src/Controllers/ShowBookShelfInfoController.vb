@@ -10,7 +10,7 @@ Namespace Controllers
         Function GetValue(id As String) As IHttpActionResult
             Dim b As New BookShelf
             Dim dt As DataTable
-            dt = b.getBookShelfInfo((id))
+            dt = b.getBookShelfInfo(id)
             If dt.Rows.Count = 0 Then
                 Return StatusCode(HttpStatusCode.NoContent)
             Else
