@@ -23,17 +23,17 @@ Public Class APIAuthorizeAttribute
             Dim token As String = actionContext.Request.Headers.GetValues("Token").First()
             Dim isAuthorized As Boolean = False
             If Not String.IsNullOrEmpty(token) Then
-                Dim tokenEnc = AES256Encryption.EncryptionLibrary.DecryptText(token, secret)
-                Dim slipData = tokenEnc.Split(":")
-                Dim UserId As String = slipData(0)
+                Dim tokenText = AES256Encryption.EncryptionLibrary.DecryptText(token, secret)
+                Dim tokenParts = tokenText.Split(":")
+                Dim UserId As String = tokenParts(0)
                 TUsers.userId = UserId
-                Dim LoginName As String = slipData(1)
-                Dim EmployeeId As String = slipData(2)
-                Dim milliseconds As Long = Long.Parse(slipData(3))
-                Dim CreatedDate = New Date(milliseconds)
-                Dim UniqueId As String = slipData(4)
+                Dim LoginName As String = tokenParts(1)
+                Dim EmployeeId As String = tokenParts(2)
+                Dim ticks As Long = Long.Parse(tokenParts(3))
+                Dim CreatedDate = New Date(ticks)
+                Dim UniqueId As String = tokenParts(4)
                 Dim expireTime = DateAdd(DateInterval.Minute, CInt(ConfigurationManager.AppSettings("TokenExpiry")), CreatedDate)
-                If expireTime >= Now AndAlso chectOfficer(UserId) = 1 Then
+                If expireTime >= Now AndAlso CheckOfficer(UserId) = 1 Then
                     isAuthorized = True
                 Else
                     isAuthorized = False
@@ -46,7 +46,7 @@ Public Class APIAuthorizeAttribute
         End Try
     End Function
 
-    Private Function chectOfficer(Optional ByVal username As String = "") As Integer
+    Private Function CheckOfficer(Optional ByVal username As String = "") As Integer
         Dim num_rows As Integer = 0
         Try
             Dim _db = New db

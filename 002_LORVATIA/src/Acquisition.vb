@@ -253,7 +253,7 @@ Public Class Acquisition
                         AND  LOWER(ist.itemstatusname) =  'available'
                     ORDER BY
                         i.itemid DESC", SqlText(userid))
-            dt = New db().GetDatatable(strSQL)
+            dt = db.GetDatatable(strSQL)
             dt.TableName = "Results"
 
             ' The 'White' columns are placeholders, overwritten per row from the call number.
@@ -293,7 +293,7 @@ Public Class Acquisition
                         acqrecstatusid = '2'
                         AND userid = '{0}'
                         AND  LOWER(ist.itemstatusname) =  'available'", SqlText(userid))
-            count = New db().GetInteger(strSQL)
+            count = db.GetInteger(strSQL)
 
         Catch ex As Exception
             Errmsg_ = ex.Message
@@ -326,7 +326,7 @@ Public Class Acquisition
                         AND  a.sgstatus = 0
                    ORDER BY 
                         a.sgid DESC", SqlText(userid))
-            dt = New db().GetDatatable(strSQL)
+            dt = db.GetDatatable(strSQL)
             dt.TableName = "Results"
 
 
@@ -352,7 +352,7 @@ Public Class Acquisition
                     WHERE
                         a.suggestuserid = '{0}'
                         AND  a.sgstatus = 0", SqlText(userid))
-            count = New db().GetInteger(strSQL)
+            count = db.GetInteger(strSQL)
 
         Catch ex As Exception
             Errmsg_ = ex.Message
@@ -423,7 +423,7 @@ Public Class Acquisition
                             AND a.sgstatus = 0)
     
                             ORDER by RecDate ASC", SqlText(userid), SqlText(userid), SqlText(userid))
-            dt = New db().GetDatatable(strSQL)
+            dt = db.GetDatatable(strSQL)
             dt.TableName = "Results"
 
 

@@ -5,7 +5,6 @@ Public Class HoldingDisplay
 
     Dim db1 As db
     Dim ds As New DataSet
-    Dim checkHold, checkHoldBib, SerialItem As Boolean
 
     'สำหรับ Serial
     '============================================================================================
@@ -34,7 +33,7 @@ Public Class HoldingDisplay
 
             Dim DicCode As New Dic
 
-            Dim strA, strI, strJ, strK, strL, strM As String
+            Dim strA, strB, strI, strJ, strK, strZ As String
             Dim order As String = ""
             ' Rows are ordered by TAGID, so a present 853 row comes first. Its subfields become
             ' the caption dictionary that later rows look up by subfield code.
@@ -58,16 +57,16 @@ Public Class HoldingDisplay
 
             For rowIndex = 0 To ds.Tables("HoldingDisplay").Rows.Count - 1
                 strA = ""
+                strB = ""
                 strI = ""
                 strJ = ""
                 strK = ""
-                strL = ""
-                strM = ""
+                strZ = ""
                 order = ""
                 Select Case ds.Tables("HoldingDisplay").Rows(rowIndex).Item(0).ToString
                     Case "863", "864", "865", "866"
 
-                        Dim sss_I As String = ""
+                        Dim holdingText As String = ""
                         Dim r As New System.Text.RegularExpressions.Regex("[" & ChrW(31) & "][0-9a-z]{0}", System.Text.RegularExpressions.RegexOptions.None)
                         For Each MatchArrEl As String In r.Split(ds.Tables("HoldingDisplay").Rows(rowIndex).Item(1).ToString)
                             If MatchArrEl = "" Then
@@ -83,29 +82,29 @@ Public Class HoldingDisplay
                                     strA = DicCode.Item(strA.Substring(0, 1)) & strA.Substring(1)
                                     strA = strA.Trim & " "
                                 Case "b"
-                                    strI = MatchArrEl.Replace(ChrW(30), "")
-                                    strI = DicCode.Item(strI.Substring(0, 1)) & strI.Substring(1)
-                                    strI = strI.Trim & " "
+                                    strB = MatchArrEl.Replace(ChrW(30), "")
+                                    strB = DicCode.Item(strB.Substring(0, 1)) & strB.Substring(1)
+                                    strB = strB.Trim & " "
                                 Case "i"
                                     strRawI = MatchArrEl
-                                    strJ = MatchArrEl.Replace(ChrW(30), "")
-                                    strJ = GenSubfield_I(strJ.Substring(1))
+                                    strI = MatchArrEl.Replace(ChrW(30), "")
+                                    strI = GenSubfield_I(strI.Substring(1))
                                 Case "j"
                                     strRawJ = MatchArrEl
-                                    strK = MonthDisplay(MatchArrEl.Substring(1), lang).Trim.Replace(ChrW(30), "")
+                                    strJ = MonthDisplay(MatchArrEl.Substring(1), lang).Trim.Replace(ChrW(30), "")
                                 Case "k"
-                                    strL = DicCode.Item(MatchArrEl.Substring(0, 1)) & MatchArrEl.Substring(1)
-                                    strL = strL.Trim.Replace(ChrW(30), "")
+                                    strK = DicCode.Item(MatchArrEl.Substring(0, 1)) & MatchArrEl.Substring(1)
+                                    strK = strK.Trim.Replace(ChrW(30), "")
                                 Case "z"
-                                    strM = DicCode.Item(MatchArrEl.Substring(0, 1)) & MatchArrEl.Substring(1)
-                                    strM = "-- " & strM.Trim.Replace(ChrW(30), "")
+                                    strZ = DicCode.Item(MatchArrEl.Substring(0, 1)) & MatchArrEl.Substring(1)
+                                    strZ = "-- " & strZ.Trim.Replace(ChrW(30), "")
                             End Select
 
                             ' The sort number is subfield a up to its first hyphen. For example,
                             ' "a12-14" gives "12", and a non-numeric result becomes 1.
                             If MatchArrEl.Substring(0, 1).ToLower Like "a" Then
                                 If MatchArrEl.IndexOf("-") > 0 Then
-                                    order = MatchArrEl.Substring(1, MatchArrEl.IndexOf("-") - 1).ToString
+                                    order = MatchArrEl.Substring(1, MatchArrEl.IndexOf("-") - 1)
                                 Else
                                     order = MatchArrEl.Substring(1).Replace(ChrW(30), "")
                                 End If
@@ -117,27 +116,27 @@ Public Class HoldingDisplay
                         If Not IsNumeric(order) Then
                             holding.No = 1
                         Else
-                            holding.No = order.ToString
+                            holding.No = order
                         End If
 
 
                         ' GenSubfield_IJ receives the raw i and j values without the code
                         ' character, so ranges in both can be paired.
-                        If strJ <> "" And strK <> "" Then
+                        If strI <> "" And strJ <> "" Then
                             Dim strIJ As String = GenSubfield_IJ(strRawI.Substring(1), strRawJ.Substring(1), lang).Trim() & " "
-                            sss_I = strA & strI & strL & " " & strIJ.Replace(ChrW(30), "") & strM
+                            holdingText = strA & strB & strK & " " & strIJ.Replace(ChrW(30), "") & strZ
                         Else
                             'Modify 30/10/56
-                            sss_I = strA & strI & strL & " " & strK.Replace(ChrW(30), "") & strJ & strM
+                            holdingText = strA & strB & strK & " " & strJ.Replace(ChrW(30), "") & strI & strZ
                         End If
-                        holding.Subfield = Trim(sss_I)
+                        holding.Subfield = Trim(holdingText)
                         ' Old keeps the unformatted subfield string of the row.
                         holding.Old = ds.Tables("HoldingDisplay").Rows(rowIndex).Item(1).ToString
                         holdingList.Add(holding)
 
                 End Select
-                strL = ""
-                strM = ""
+                strK = ""
+                strZ = ""
             Next
 
             Return holdingList
@@ -154,40 +153,39 @@ Public Class HoldingDisplay
     ''' </summary>
     Function GenSubfield_IJ(ByVal Subfield_I As String, ByVal Subfield_J As String, ByVal Lang As String) As String
         Dim str As String = ""
-        Dim data As New System.Collections.ArrayList
-        Dim datay As New System.Collections.ArrayList
+        Dim years As New System.Collections.ArrayList
+        Dim months As New System.Collections.ArrayList
 
         If Subfield_J.IndexOf("-") > 0 Then
-            datay.Add(MonthDisplay(Subfield_J.Substring(0, Subfield_J.IndexOf("-")).Trim, Lang))
-            datay.Add(MonthDisplay(Subfield_J.Substring(Subfield_J.IndexOf("-") + 1).Trim, Lang))
+            months.Add(MonthDisplay(Subfield_J.Substring(0, Subfield_J.IndexOf("-")).Trim, Lang))
+            months.Add(MonthDisplay(Subfield_J.Substring(Subfield_J.IndexOf("-") + 1).Trim, Lang))
         Else
-            datay.Add(MonthDisplay(Subfield_J.Trim, Lang))
+            months.Add(MonthDisplay(Subfield_J.Trim, Lang))
         End If
 
         If Subfield_I.IndexOf("-") > 0 Then
-            data.Add(Subfield_I.Substring(0, Subfield_I.IndexOf("-")).Trim)
-            data.Add(Subfield_I.Substring(Subfield_I.IndexOf("-") + 1).Trim)
+            years.Add(Subfield_I.Substring(0, Subfield_I.IndexOf("-")).Trim)
+            years.Add(Subfield_I.Substring(Subfield_I.IndexOf("-") + 1).Trim)
 
             If Subfield_J.IndexOf("-") > 0 Then
-                str = datay.Item(0).ToString & " " & data.Item(0).ToString & " - " & datay.Item(1).ToString & " " & data.Item(1).ToString
-            ElseIf data.Count = 2 And datay.Count = 1 Then
-                str = datay.Item(0).ToString & " " & data.Item(0).ToString & " - " & datay.Item(0).ToString & " " & data.Item(1).ToString
+                str = months.Item(0).ToString & " " & years.Item(0).ToString & " - " & months.Item(1).ToString & " " & years.Item(1).ToString
+            ElseIf years.Count = 2 And months.Count = 1 Then
+                str = months.Item(0).ToString & " " & years.Item(0).ToString & " - " & months.Item(0).ToString & " " & years.Item(1).ToString
             Else
                 Throw New Exception("GenSubfield_IJ")
             End If
         Else
-            data.Add(Subfield_I.Trim)
+            years.Add(Subfield_I.Trim)
 
             If Subfield_J.IndexOf("-") > 0 Then
                 ' With a single year and a month range, the year follows the range: "M01 - M12
                 ' 2001".
-                str = datay.Item(0).ToString & " - " & datay.Item(1).ToString & " " & data.Item(0).ToString
+                str = months.Item(0).ToString & " - " & months.Item(1).ToString & " " & years.Item(0).ToString
             Else
-                str = datay.Item(0).ToString & " " & data.Item(0).ToString
+                str = months.Item(0).ToString & " " & years.Item(0).ToString
             End If
         End If
 
-        str = str
         Return str
     End Function
     ''' <summary>
@@ -205,26 +203,25 @@ Public Class HoldingDisplay
             str = data.Item(0).ToString
         End If
 
-        str = str
         Return str
     End Function
 
     Function check008(ByVal bibID As String) As String
-        Dim ItemMaterialTypesCode As String = ""
+        Dim langCode As String = ""
 
 
         StrSQL = "Select SUBFIELD FROM LIB_BIBDIRDF WHERE BIBID Like '" & Replace(bibID, "'", "''") & "' AND TAGID LIKE '008'"
         Try
             db1 = New db
-            ItemMaterialTypesCode = db1.GetString(StrSQL)
+            langCode = db1.GetString(StrSQL)
         Catch ex As Exception
         End Try
         ' Characters 35 to 37 of the 008 field hold the language code, for example "tha". A
         ' shorter value is returned unchanged, and a failed lookup returns "".
-        If ItemMaterialTypesCode.Length >= 38 Then
-            ItemMaterialTypesCode = ItemMaterialTypesCode.Substring(35, 3)
+        If langCode.Length >= 38 Then
+            langCode = langCode.Substring(35, 3)
         End If
-        check008 = ItemMaterialTypesCode
+        check008 = langCode
     End Function
 
     Function MonthDisplay(ByVal Month As String, ByVal Lang As String) As String

@@ -36,8 +36,8 @@ where f.invoiceid = :invoiceid
 and f.userid = :userid "
 
         Try
-            Dim pg As New db
-            dt = pg.GetDatatable(sql, New SQLParam(":invoiceid", invoiceid, OracleClient.OracleDbType.Varchar2, 100), New SQLParam(":userid", userid, OracleClient.OracleDbType.Varchar2, 100))
+            Dim db As New db
+            dt = db.GetDatatable(sql, New SQLParam(":invoiceid", invoiceid, OracleClient.OracleDbType.Varchar2, 100), New SQLParam(":userid", userid, OracleClient.OracleDbType.Varchar2, 100))
             If Not IsNothing(dt) AndAlso dt.Rows.Count > 0 Then
                 result = New InvoiceData
                 ' Header fields come from the first row only.
