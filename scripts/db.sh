@@ -1,6 +1,6 @@
 #!/bin/bash
 # Starts PostgreSQL 15 and lays a clean lorvatia database (orafce, stubs/postgres/compat.sql, then
-# 002_LORVATIA/src/App_Data/schema.sql). Run as root; safe to run again.
+# LORVATIA/src/App_Data/schema.sql). Run as root; safe to run again.
 set -euo pipefail
 ROOT="$(cd "$(dirname "$0")/.." && pwd)"
 DB="${LORVATIA_DB:-lorvatia}"
@@ -42,5 +42,5 @@ SQL
 
 export PGPASSWORD=lorvatia
 psql -X -q -v ON_ERROR_STOP=1 -h 127.0.0.1 -U lorvatia -d $DB -f "$ROOT/stubs/postgres/compat.sql"
-psql -X -q -v ON_ERROR_STOP=1 -h 127.0.0.1 -U lorvatia -d $DB -f "$ROOT/002_LORVATIA/src/App_Data/schema.sql"
+psql -X -q -v ON_ERROR_STOP=1 -h 127.0.0.1 -U lorvatia -d $DB -f "$ROOT/LORVATIA/src/App_Data/schema.sql"
 echo "$DB database ready"

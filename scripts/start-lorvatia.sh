@@ -1,11 +1,11 @@
 #!/bin/sh
-# Starts 002_LORVATIA (built into 002_LORVATIA/src/bin) on http://127.0.0.1:8080:
-# fastcgi-mono-server4 on 127.0.0.1:9080 behind nginx (002_LORVATIA/host/nginx.conf).
+# Starts LORVATIA (built into LORVATIA/src/bin) on http://127.0.0.1:8080:
+# fastcgi-mono-server4 on 127.0.0.1:9080 behind nginx (LORVATIA/host/nginx.conf).
 # The database is not started here (see scripts/db.sh); the Solr stand-in and the FTP server are.
 # Usage: scripts/start-lorvatia.sh [stop]
 set -e
 ROOT=$(cd "$(dirname "$0")/.." && pwd)
-APP="$ROOT/002_LORVATIA/src"
+APP="$ROOT/LORVATIA/src"
 RUN=/tmp/lorvatia
 FCGI_PORT=9080
 
@@ -36,7 +36,7 @@ MONO_IOMAP=all nohup fastcgi-mono-server4 /applications=/:"$APP" \
     /socket=tcp:127.0.0.1:$FCGI_PORT /printlog=false >"$RUN/fastcgi.log" 2>&1 &
 echo $! >"$RUN/fastcgi.pid"
 
-nginx -p "$ROOT/002_LORVATIA/" -c host/nginx.conf
+nginx -p "$ROOT/LORVATIA/" -c host/nginx.conf
 
 # Wait until the application answers (the first request compiles Global.asax).
 i=0

@@ -1,4 +1,4 @@
--- Stand-in for what Oracle has and orafce lacks, for the SQL of 002_LORVATIA run on PostgreSQL (search_path "$user", public, oracle, pg_catalog).
+-- Stand-in for what Oracle has and orafce lacks, for the SQL of LORVATIA run on PostgreSQL (search_path "$user", public, oracle, pg_catalog).
 
 -- to_char(d, f, nls): 'NLS_CALENDAR=''THAI BUDDHA''' writes the year in the Buddhist era (+543);
 -- other settings (nls_date_language = English) change nothing here.

@@ -1,4 +1,4 @@
--- Tables, columns and sequences that 002_LORVATIA's SQL uses. Dates and times written by the code
+-- Tables, columns and sequences that LORVATIA's SQL uses. Dates and times written by the code
 -- are Thai-calendar text (yyyyMMdd, hh24miss); "date" columns hold a date and time.
 
 -- officers, members, patrons
