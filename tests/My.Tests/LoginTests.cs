@@ -1,4 +1,4 @@
-// LDAP (004_My) against slapd on 127.0.0.1:3891 with tests/ldap/accounts.ldif (scripts/test-libs.sh starts it).
+// LDAP (My) against slapd on 127.0.0.1:3891 with tests/ldap/accounts.ldif (scripts/test-libs.sh starts it).
 using System.DirectoryServices;
 using Xunit;
 

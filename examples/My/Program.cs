@@ -1,4 +1,4 @@
-// Example: LDAP.Login (004_My) against the directory on 127.0.0.1:3890. Arguments: user password.
+// Example: LDAP.Login (My) against the directory on 127.0.0.1:3890. Arguments: user password.
 using System;
 using System.DirectoryServices;
 
