@@ -7,7 +7,7 @@ export LDAP_PORT=3891
 bash scripts/ldap.sh tests/ldap/accounts.ldif
 trap 'bash scripts/ldap.sh stop' EXIT
 for p in LDAPGARVEZA/src/LDAPGARVEZA.vbproj ADConnection/src/ADConnection.vbproj My/src/My.csproj \
-         LDAPZALDATRA/src/LDAPZALDATRA.vbproj 006_pridatec/src/pridatec.vbproj; do
+         LDAPZALDATRA/src/LDAPZALDATRA.vbproj pridatec/src/pridatec.vbproj; do
     dotnet build -nologo -v q "$p"
 done
 rc=0
