@@ -3,7 +3,7 @@ Imports Oracle.ManagedDataAccess.Client
 
 Public Class Officer
 
-    Private _errMsg1 As String = ""
+    Private _errMsg As String = ""
 
     Private officername As String = ""
     Private officerid_ As String = ""
@@ -13,10 +13,10 @@ Public Class Officer
 
     Public Property ErrMsg As String
         Get
-            Return _errMsg1
+            Return _errMsg
         End Get
         Set(value As String)
-            _errMsg1 = value
+            _errMsg = value
         End Set
     End Property
 
@@ -77,7 +77,7 @@ Public Class Officer
         dataall.Columns.Add("picpath")
 
         If username = "" Or password = "" Then
-            _errMsg1 = "กรุณากรอกชื่อผุ้ใช้และรหัสผ่าน"
+            _errMsg = "กรุณากรอกชื่อผุ้ใช้และรหัสผ่าน"
             Return Nothing
         End If
 
@@ -94,28 +94,28 @@ Public Class Officer
             })
 
             If datatab Is Nothing Then
-                _errMsg1 = "500"
+                _errMsg = "500"
                 _log.Log("login1: " & _db.ErrorMsg)
                 Return Nothing
             End If
             If datatab.Rows.Count = 0 Then
-                _errMsg1 = "ชื่อผู้ใช้ไม่ถูกต้อง"
+                _errMsg = "ชื่อผู้ใช้ไม่ถูกต้อง"
                 Return Nothing
             End If
             If datatab.Rows(0).Item("password").ToString <> MD5.GetHast(password) Then
-                _errMsg1 = "รหัสผ่านไม่ถูกต้อง"
+                _errMsg = "รหัสผ่านไม่ถูกต้อง"
                 Return Nothing
             End If
             If datatab.Rows(0).Item("officerstatus").ToString <> "1" Then
-                _errMsg1 = "ชื่อผู้ใช้นี้ถูกยกเลิกการใช้งานแล้ว"
+                _errMsg = "ชื่อผู้ใช้นี้ถูกยกเลิกการใช้งานแล้ว"
                 Return Nothing
             End If
             If datatab.Rows(0).Item("lockflag").ToString = "1" Then
-                _errMsg1 = "ชื่อผู้ใช้ถูกล็อก กรุณาติดต่อผู้ดูแลระบบ"
+                _errMsg = "ชื่อผู้ใช้ถูกล็อก กรุณาติดต่อผู้ดูแลระบบ"
                 Return Nothing
             End If
             If Not allowoffgrpid.Contains(datatab.Rows(0).Item("offgrpid").ToString) Then
-                _errMsg1 = "ชื่อผู้ใช้ไม่มีสิทธิ์เข้าใช้งาน"
+                _errMsg = "ชื่อผู้ใช้ไม่มีสิทธิ์เข้าใช้งาน"
                 Return Nothing
             End If
 
@@ -149,24 +149,24 @@ Public Class Officer
             sql &= "where officerid='" & officerid_.Replace("'", "''") & "' and logintypeid =2 and logoffdate is null "
             _conn.TransExecute(sql)
             If _conn.getError <> "" Then
-                _errMsg1 = _conn.getError
+                _errMsg = _conn.getError
             Else
                 sql = "insert into LIB_USERONLINE(USERONLINEID, OFFICERID, IPADDRESS, logintypeid) values((select nvl(max(USERONLINEID),0) + 1 from LIB_USERONLINE), '" & officerid_.Replace("'", "''") & "','" & IP.Replace("'", "''") & "', '2')"
                 _conn.TransExecute(sql)
-                If _conn.getError <> "" Then _errMsg1 = _conn.getError
+                If _conn.getError <> "" Then _errMsg = _conn.getError
             End If
 
-            If _errMsg1 = "" Then
+            If _errMsg = "" Then
                 _conn.TransactionCommit()
                 ret = True
             Else
-                _log.Log("SetUserOnline" & _errMsg1)
+                _log.Log("SetUserOnline" & _errMsg)
                 _conn.TransactionRollback()
                 ret = False
             End If
             _conn.CloseConn(Nothing)
         Catch ex As Exception
-            _log.Log("SetUserOnline" & _errMsg1)
+            _log.Log("SetUserOnline" & _errMsg)
         End Try
         Return ret
     End Function
@@ -193,7 +193,7 @@ Public Class Officer
                 New SQLParam(":officerid", officerid, OracleDbType.Varchar2, 100)
             })
             If datatab Is Nothing Then
-                _errMsg1 = _db.ErrorMsg
+                _errMsg = _db.ErrorMsg
                 Return Nothing
             End If
             OfficerFullname = datatab.Rows(0).Item("fnamethai").ToString & " " & datatab.Rows(0).Item("lnamethai").ToString

@@ -10,11 +10,11 @@ Namespace Controllers
             Dim A As New Acquisition
             Dim dt As New DataTable
             Dim ds As New DataSet
-            Dim num As New DataTable("Counts")
-            num.Columns.Add("num")
+            Dim dtCount As New DataTable("Counts")
+            dtCount.Columns.Add("num")
             dt = A.QuerySuggestion(id.ToString)
-            num.Rows.Add(dt.Rows.Count.ToString)
-            ds.Tables.Add(num)
+            dtCount.Rows.Add(dt.Rows.Count.ToString)
+            ds.Tables.Add(dtCount)
             ds.Tables.Add(dt.Copy)
             If dt.Rows.Count = 0 Then
                 Return StatusCode(HttpStatusCode.NoContent)

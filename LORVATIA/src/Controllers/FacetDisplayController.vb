@@ -8,8 +8,8 @@ Public Class FacetDisplayController
     ' GET: api/FacetDisplay
     <Route("api/FacetDisplay")>
     Public Function GetValue() As IHttpActionResult
-        Dim i As New SolrnetSearch
-        Dim dts As DataTable = i.GetFacetDisplay()
+        Dim solr As New SolrnetSearch
+        Dim dts As DataTable = solr.GetFacetDisplay()
         ' When there are no facets to show, this returns 204 No Content instead of an empty 200
         ' body.
         If (dts.Rows.Count = 0) Then
