@@ -8,7 +8,7 @@ trap 'LDAP_PORT=3890 bash ../scripts/ldap.sh stop' EXIT
 for p in LDAPGARVEZA ADConnection My LDAPZALDATRA pridatec; do
     dotnet build -v q -nologo -o "bin/$p" $p >/dev/null || dotnet build -nologo -o "bin/$p" $p
 done
-# 001 is built for .NET 10, the others for .NET Framework 4.8, run by Mono.
+# LDAPGARVEZA is built for .NET 10, the others for .NET Framework 4.8, run by Mono.
 dotnet bin/LDAPGARVEZA/Example.dll alice alice-secret
 dotnet bin/LDAPGARVEZA/Example.dll alice wrong
 for p in ADConnection My LDAPZALDATRA pridatec; do

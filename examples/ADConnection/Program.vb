@@ -8,7 +8,7 @@ Module Program
         ad.UserName = args(0)
         ad.Password = args(1)
         ad.Connection()
-        Console.WriteLine("003 Connection(" & args(0) & "): ValidUser " & ad.ValidUser)
+        Console.WriteLine("ADConnection Connection(" & args(0) & "): ValidUser " & ad.ValidUser)
         If ad.ValidUser Then
             Console.WriteLine("    PersonID = " & ad.PersonID & ", FirstName = " & ad.FirstName & ", Lastname = " & ad.Lastname & ", DisplayName = " & ad.DisplayName)
             Console.WriteLine("    SubDivision = " & ad.SubDivision & ", Division = " & ad.Division & ", Email = " & ad.Email & ", Description = " & ad.Description & ", UserGroup = " & ad.UserGroup)

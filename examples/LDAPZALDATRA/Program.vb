@@ -9,9 +9,9 @@ Module Program
         l.Filter = "objectClass=user,sAMAccountName=" & args(0)
         l.LoadProperty = "mail,sAMAccountName"
         If l.Login(args(0), args(1)) Then
-            Console.WriteLine("005 Login(" & args(0) & "): True, mail " & l("mail") & ", sAMAccountName " & l("sAMAccountName"))
+            Console.WriteLine("LDAPZALDATRA Login(" & args(0) & "): True, mail " & l("mail") & ", sAMAccountName " & l("sAMAccountName"))
         Else
-            Console.WriteLine("005 Login(" & args(0) & "): False, " & l.ErrorMessage)
+            Console.WriteLine("LDAPZALDATRA Login(" & args(0) & "): False, " & l.ErrorMessage)
         End If
     End Sub
 End Module

@@ -11,8 +11,8 @@ static class Program
         ldap.AuthType = AuthenticationTypes.Secure;
         ldap.SearchScope = SearchScope.Subtree;
         if (ldap.Login(args[0], args[1]))
-            Console.WriteLine("004 Login(" + args[0] + "): True, cn " + ldap.ResultProperties["cn"][0] + ", SAMAccountName " + ldap.ResultProperties["SAMAccountName"][0]);
+            Console.WriteLine("My Login(" + args[0] + "): True, cn " + ldap.ResultProperties["cn"][0] + ", SAMAccountName " + ldap.ResultProperties["SAMAccountName"][0]);
         else
-            Console.WriteLine("004 Login(" + args[0] + "): False, " + ldap.ErrorMessage);
+            Console.WriteLine("My Login(" + args[0] + "): False, " + ldap.ErrorMessage);
     }
 }

@@ -8,9 +8,9 @@ Module Program
         t.AuthType = AuthenticationTypes.Secure
         t.SearchScope = SearchScope.Subtree
         If t.Login(args(0), args(1)) Then
-            Console.WriteLine("006 Login(" & args(0) & "): True, SAMAccountName " & t.SAMAccountName)
+            Console.WriteLine("pridatec Login(" & args(0) & "): True, SAMAccountName " & t.SAMAccountName)
         Else
-            Console.WriteLine("006 Login(" & args(0) & "): False, " & t.ErrorMessage)
+            Console.WriteLine("pridatec Login(" & args(0) & "): False, " & t.ErrorMessage)
         End If
     End Sub
 End Module
